@@ -1,0 +1,53 @@
+Imports Microsoft.Win32
+
+
+Partial Module SPHERA_Routine
+
+#Region "Traduzione nella lingua"
+    Public Function TM1(ByRef Testo As String) As String
+        Dim wsM As DAO.Database
+        Dim RSm As DAO.Recordset
+        '*****************************************************************
+        TM1 = Testo
+        ' SHDATI is joined without a separator, so it must end with a backslash.
+        wsM = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Multilingua.mdb", Type.Missing, Type.Missing, Type.Missing)
+        RSm = wsM.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset, Type.Missing, Type.Missing)
+        ' A code not listed here returns the original text unchanged, as there is no Case Else.
+        Select Case SHLingua
+            Case "I"
+                ' Doubling apostrophes keeps the text one quoted literal in the FindFirst
+                ' criteria.
+                RSm.FindFirst("Testo1 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+            Case "UK"
+                RSm.FindFirst("Testo2 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+            Case "D"
+                RSm.FindFirst("Testo3 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+            Case "F"
+                RSm.FindFirst("Testo4 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+            Case "E"
+                RSm.FindFirst("Testo5 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+            Case "HR"
+                RSm.FindFirst("Testo6 = '" & Replace(Testo, "'", "''") & "'")
+                TM1 = RSm.Fields("Testo1").Value
+        End Select
+        wsM.Close()
+        ' A stored "?" (spaces ignored) marks an untranslated entry, so the caller's text is
+        ' returned instead.
+        If Trim(TM1) = "?" Then TM1 = Testo : Exit Function
+
+    End Function
+
+
+#End Region
+
+
+#Region "DAODBEngine_definst (Instance Data Declaraion)"
+
+#End Region
+
+End Module
