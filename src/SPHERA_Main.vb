@@ -90,11 +90,11 @@ Partial Public Class SPHERA_Main
 
         Dim FotoJPG As Bitmap
         FotoJPG = New Bitmap(w, h)
-        FotoJPG.Save("IMMAGINI\BOOK.BMP")
+        FotoJPG.Save("IMMAGINI/BOOK.BMP")
         Dim DaCopiare As Graphics = Graphics.FromImage(FotoJPG)
 
         DaCopiare.CopyFromScreen(DaArea.X, DaArea.Y, AdArea.X, AdArea.Y, New Size(DataGridView1.Width, DataGridView1.Height), CopyPixelOperation.SourceCopy)
-        FotoJPG.Save("IMMAGINI\" & "Book" & Environ("PCLocal") & ".BMP")
+        FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
         Process.Start("IMMAGINI")
         Return FotoJPG
     End Function
@@ -162,11 +162,11 @@ Partial Public Class SPHERA_Main
                         ' nothing.
                         Select Case Strings.Left(RSh.Fields.Item("Operazione").Value, 2)
                             Case "UT"
-                                Shell("APPLICAZIONI\HUTApp.exe", AppWinStyle.NormalFocus)
+                                Shell("APPLICAZIONI/HUTApp.exe", AppWinStyle.NormalFocus)
                             Case "ST"
-                                Shell("APPLICAZIONI\HSTApp.exe", AppWinStyle.NormalFocus)
+                                Shell("APPLICAZIONI/HSTApp.exe", AppWinStyle.NormalFocus)
                             Case "SS"
-                                Shell("APPLICAZIONI\HSSApp.exe", AppWinStyle.NormalFocus)
+                                Shell("APPLICAZIONI/HSSApp.exe", AppWinStyle.NormalFocus)
                             Case "IM"
                                 Shell("HIMApp.exe", AppWinStyle.NormalFocus)
                         End Select
@@ -211,9 +211,9 @@ Partial Public Class SPHERA_Main
             ListBox2.Visible = False
         End If
         ' A right click recreates the settings databases and leaves the menu as it is.
-        If Control.MouseButtons = Windows.Forms.MouseButtons.Right Then
-            CreazioneDatabase1("IMPOSTAZIONI\" & "SHMYSQL")
-            CreazioneDatabase1("IMPOSTAZIONI\" & "MULTILINGUA")
+        If DirectCast(e, MouseEventArgs).Button = Windows.Forms.MouseButtons.Right Then
+            CreazioneDatabase1("IMPOSTAZIONI/" & "SHMYSQL")
+            CreazioneDatabase1("IMPOSTAZIONI/" & "MULTILINGUA")
         Else
             ' FlagOp 0 means the module buttons are hidden. The five module buttons and Button3,
             ' Button22 and Button23 are always swapped together, so the two sets are never visible
@@ -264,7 +264,7 @@ Partial Public Class SPHERA_Main
             DBLog.Close()
             DBLog = Nothing
 
-            Shell("APPLICAZIONI\HSSApp.exe", AppWinStyle.NormalFocus)
+            Shell("APPLICAZIONI/HSSApp.exe", AppWinStyle.NormalFocus)
         End If
 
     End Sub

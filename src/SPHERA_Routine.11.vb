@@ -6,7 +6,7 @@ Partial Module SPHERA_Routine
         Dim TESTOHelp As String
         TESTOHelp = ""
         IDFile = FreeFile()
-        FileOpen(IDFile, "HELP\" & Testo & ".txt", OpenMode.Input)
+        FileOpen(IDFile, "HELP/" & Testo & ".txt", OpenMode.Input)
         While Not EOF(IDFile)
             RigaTesto = LineInput(IDFile)
             TESTOHelp = TESTOHelp & TM(RigaTesto) & vbCrLf

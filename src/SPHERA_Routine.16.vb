@@ -292,7 +292,7 @@ Partial Module SPHERA_Routine
         ' The path is relative to the current directory. Dir() with no argument continues the
         ' previous pattern, so no other Dir call may run inside this loop. It returns "" when the
         ' files run out.
-        Dim Filename As String = Dir("IMPOSTAZIONI\" & PCLocal & "MappaCamere*.txt")
+        Dim Filename As String = Dir("IMPOSTAZIONI/" & PCLocal & "MappaCamere*.txt")
         Do Until Filename = ""
             SPHERA_Main.ComboBox1.Items.Add(Filename)
             Filename = Dir()

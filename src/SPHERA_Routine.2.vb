@@ -126,10 +126,10 @@ Partial Module SPHERA_Routine
         Stessi = 0
 
         ' The path is relative to the current directory and prefixed by the hotel number, e.g.
-        ' hotel 3 reads "IMPOSTAZIONI\3Parametri.txt".
-        If Dir("IMPOSTAZIONI\" & HotelRif & "Parametri.txt") > "" Then
+        ' hotel 3 reads "IMPOSTAZIONI/3Parametri.txt".
+        If Dir("IMPOSTAZIONI/" & HotelRif & "Parametri.txt") > "" Then
             NumeroFile = FreeFile()
-            FileOpen(NumeroFile, "IMPOSTAZIONI\" & HotelRif & "Parametri.txt", OpenMode.Input)
+            FileOpen(NumeroFile, "IMPOSTAZIONI/" & HotelRif & "Parametri.txt", OpenMode.Input)
 
             Do While EOF(NumeroFile) = False And Stessi = 0
                 Titolo = LineInput(NumeroFile)

@@ -93,10 +93,10 @@ Partial Module SPHERA_Routine
     ''' These images are loaded from a path relative to the working directory when the module
     ''' initialises.
     ''' </summary>
-    Public bm1 As New Bitmap("IMMAGINI\microphone1.jpg")
-    Public bm2 As New Bitmap("IMMAGINI\microphone2.jpg")
-    Public bm3 As New Bitmap("IMMAGINI\speaker_on.jpeg")
-    Public bm4 As New Bitmap("IMMAGINI\speaker_off.jpg")
+    Public bm1 As New Bitmap("IMMAGINI/microphone1.jpg")
+    Public bm2 As New Bitmap("IMMAGINI/microphone2.jpg")
+    Public bm3 As New Bitmap("IMMAGINI/speaker_on.jpeg")
+    Public bm4 As New Bitmap("IMMAGINI/speaker_off.jpg")
 
     Public Engine As New SpeechRecognitionEngine
     Public Synt As New SpeechSynthesizer
