@@ -36,9 +36,9 @@ Partial Module SPHERA_Routine
         End If
 
         ' If there is no book file, the routine does nothing and shows no message.
-        If Dir("book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
+        If Dir("Book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
 
-            FileOpen(215, "book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
+            FileOpen(215, "Book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
             If EOF(215) = False Then
                 Riga = LineInput(215)
                 NumC = 1

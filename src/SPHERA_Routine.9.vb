@@ -2,7 +2,7 @@ Partial Module SPHERA_Routine
 
 
     ''' <summary>
-    ''' Swaps the rooms of two selections read from book&lt;n&gt;.pss. The pair is either two
+    ''' Swaps the rooms of two selections read from Book&lt;n&gt;.pss. The pair is either two
     ''' in-house stays ("O") or two reservations. Both branches go through the placeholder room 9999
     ''' in three phases. First, the second selection's room moves to 9999. Next, the first
     ''' selection's room moves into the room just emptied. Last, 9999 moves into the first
@@ -78,8 +78,8 @@ Partial Module SPHERA_Routine
 
         ' The name uses Val, so an unset or non-numeric PCLocal reads book0.pss. Without the file
         ' nothing happens.
-        If Dir$("book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
-            FileOpen(215, "book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
+        If Dir$("Book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
+            FileOpen(215, "Book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
             If Not EOF(215) Then
                 ' Each line holds five comma-terminated fields: number, type ("O" for in-house),
                 ' room, arrival, and a fifth field passed along with the arrival. The arrival

@@ -1,0 +1,221 @@
+Partial Public Class SPHERA_Main
+    Inherits System.Windows.Forms.Form
+
+    Private Sub SPHERA_Main_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' A new SHDATI gets its databases here, as the logo's right click makes them.
+        CreazioneDatabase1("IMPOSTAZIONI/" & "SHMYSQL")
+        CreazioneDatabase1("IMPOSTAZIONI/" & "MULTILINGUA")
+        ' The calendars are laid out from the Colori rows, so a new SHDATI gets the plainest ones
+        ' for every workstation: 30 days, the month, weekday, day and free-room rows, the room and type columns.
+        Dim DbColori As DAO.Database = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Colori.MDB")
+        Dim RsColori As DAO.Recordset = DbColori.OpenRecordset("Colori", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        If RsColori.RecordCount = 0 Then
+            For Each Voce In {"CALEN,NGIOR,30", "CALEN,VDMESE,1", "CALEN,VDGSTT,1", "CALEN,VDNGIO,1", "CAMER,VDNUM,1", "CAMER,VDTIP,1", "CAMER,NCAM,20", "GENER,VDISPO,1"}
+                RsColori.AddNew()
+                RsColori.Fields("NumeroHotel").Value = 1
+                RsColori.Fields("NTerminale").Value = 0
+                RsColori.Fields("Tipo").Value = Split(Voce, ",")(0)
+                RsColori.Fields("Utente").Value = Split(Voce, ",")(1)
+                RsColori.Fields("A").Value = Val(Split(Voce, ",")(2))
+                RsColori.Update()
+            Next
+        End If
+        DbColori.Close()
+        For i = 1 To 12
+            GiorniMese(i) = Date.DaysInMonth(Now.Year, i)
+        Next
+        ListBox2.Items.AddRange(New String() {TM("Crea riserva"), TM("Inserisci inagibilità"), TM("Prenotazione veloce"), TM("Nuova prenotazione"), TM("Trasferisci singolo Ospite"), TM("Modifica"), TM("Annulla"), TM("Sposta"), TM("Inverti"), TM("Check-in"), TM("Pre Check-in"), TM("Check-in veloce"), TM("Accedi al conto")})
+        TraduzioniTesto(Me)
+        CaricaBooking(TipoBook, OrdineBook, DataRif, FiltroCam)
+    End Sub
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        Dim Risposta As String = InputBox(TM("Numero hotel"), TM("Cambia hotel"), HotelRif)
+        If Val(Risposta) > 0 Then
+            HotelRif = Val(Risposta)
+            CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+        End If
+    End Sub
+
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        If DataGridView1.CurrentCell IsNot Nothing Then
+            Dim Cella As Rectangle = DataGridView1.GetCellDisplayRectangle(DataGridView1.CurrentCell.ColumnIndex, DataGridView1.CurrentCell.RowIndex, False)
+            MostraMenu(Cella.Right, Cella.Bottom)
+        End If
+    End Sub
+
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+        Utente = InputBox(TM("Nome utente"), TM("Cambia utente"), Utente)
+    End Sub
+
+    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
+        Shell("HCoreManager.exe", AppWinStyle.NormalFocus)
+    End Sub
+
+    Private Sub Button8_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button8.Click
+        Shell("HIMApp.exe", AppWinStyle.NormalFocus)
+    End Sub
+
+    Private Sub Button9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button9.Click
+        Shell("APPLICAZIONI/HSTApp.exe", AppWinStyle.NormalFocus)
+    End Sub
+
+    Private Sub Button10_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button10.Click
+        Shell("APPLICAZIONI/HUTApp.exe", AppWinStyle.NormalFocus)
+    End Sub
+
+    Private Sub Label18_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Label18.Click
+        Shell("HCoreManager.exe", AppWinStyle.NormalFocus)
+    End Sub
+
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+        FlagViewBook = True
+        CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+    End Sub
+
+    Private Sub Button22_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button22.Click
+        FlagViewBook = False
+        CaricaBookingT(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+    End Sub
+
+    Private Sub Button23_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button23.Click
+        FlagViewBook = True
+        CaricaGiornaliero()
+    End Sub
+
+    Private Sub DateTimePicker1_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DateTimePicker1.ValueChanged
+        DataRif = Strings.Left(DateTimePicker1.Value.ToString, 10)
+        If FlagViewBook Then
+            CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+        Else
+            CaricaBookingT(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+        End If
+    End Sub
+
+    Private Sub Button11_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button11.Click
+        RipristinoDisponibilita(Format(Now, "yyyyMMdd"))
+        CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+    End Sub
+
+    Private Sub Button12_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button12.Click
+        If PrintDialog1.ShowDialog() = DialogResult.OK Then
+            PrintDocument1.Print()
+        End If
+    End Sub
+
+    Private Sub PrintDocument1_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
+        Dim Foto As Bitmap = CopiaAreaSchermo()
+        e.Graphics.DrawImage(Foto, 0, 0)
+        Foto.Dispose()
+    End Sub
+
+    Private Sub Button13_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button13.Click
+        LeggiHelp("SPHERA_Main")
+    End Sub
+
+    Private Sub Button14_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button14.Click
+        BackupDatabase(InputBox(TM("Percorso del programma di backup"), TM("Backup")))
+    End Sub
+
+    ' The operations menu opens over the grid where the mouse is, for the current cell and the
+    ' cells selected with the left button.
+    Private Sub DataGridView1_MouseClick(ByVal sender As Object, ByVal e As MouseEventArgs) Handles DataGridView1.MouseClick
+        If e.Button = Windows.Forms.MouseButtons.Right And DataGridView1.CurrentCell IsNot Nothing Then
+            MostraMenu(e.X, e.Y)
+        End If
+    End Sub
+
+    Private Sub MostraMenu(ByVal X As Integer, ByVal Y As Integer)
+        ListBox2.Left = DataGridView1.Left + X
+        ListBox2.Top = DataGridView1.Top + Y
+        ListBox2.Visible = True
+        ListBox2.BringToFront()
+    End Sub
+
+    Private Sub DataGridView1_CellMouseClick(ByVal sender As Object, ByVal e As DataGridViewCellMouseEventArgs) Handles DataGridView1.CellMouseClick
+        Dim NF As Integer
+        If e.Button <> Windows.Forms.MouseButtons.Left Or e.RowIndex <= nrowcam Or e.ColumnIndex < 0 Then Exit Sub
+
+        If FlagSposta Then
+            ' Second click of "Sposta": the row clicked is the room the booking moves to.
+            SpostaCamera(DataGridView1.Rows(e.RowIndex).Cells(0).Value.ToString.Trim)
+            FlagSposta = False
+            CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+        ElseIf FlagInverti Then
+            ' Second click of "Inverti": the booking clicked is written as the second line of the
+            ' book file, as the menu entry wrote the first.
+            If Trim(TabBookingT(e.RowIndex, e.ColumnIndex)) = "" Then Exit Sub
+            GiorniSelezionati()
+            NF = FreeFile()
+            FileOpen(NF, "Book" & Environ("PCLocal") & ".pss", OpenMode.Append)
+            Print(NF, TabBooking(e.RowIndex, e.ColumnIndex) & ",")
+            Select Case TabBookingT(e.RowIndex, e.ColumnIndex)
+                Case "C", "P", "T"
+                    Print(NF, "P" & ",")
+                Case "O"
+                    Print(NF, "O" & ",")
+            End Select
+            Print(NF, DataGridView1.Rows(e.RowIndex).Cells(0).Value.ToString.Trim & ",")
+            Print(NF, D1IR & ",")
+            Print(NF, D2IR & "," & vbCrLf)
+            FileClose(NF)
+            InvertiCamere()
+            FlagInverti = False
+            CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
+        ElseIf Not FlagViewBook And e.ColumnIndex >= start_col_calen Then
+            ' Day situation of the type view: a status row passes its status, a room type row its
+            ' type.
+            Dim Riga As String = Trim(DataGridView1.Rows(e.RowIndex).Cells(1).Value & "")
+            If Riga = "" Then Exit Sub
+            D1IRDGV2 = DateAdd("d", e.ColumnIndex - start_col_calen - 1, DataRif)
+            If Array.IndexOf(New String() {TM("Libere"), TM("Occupate"), TM("Confermate"), TM("Attesa caparra"), TM("Opzionate"), TM("Allotment")}, Riga) >= 0 Then
+                Tipo1DGV2 = Riga
+                Tipo2DGV2 = ""
+            Else
+                Tipo1DGV2 = ""
+                Tipo2DGV2 = Riga
+            End If
+            MostraSit()
+        End If
+    End Sub
+
+    ' D1IR and D2IR of the current cell's row: the first selected night and the day after the
+    ' last, as the operations menu computes them.
+    Private Sub GiorniSelezionati()
+        Dim JJ As Integer
+        D1IR = DateAdd("d", DataGridView1.CurrentCell.ColumnIndex - start_col_calen - 1, DataRif)
+        JJ = DataGridView1.CurrentCell.ColumnIndex
+        Do While JJ > start_col_calen
+            JJ = JJ - 1
+            If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
+                D1IR = DateAdd("d", -1, D1IR)
+            End If
+        Loop
+        D2IR = D1IR
+        Do While JJ < DataGridView1.ColumnCount - 1
+            JJ = JJ + 1
+            If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
+                D2IR = DateAdd("d", 1, D2IR)
+            End If
+        Loop
+    End Sub
+
+    Private Sub MostraSit()
+        CaricaSit(D1IRDGV2, Tipo1DGV2, Tipo2DGV2)
+        DataGridView2.Left = DataGridView1.Left
+        DataGridView2.Width = DataGridView1.Width
+        DataGridView2.Visible = True
+        DataGridView2.BringToFront()
+    End Sub
+
+    Private Sub DataGridView2_CellClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles DataGridView2.CellClick
+        If e.RowIndex < 0 Or e.ColumnIndex < 0 Then Exit Sub
+        Select Case DataGridView2.Rows(e.RowIndex).Cells(e.ColumnIndex).Value & ""
+            Case TM("Esci")
+                DataGridView2.Visible = False
+            Case TM("Aggiorna")
+                MostraSit()
+        End Select
+    End Sub
+
+End Class
