@@ -5,18 +5,26 @@ Partial Public Class SPHERA_Main
         ' A new SHDATI gets its databases here, as the logo's right click makes them.
         CreazioneDatabase1("IMPOSTAZIONI/" & "SHMYSQL")
         CreazioneDatabase1("IMPOSTAZIONI/" & "MULTILINGUA")
-        ' The calendars are laid out from the Colori rows, so a new SHDATI gets the plainest ones
-        ' for every workstation: 30 days, the month, weekday, day and free-room rows, the room and type columns.
+        ' The calendars are laid out and coloured from the Colori rows, so a new SHDATI gets the
+        ' plainest ones for every workstation: 30 days, the month, weekday, day and free-room rows,
+        ' the room and type columns, a background for each kind of night.
         Dim DbColori As DAO.Database = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Colori.MDB")
         Dim RsColori As DAO.Recordset = DbColori.OpenRecordset("Colori", DAO.RecordsetTypeEnum.dbOpenDynaset)
         If RsColori.RecordCount = 0 Then
-            For Each Voce In {"CALEN,NGIOR,30", "CALEN,VDMESE,1", "CALEN,VDGSTT,1", "CALEN,VDNGIO,1", "CAMER,VDNUM,1", "CAMER,VDTIP,1", "CAMER,NCAM,20", "GENER,VDISPO,1"}
+            For Each Voce In {"CALEN,NGIOR,30", "CALEN,VDMESE,1", "CALEN,VDGSTT,1", "CALEN,VDNGIO,1", "CAMER,VDNUM,1", "CAMER,VDTIP,1", "CAMER,NCAM,20", "GENER,VDISPO,1",
+                              "CONFE,SFONDO,255,144,238,144", "OPZIO,SFONDO,255,255,255,128", "ATTES,SFONDO,255,255,200,120", "ALLOT,SFONDO,255,173,216,230",
+                              "OCCUP,SFONDO,255,250,128,114", "PARTE,SFONDO,255,211,211,211", "INAGI,SFONDO,255,160,160,160"}
+                Dim Parti() As String = Split(Voce & ",0,0,0", ",")
                 RsColori.AddNew()
                 RsColori.Fields("NumeroHotel").Value = 1
                 RsColori.Fields("NTerminale").Value = 0
-                RsColori.Fields("Tipo").Value = Split(Voce, ",")(0)
-                RsColori.Fields("Utente").Value = Split(Voce, ",")(1)
-                RsColori.Fields("A").Value = Val(Split(Voce, ",")(2))
+                RsColori.Fields("Codice").Value = 0
+                RsColori.Fields("Tipo").Value = Parti(0)
+                RsColori.Fields("Utente").Value = Parti(1)
+                RsColori.Fields("A").Value = Val(Parti(2))
+                RsColori.Fields("R").Value = Val(Parti(3))
+                RsColori.Fields("G").Value = Val(Parti(4))
+                RsColori.Fields("B").Value = Val(Parti(5))
                 RsColori.Update()
             Next
         End If
