@@ -116,7 +116,7 @@ Partial Public Class SPHERA_Main
                 Case "RIDUCI"
                     Me.WindowState = FormWindowState.Minimized
                 Case "ESCI"
-                    Me.Close()
+                    Button5_Click(Me, e)
                 Case "CAMBIA UTENTE"
                     ' Button handlers are called directly so typed commands behave exactly like
                     ' clicks.
