@@ -45,7 +45,9 @@ Partial Public Class SPHERA_Main
     End Sub
 
     Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
-        Utente = InputBox(TM("Nome utente"), TM("Cambia utente"), Utente)
+        ' Cancel (or an empty name) keeps the current user.
+        Dim Risposta As String = InputBox(TM("Nome utente"), TM("Cambia utente"), Utente)
+        If Risposta <> "" Then Utente = Risposta
     End Sub
 
     Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
