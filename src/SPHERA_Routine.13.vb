@@ -62,11 +62,13 @@ Partial Module SPHERA_Routine
         nrngg = -1
         nrdispo = -1
         nrnote = -1
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'SFONDO'")
+        ' The layout rows are kept under hotel 1 (the recordsets above hold only those), whatever
+        ' hotel the calendar shows.
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFONDO'")
         If RsColori.NoMatch = False Then
             SPHERA_Main.DataGridView1.BackgroundColor = Color.FromArgb(Val(RsColori.Fields("A").Value), Val(RsColori.Fields("R").Value), Val(RsColori.Fields("G").Value), Val(RsColori.Fields("B").Value))
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'IMAGE'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'IMAGE'")
         If RsColori.NoMatch = False Then
             If Trim(RsColori.Fields("Testo").Value) = "" Then
 
@@ -83,7 +85,7 @@ Partial Module SPHERA_Routine
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'Andiamo a determinare i parametri comuni a tutti e tre i livelli
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'VDNUM'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'VDNUM'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 apposf = True
@@ -94,7 +96,7 @@ Partial Module SPHERA_Routine
                 NCol = NCol + 1
             End If
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'VDTIP'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'VDTIP'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 apposftext = True
@@ -106,7 +108,7 @@ Partial Module SPHERA_Routine
                 NCol = NCol + 1
             End If
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'VDLTT'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'VDLTT'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 flfont = True
@@ -118,7 +120,7 @@ Partial Module SPHERA_Routine
             End If
         End If
 
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'VDCAR'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'VDCAR'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 appocar = True
@@ -135,7 +137,7 @@ Partial Module SPHERA_Routine
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         'Andiamo a settare il numero dei giorni da visualizzare
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'NGIOR'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'NGIOR'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value > 0 Then
                 ngg = RsColori.Fields("A").Value
@@ -153,7 +155,7 @@ Partial Module SPHERA_Routine
         '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
         Nriga = 0
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDEVEN'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDEVEN'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -168,7 +170,7 @@ Partial Module SPHERA_Routine
                 nreven3 = -1
             End If
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDMESE'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDMESE'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -176,7 +178,7 @@ Partial Module SPHERA_Routine
                 nrmese = Nriga
             End If
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDGSTT'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDGSTT'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -184,7 +186,7 @@ Partial Module SPHERA_Routine
                 nrgstt = Nriga
             End If
         End If
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDNGIO'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDNGIO'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -195,7 +197,7 @@ Partial Module SPHERA_Routine
         SPHERA_Main.DataGridView1.Rows.Add()
         Nriga = Nriga + 1
         nrnote = Nriga
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'VDISPO'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'VDISPO'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -204,7 +206,7 @@ Partial Module SPHERA_Routine
             End If
         End If
         nrowcam = Nriga
-        RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'NCAM'")
+        RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'NCAM'")
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value > 0 Then
                 Altezzariga = Int(SPHERA_Main.DataGridView1.Height / (RsColori.Fields("A").Value + Nriga))
@@ -235,7 +237,7 @@ Partial Module SPHERA_Routine
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         ' coloro tutto lo sfondo
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'SFONDO'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFONDO'")
         For rowlav = 0 To Nriga - 1 Step 1
             SPHERA_Main.DataGridView1.Rows(rowlav).Height = Altezzariga
             If RsColoriAux.NoMatch = False Then
@@ -246,7 +248,7 @@ Partial Module SPHERA_Routine
                 Next
             End If
         Next
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFONDO'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFONDO'")
         If RsColoriAux.NoMatch = False Then
             For rowlav = 0 To nrowcam Step 1
                 For ncolel = ncolelleto + 1 To NCol - 1 Step 1
@@ -254,7 +256,7 @@ Partial Module SPHERA_Routine
                 Next
             Next
         End If
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'TESTO'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'TESTO'")
         If RsColoriAux.NoMatch = False Then
             For rowlav = 0 To nrowcam Step 1
                 For ncolel = ncolelleto + 1 To NCol - 1 Step 1
@@ -262,7 +264,7 @@ Partial Module SPHERA_Routine
                 Next
             Next
         End If
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'FONT'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'FONT'")
         If RsColoriAux.NoMatch = False Then
             For rowlav = 0 To nrowcam Step 1
                 For ncolel = ncolelleto + 1 To NCol - 1 Step 1
@@ -295,7 +297,7 @@ Partial Module SPHERA_Routine
                     SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Value = WeekdayName(Weekday(CDate(dataall), FirstDayOfWeek.Sunday) - 1, , FirstDayOfWeek.System)
                 End If
                 If SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Value = "domenica" Then
-                    RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFDOM'")
+                    RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFDOM'")
                     If RsColoriAux.NoMatch = False Then
                         For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                             SPHERA_Main.DataGridView1.Rows(Nriga).Cells(Giorno).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
@@ -303,7 +305,7 @@ Partial Module SPHERA_Routine
                     End If
                 End If
                 If SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Value = "sabato" Then
-                    RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFSAB'")
+                    RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFSAB'")
                     If RsColoriAux.NoMatch = False Then
                         For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                             SPHERA_Main.DataGridView1.Rows(Nriga).Cells(Giorno).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
@@ -313,7 +315,7 @@ Partial Module SPHERA_Routine
                 SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Style.WrapMode = DataGridViewTriState.True
             End If
             If dataall = Left(Now.ToString, 10) Then
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFOGG'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFOGG'")
                 If RsColoriAux.NoMatch = False Then
                     For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                         SPHERA_Main.DataGridView1.Rows(Nriga).Cells(Giorno).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
@@ -324,7 +326,7 @@ Partial Module SPHERA_Routine
             dataall = DateAdd("d", 1, dataall)
         Next
 
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'SFONDO'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'SFONDO'")
         If RsColoriAux.NoMatch = False Then
             For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                 For ncolel = 0 To ncolelleto Step 1
@@ -332,7 +334,7 @@ Partial Module SPHERA_Routine
                 Next
             Next
         End If
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'TESTO'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'TESTO'")
         If RsColoriAux.NoMatch = False Then
             For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                 For ncolel = 0 To ncolelleto Step 1
@@ -340,7 +342,7 @@ Partial Module SPHERA_Routine
                 Next
             Next
         End If
-        RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'FONT'")
+        RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'FONT'")
         If RsColoriAux.NoMatch = False Then
             For Nriga = nrowcam + 1 To Nriga - 1 Step 1
                 For ncolel = 0 To ncolelleto Step 1
@@ -363,41 +365,41 @@ Partial Module SPHERA_Routine
         Do While RsNumCam.NoMatch = False And NumRig <= Nriga - 1
             'PER OGNI TIPO DI CARATTERISTICA DELLA CAMERA
             If apposf = True Then
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
                 If RsColoriAux.NoMatch = False Then SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
                 If RsColoriAux.NoMatch = False Then SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto).Style.ForeColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto).Value = RsNumCam.Fields("NumeroCamera").Value
                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto).Style.Alignment = DataGridViewContentAlignment.MiddleRight
             End If
             If apposftext = True Then
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 1).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 1).Style.ForeColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 1).Value = RsNumCam.Fields("TipoCamera").Value
             End If
             If flfont = True Then
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 2).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 2).Style.ForeColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 2).Value = RsNumCam.Fields("PostiLetto").Value
             End If
             If appocar = True Then
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'SFONDO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 3).Style.BackColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
-                RsColoriAux.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
+                RsColoriAux.FindFirst("NumeroHotel = 1 and Tipo = '" & Trim(RsNumCam.Fields("TipoCamera").Value.ToString) & "' and Utente = 'TESTO'")
                 If RsColoriAux.NoMatch = False Then
                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NLElleto + 3).Style.ForeColor = Color.FromArgb(Val(RsColoriAux.Fields("A").Value), Val(RsColoriAux.Fields("R").Value), Val(RsColoriAux.Fields("G").Value), Val(RsColoriAux.Fields("B").Value))
                 End If
@@ -558,7 +560,7 @@ exitpr0:
                             DataFoto = Format(NumGioni, "00") & "/" & Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 5, 2) & "/" & Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 1, 4)
                             NRoccu = DateDiff("d", DataRif, DataFoto, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                             If NRoccu >= -1 And NRoccu <= NCol - start_col_calen - 2 Then
-                                RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'FONT'")
+                                RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'FONT'")
                                 If RsColori.NoMatch = False Then
                                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Style.Alignment = DataGridViewContentAlignment.BottomLeft
                                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Style.Font = New Font(RsColori.Fields("Testo").Value.ToString, RsColori.Fields("A").Value)
@@ -612,7 +614,7 @@ exitpr0:
                     End If
                 End If
             Next
-            RsColori.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'SFMIN'")
+            RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFMIN'")
             If RsColori.NoMatch = False Then SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.BackColor = Color.FromArgb(Val(RsColori.Fields("A").Value), Val(RsColori.Fields("R").Value), Val(RsColori.Fields("G").Value), Val(RsColori.Fields("B").Value))
             SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.Alignment = DataGridViewContentAlignment.BottomCenter
             SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Value = NRoccu
