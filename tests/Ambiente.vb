@@ -10,11 +10,16 @@ Imports Xunit
 Public Module Ambiente
     Private Modello As String
 
-    ' A new SHDATI holding the 33 databases that the two schema files describe.
+    ' A new SHDATI holding the 33 databases that the two schema files describe. The settings
+    ' come first: the program's module reads them when Mono first compiles a method that uses it.
     Public Sub Prepara()
         Environment.SetEnvironmentVariable("PCLocal", "1")
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+        PreparaArchivi()
+    End Sub
+
+    Private Sub PreparaArchivi()
         If Modello Is Nothing Then
             Modello = NuovaCartella()
             Environment.SetEnvironmentVariable("SHDATI", Modello)
