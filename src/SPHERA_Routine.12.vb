@@ -56,7 +56,9 @@ Partial Module SPHERA_Routine
         nrdispo = -1
         nrnote = -1
         'Ricerca SFONDO
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'SFONDO'")
+        ' The layout rows are kept under hotel 1 (the recordsets above hold only those), whatever
+        ' hotel the calendar shows.
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFONDO'")
         If Not RsTemp1.NoMatch Then
             ' Val turns each field into a number; FromArgb needs each of A, R, G and B to be from
             ' 0 to 255.
@@ -89,7 +91,7 @@ Partial Module SPHERA_Routine
         col_sx_tot = col - 1 'Inserito 03/10/2023
 
         'Aggiunge colonne Calendari
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'NGIOR'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'NGIOR'")
         If Not RsTemp1.NoMatch Then
             ' Without an NGIOR value above 0, no day columns are added and ngg keeps the value it
             ' already had.
@@ -110,7 +112,7 @@ Partial Module SPHERA_Routine
         'Aggiunge Righe x Calendari
         j = 0
 
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDEVEN'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDEVEN'")
         ' Row 0 is reserved for level-0 events whenever a VDEVEN entry exists; only when its value
         ' is 1 are rows 1 and 2 also used, for levels 1 and 2.
         If Not RsTemp1.NoMatch Then
@@ -128,7 +130,7 @@ Partial Module SPHERA_Routine
             End If
         End If
 
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDMESE'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDMESE'")
         If Not RsTemp1.NoMatch Then
             If RsTemp1.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -137,7 +139,7 @@ Partial Module SPHERA_Routine
             End If
         End If
 
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDGSTT'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDGSTT'")
         If Not RsTemp1.NoMatch Then
             If RsTemp1.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -146,7 +148,7 @@ Partial Module SPHERA_Routine
             End If
         End If
 
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'VDNGIO'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'VDNGIO'")
         If Not RsTemp1.NoMatch Then
             If RsTemp1.Fields("A").Value = 1 Then
                 SPHERA_Main.DataGridView1.Rows.Add()
@@ -163,7 +165,7 @@ Partial Module SPHERA_Routine
 
         'Aggiunge Righe x camere
         nrowcam = j
-        RsTemp1.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'NCAM'")
+        RsTemp1.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'NCAM'")
         If Not RsTemp1.NoMatch Then
             If RsTemp1.Fields("A").Value > 0 Then
                 ' Row height spreads the grid height over room rows plus header rows; 600 pixels
@@ -212,7 +214,7 @@ Partial Module SPHERA_Routine
         SPHERA_Main.DataGridView1.Rows(0).Cells(0).Selected = False
 
         'Ricerca SFONDO
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'GENER' and Utente = 'SFONDO'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFONDO'")
         For i = 0 To j - 1
             SPHERA_Main.DataGridView1.Rows(i).Height = righe
             If Not RsProp.NoMatch Then
@@ -223,7 +225,7 @@ Partial Module SPHERA_Routine
         Next
 
         'Ricerca SFONDO - Righe Calendari
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFONDO'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFONDO'")
         If Not RsProp.NoMatch Then
             For i = 0 To nrowcam
                 For i2 = col_sx_tot + 1 To col - 1
@@ -233,7 +235,7 @@ Partial Module SPHERA_Routine
         End If
 
         'Ricerca TESTO - Righe Calendari
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'TESTO'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'TESTO'")
         If Not RsProp.NoMatch Then
             For i = 0 To nrowcam
                 For i2 = col_sx_tot + 1 To col - 1
@@ -243,7 +245,7 @@ Partial Module SPHERA_Routine
         End If
 
         'FONT
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'FONT'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'FONT'")
         If Not RsProp.NoMatch Then
             For i = 0 To nrowcam
                 For i2 = col_sx_tot + 1 To col - 1
@@ -289,7 +291,7 @@ Partial Module SPHERA_Routine
                 ' This comparison and the "sabato" one below match only when WeekdayName returns
                 ' Italian names.
                 If SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(i).Value = "domenica" Then
-                    RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFDOM'")
+                    RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFDOM'")
                     If Not RsProp.NoMatch Then
                         For jd = nrowcam + 1 To j - 1
                             SPHERA_Main.DataGridView1.Rows(jd).Cells(i).Style.BackColor = Color.FromArgb(Val(RsProp.Fields("A").Value), Val(RsProp.Fields("R").Value), Val(RsProp.Fields("G").Value), Val(RsProp.Fields("B").Value))
@@ -297,7 +299,7 @@ Partial Module SPHERA_Routine
                     End If
                 End If
                 If SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(i).Value = "sabato" Then
-                    RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFSAB'")
+                    RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFSAB'")
                     If Not RsProp.NoMatch Then
                         For jd = nrowcam + 1 To j - 1
                             SPHERA_Main.DataGridView1.Rows(jd).Cells(i).Style.BackColor = Color.FromArgb(Val(RsProp.Fields("A").Value), Val(RsProp.Fields("R").Value), Val(RsProp.Fields("G").Value), Val(RsProp.Fields("B").Value))
@@ -310,7 +312,7 @@ Partial Module SPHERA_Routine
             ' Today is found by comparing against the first 10 characters of Now, which needs the
             ' same dd/mm/yyyy format.
             If DataRifA = Left(Now.ToString, 10) Then 'data del giorno
-                RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CALEN' and Utente = 'SFOGG'")
+                RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CALEN' and Utente = 'SFOGG'")
                 If Not RsProp.NoMatch Then
                     For jd = nrowcam + 1 To j - 1
                         SPHERA_Main.DataGridView1.Rows(jd).Cells(i).Style.BackColor = Color.FromArgb(Val(RsProp.Fields("A").Value), Val(RsProp.Fields("R").Value), Val(RsProp.Fields("G").Value), Val(RsProp.Fields("B").Value))
@@ -322,7 +324,7 @@ Partial Module SPHERA_Routine
         Next
 
         'CAMERE - SFONDO
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'SFONDO'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'SFONDO'")
         If Not RsProp.NoMatch Then
             For i = nrowcam + 1 To j - 1
                 For i2 = 0 To col_sx_tot
@@ -332,7 +334,7 @@ Partial Module SPHERA_Routine
         End If
 
         'CAMERE - TESTO
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'TESTO'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'TESTO'")
         If Not RsProp.NoMatch Then
             For i = nrowcam + 1 To j - 1
                 For i2 = 0 To col_sx_tot
@@ -342,7 +344,7 @@ Partial Module SPHERA_Routine
         End If
 
         'CAMERE - FONT
-        RsProp.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'CAMER' and Utente = 'FONT'")
+        RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'CAMER' and Utente = 'FONT'")
         If Not RsProp.NoMatch Then
             For i = nrowcam + 1 To j - 1
                 For i2 = 0 To col_sx_tot
