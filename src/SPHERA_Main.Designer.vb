@@ -621,7 +621,7 @@
         'SPHERA_Main
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.ClientSize = New System.Drawing.Size(1400, 860)
         Me.Controls.Add(Me.ListBox2)
         Me.Controls.Add(Me.DataGridView2)

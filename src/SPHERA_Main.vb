@@ -94,8 +94,14 @@ Partial Public Class SPHERA_Main
         Dim DaCopiare As Graphics = Graphics.FromImage(FotoJPG)
 
         DaCopiare.CopyFromScreen(DaArea.X, DaArea.Y, AdArea.X, AdArea.Y, New Size(DataGridView1.Width, DataGridView1.Height), CopyPixelOperation.SourceCopy)
+        DaCopiare.Dispose()
         FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
-        Process.Start("IMMAGINI")
+        ' Mono opens no folder through the shell: there xdg-open does it.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", "IMMAGINI")
+        Else
+            Process.Start("IMMAGINI")
+        End If
         Return FotoJPG
     End Function
 
