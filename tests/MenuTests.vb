@@ -1,0 +1,228 @@
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Xunit
+
+' The operations menu of the booking calendar (right click on DataGridView1, then an entry of
+' ListBox2), on bookings that the program's own AggDispoMon writes on the monitor.
+Public Class MenuTests
+    Implements IDisposable
+
+    Private ReadOnly F As SPHERA.SPHERA_Main
+
+    ' The routines need the month lengths that Load sets, so the window opens first and its
+    ' calendar is shown again (Button3) once booking 7 is in.
+    Public Sub New()
+        Prepara()
+        F = Finestra()
+        Camere()
+        Prenota(7, "101", "ROSSI")
+        Clic(F.Button3)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ChiudiDialoghi()
+    End Sub
+
+    <Fact>
+    Public Sub TastoDestroApreIlMenuConLeSueTrediciVoci()
+        Seleziona(F, "101", 1, 1)
+        Assert.False(F.ListBox2.Visible)
+
+        Evento(F.DataGridView1, "OnMouseClick", New MouseEventArgs(MouseButtons.Right, 1, 200, 200, 0))
+
+        Assert.True(F.ListBox2.Visible)
+        Assert.Equal({"Crea riserva", "Inserisci inagibilità", "Prenotazione veloce", "Nuova prenotazione", "Trasferisci singolo Ospite", "Modifica", "Annulla", "Sposta", "Inverti", "Check-in", "Pre Check-in", "Check-in veloce", "Accedi al conto"}, F.ListBox2.Items.Cast(Of String)())
+    End Sub
+
+    ' Two selected nights of booking 7 give its first day and a departure two days later.
+    <Theory>
+    <InlineData("Nuova prenotazione", "Preno_ins")>
+    <InlineData("Modifica", "Preno_pass")>
+    <InlineData("Annulla", "Preno_canc")>
+    <InlineData("Check-in", "Checkin_ins")>
+    <InlineData("Accedi al conto", "Conto_ins")>
+    Public Sub LaVoceScriveIlFileDiPassaggioEAvviaIlNucleo(ByVal Voce As String, ByVal Nome As String)
+        Seleziona(F, "101", 1, 2)
+        If Voce = "Annulla" Then Rispondi(Premi("Sì", "Si", "Yes"))
+
+        Dim Avviati As String = Uscita(Sub() Scegli(F, Voce))
+
+        Assert.Equal({"7", "101", Giorno(1), Giorno(3)}, File.ReadAllLines(Nome & "1.txt").Select(Function(R) R.Trim()))
+        Assert.Contains("HCoreManager.exe", Avviati)
+    End Sub
+
+    <Fact>
+    Public Sub PreCheckInCreaGliOspitiEUnSecondoAvvisaEPassaAlCheckIn()
+        Seleziona(F, "101", 1, 2)
+        Rispondi(Premi("OK"))
+        Scegli(F, "Pre Check-in")
+        Assert.Equal({"ROSSI 1", "ROSSI 2"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroPrenotazione = 7 and NumeroCamera = '101' and DataArrivo = '" & Amg(1) & "' and DataPartenza = '" & Amg(3) & "'", "NomeCliente"))
+        Assert.False(File.Exists("Checkin_ins1.txt"))
+
+        Rispondi(Premi("OK"))
+        Scegli(F, "Pre Check-in")
+
+        Assert.Equal(2, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente", "NomeCliente").Count)
+        Assert.Equal({"7", "101", Giorno(1), Giorno(3)}, File.ReadAllLines("Checkin_ins1.txt").Select(Function(R) R.Trim()))
+    End Sub
+
+    <Fact>
+    Public Sub SpostaPoiUnClicSuUnAltraCameraViPortaLaPrenotazione()
+        Seleziona(F, "101", 1, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 1)
+
+        Assert.Equal({"103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.Equal({"7", "7", ""}, {Numero(F, "103", 1), Numero(F, "103", 2), Numero(F, "101", 1)})
+    End Sub
+
+    <Fact>
+    Public Sub InvertiPoiUnClicSuUnAltraPrenotazioneScambiaLeCamere()
+        Prenota(8, "102", "BIANCHI")
+        Clic(F.Button3)
+        Seleziona(F, "101", 1, 2)
+        Scegli(F, "Inverti")
+        Clicca(F, "102", 1)
+
+        Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.Equal({"101"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 8", "NumeroCamera"))
+        Assert.Equal({"8", "8", "7", "7"}, {Numero(F, "101", 1), Numero(F, "101", 2), Numero(F, "102", 1), Numero(F, "102", 2)})
+    End Sub
+
+    <Fact>
+    Public Sub UnUtenteBloccatoNonPuoAnnullare()
+        SPHERA.Utente_blocco_c = 1
+        Seleziona(F, "101", 1, 2)
+        Rispondi(Premi("OK", "Sì", "Si", "Yes"))
+        Scegli(F, "Annulla")
+
+        Assert.False(File.Exists("Preno_canc1.txt"))
+        Assert.Equal("7", Numero(F, "101", 1))
+    End Sub
+
+    <DllImport("libc")>
+    Private Shared Function dup(ByVal Fd As Integer) As Integer
+    End Function
+
+    <DllImport("libc")>
+    Private Shared Function dup2(ByVal Da As Integer, ByVal A As Integer) As Integer
+    End Function
+
+    <DllImport("libc")>
+    Private Shared Function close(ByVal Fd As Integer) As Integer
+    End Function
+
+    ' What the programs that an action starts write to standard output: the process's output goes
+    ' to a file while the action runs and until they have written (they inherit it).
+    Private Function Uscita(ByVal Azione As Action) As String
+        Dim Nome As String = Path.GetTempFileName()
+        Dim Salvata As Integer = dup(1)
+        Using Fs As New FileStream(Nome, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
+            dup2(CInt(Fs.SafeFileHandle.DangerousGetHandle()), 1)
+            Try
+                Azione()
+                Dim Fine As Date = Now.AddSeconds(10)
+                While Now < Fine AndAlso Not File.ReadAllText(Nome).Contains(".exe")
+                    Threading.Thread.Sleep(100)
+                End While
+            Finally
+                dup2(Salvata, 1)
+                close(Salvata)
+            End Try
+        End Using
+        Uscita = File.ReadAllText(Nome)
+        File.Delete(Nome)
+    End Function
+End Class
+
+' What both test files put on the calendar of today (DataRif): rooms, bookings and guests, through
+' the program's own availability routines, and the user's ways of reaching the grid.
+Friend Module Calendario
+    ' Day k from today, as the program writes it (dd/mm/yyyy) and stores it (yyyymmdd).
+    Public Function Giorno(ByVal k As Integer) As String
+        Return Today.AddDays(k).ToString("dd/MM/yyyy")
+    End Function
+
+    Public Function Amg(ByVal k As Integer) As String
+        Return Today.AddDays(k).ToString("yyyyMMdd")
+    End Function
+
+    ' Rooms 101, 102 and 103 with two beds, of type DBL (three rooms, shown on the calendar).
+    Public Sub Camere()
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "DBL", "Tipologia", "C", "Quantita", 3)
+        For Each N As String In {"101", "102", "103"}
+            Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", N, "TipoCamera", "DBL", "PostiLetto", 2, "TipoCamera1", "", "Attributi", "")
+        Next
+        Aggiungi("Contatori", "Contatori", "NumeroHotel", 1, "ClientiCasa", 0)
+    End Sub
+
+    ' A confirmed booking for two in a room, from tomorrow for two nights.
+    Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String)
+        Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", "C", "NomeCliente", Nome, "Ditta", "", "Agenzia", "", "DataScadenza", "", "CodiceCliente", 0, "Commento", "", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0, "CodiceAgente", 0, "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
+        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(1), "DataPartenza", Amg(3), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", "C", "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
+        SPHERA.AggDispoMon("P", Numero, 1)
+    End Sub
+
+    ' A guest alone in a room from today for two nights.
+    Public Sub Ospite(ByVal Progressivo As Integer, ByVal Camera As String, ByVal Nome As String)
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", Progressivo, "NumeroCamera", Camera, "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", Nome, "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0)
+        SPHERA.AggDispoMonO("O", Progressivo, 1)
+    End Sub
+
+    ' The menu's dialogs are default instances that ShowDialog leaves undisposed: they are disposed
+    ' with the window, not left to the finalizer at the end of the run (which fails there).
+    Public Sub ChiudiDialoghi()
+        SPHERA.My.MyProject.Forms.SPHERA_RisInaRoom = Nothing
+        SPHERA.My.MyProject.Forms.SPHERA_TrasfOspite = Nothing
+        SPHERA.My.MyProject.Forms.NPax = Nothing
+        Chiudi()
+    End Sub
+
+    ' The grid's row of a room and column of day k.
+    Public Function Riga(ByVal F As SPHERA.SPHERA_Main, ByVal Camera As String) As Integer
+        For Each R As DataGridViewRow In F.DataGridView1.Rows
+            If (R.Cells(0).Value & "").ToString().Trim() = Camera Then Return R.Index
+        Next
+        Throw New ArgumentException("Camera assente: " & Camera)
+    End Function
+
+    Public Function Colonna(ByVal k As Integer) As Integer
+        Return SPHERA.start_col_calen + 1 + k
+    End Function
+
+    ' The booking number and the type letter the calendar shows on day k of a room.
+    Public Function Numero(ByVal F As SPHERA.SPHERA_Main, ByVal Camera As String, ByVal k As Integer) As String
+        Return SPHERA.TabBooking(Riga(F, Camera), Colonna(k)).Trim()
+    End Function
+
+    Public Function Tipo(ByVal F As SPHERA.SPHERA_Main, ByVal Camera As String, ByVal k As Integer) As String
+        Return SPHERA.TabBookingT(Riga(F, Camera), Colonna(k)).Trim()
+    End Function
+
+    ' Nights of a room selected with the left button from day k, the first being the current cell.
+    Public Sub Seleziona(ByVal F As SPHERA.SPHERA_Main, ByVal Camera As String, ByVal k As Integer, ByVal Notti As Integer)
+        Dim G As DataGridView = F.DataGridView1
+        G.CurrentCell = G(Colonna(k), Riga(F, Camera))
+        G.ClearSelection()
+        For i As Integer = 0 To Notti - 1
+            G(Colonna(k + i), Riga(F, Camera)).Selected = True
+        Next
+    End Sub
+
+    ' A right click on the grid opens the menu; then a click on one of its entries.
+    Public Sub Scegli(ByVal F As SPHERA.SPHERA_Main, ByVal Voce As String)
+        Evento(F.DataGridView1, "OnMouseClick", New MouseEventArgs(MouseButtons.Right, 1, 200, 200, 0))
+        Assert.True(F.ListBox2.Visible)
+        F.ListBox2.SelectedIndex = F.ListBox2.Items.IndexOf(Voce)
+        Clic(F.ListBox2)
+    End Sub
+
+    ' A left click on day k of a room (the second click of Sposta and Inverti).
+    Public Sub Clicca(ByVal F As SPHERA.SPHERA_Main, ByVal Camera As String, ByVal k As Integer)
+        Dim G As DataGridView = F.DataGridView1
+        G.CurrentCell = G(Colonna(k), Riga(F, Camera))
+        G.ClearSelection()
+        G.CurrentCell.Selected = True
+        Evento(G, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(Colonna(k), Riga(F, Camera), 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)))
+    End Sub
+End Module
