@@ -11,9 +11,11 @@ Public Module Ambiente
     Private Modello As String
 
     ' A new SHDATI holding the 33 databases that the two schema files describe. The settings
+    ' (BROWSER: what xdg-open starts for the folder that a print opens)
     ' come first: the program's module reads them when Mono first compiles a method that uses it.
     Public Sub Prepara()
         Environment.SetEnvironmentVariable("PCLocal", "1")
+        Environment.SetEnvironmentVariable("BROWSER", "true")
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
         PreparaArchivi()
