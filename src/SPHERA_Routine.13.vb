@@ -540,7 +540,7 @@ exitpr0:
         RsNumCam = DbDisp.OpenRecordset("Select * From Monitor Where NumeroHotel = " & HotelRif & " and left(AMC,6) >= '" & Left(dataall, 6) & "' and left(AMC,6) <= '" & Left(dataoggi, 6) & "' Order by AMC;")
         For NumRig = nrowcam + 1 To Nriga - 1 Step 1
             appoltt = SPHERA_Main.DataGridView1.Rows(NumRig).Cells(0).Value.ToString.Trim
-            RsNumCam.FindFirst("NumeroHotel = " & HotelRif & " and right(AMC," & Len(appoltt) & ")='" & appoltt & "'")
+            RsNumCam.FindFirst("NumeroHotel = " & HotelRif & " and len(AMC) = " & (6 + Len(appoltt)) & " and right(AMC," & Len(appoltt) & ")='" & appoltt & "'")
             Do While RsNumCam.NoMatch = False
                 NomeCli = RsNumCam.Fields("Cliente").Value
                 AZ = RsNumCam.Fields("Codice").Value
@@ -576,7 +576,7 @@ exitpr0:
                         End If
                     Next
                 End If
-                RsNumCam.FindNext("NumeroHotel = " & HotelRif & " and right(AMC," & Len(appoltt) & ")='" & appoltt & "'")
+                RsNumCam.FindNext("NumeroHotel = " & HotelRif & " and len(AMC) = " & (6 + Len(appoltt)) & " and right(AMC," & Len(appoltt) & ")='" & appoltt & "'")
             Loop
         Next
         DbDisp.Close()
