@@ -634,7 +634,7 @@ Partial Module SPHERA_Routine
                 End If
                 For jj = start_col_calen To SPHERA_Main.DataGridView1.ColumnCount - 1
                     SPHERA_Main.DataGridView1.Rows(i_esternor).Cells(jj).Value = Val(CamereValue)
-                    RowAus_libere(jj - start_col_calen) = Val(CamereValue) 'inizializza disponibilità per Tot libere
+                    RowAus_libere(jj) += Val(CamereValue) 'inizializza disponibilità per Tot libere
                     SPHERA_Main.DataGridView1.Rows(i_esternor).Cells(jj).Style.Alignment = DataGridViewContentAlignment.MiddleCenter
                 Next
             End If
@@ -686,10 +686,12 @@ Partial Module SPHERA_Routine
                                 If DgvPos >= -1 And DgvPos <= col - start_col_calen - 2 Then
                                     ' Day columns sit at start_col_calen + DgvPos + 1 because the
                                     ' first day column shows DataRif minus one day.
+                                    ' The free total holds the quantities of the types, so a day with a row changes it by
+                                    ' the difference from the quantity the cell showed.
+                                    RowAus_libere(DgvPos + start_col_calen + 1) += Val(Mid(CellValue, (5 * (giorno - 1) + 1), 5)) - Val(SPHERA_Main.DataGridView1.Rows(i_esternor).Cells(DgvPos + start_col_calen + 1).Value)
                                     SPHERA_Main.DataGridView1.Rows(i_esternor).Cells(DgvPos + start_col_calen + 1).Value = Val(Mid(CellValue, (5 * (giorno - 1) + 1), 5))
                                     ' The totals arrays are indexed by grid column, so the day
                                     ' columns must stay within index 200.
-                                    RowAus_libere(DgvPos + start_col_calen + 1) += Val(Mid(CellValue, (5 * (giorno - 1) + 1), 5))
                                     RowAus_occupate(DgvPos + start_col_calen + 1) += Val(Mid(valfield, (5 * (giorno - 1) + 1), 5))
                                     RowAus_confermate(DgvPos + start_col_calen + 1) += Val(Mid(CellValue1, (5 * (giorno - 1) + 1), 5))
                                     RowAus_attesa_caparra(DgvPos + start_col_calen + 1) += Val(Mid(datavalue, (5 * (giorno - 1) + 1), 5))
