@@ -162,7 +162,7 @@ Partial Public Class SPHERA_Main
                                 If RSHRCL11.Fields("TipoPrenotazione").Value = "R" Or RSHRCL11.Fields("TipoPrenotazione").Value = "C" Or RSHRCL11.Fields("TipoPrenotazione").Value = "O" Or RSHRCL11.Fields("TipoPrenotazione").Value = "D" Or RSHRCL11.Fields("TipoPrenotazione").Value = "T" Then
                                     ' "Confermate" matches both C and D, while an empty Tipo or
                                     ' "Libere" lets every accepted type through.
-                                    If (Tipo = TM("Confermate") And RSHRCL11.Fields("TipoPrenotazione").Value = "C") Or (Tipo = TM("Opzionate") And RSHRCL11.Fields("TipoPrenotazione").Value = "O") Or (Tipo = TM("Confermate") And RSHRCL11.Fields("TipoPrenotazione").Value = "D") Or (Tipo = TM("Attesa caparra") And RSHRCL11.Fields("TipoPrenotazione").Value = "T") Or (Tipo = TM("Allotments") And RSHRCL11.Fields("TipoPrenotazione").Value = "R") Or Tipo = "" Or (Tipo = TM("Libere")) Then
+                                    If (Tipo = TM("Confermate") And RSHRCL11.Fields("TipoPrenotazione").Value = "C") Or (Tipo = TM("Opzionate") And RSHRCL11.Fields("TipoPrenotazione").Value = "O") Or (Tipo = TM("Confermate") And RSHRCL11.Fields("TipoPrenotazione").Value = "D") Or (Tipo = TM("Attesa caparra") And RSHRCL11.Fields("TipoPrenotazione").Value = "T") Or (Tipo = TM("Allotment") And RSHRCL11.Fields("TipoPrenotazione").Value = "R") Or Tipo = "" Or (Tipo = TM("Libere")) Then
                                         DataGridView2.Rows.Add()
                                         ' CC always indexes the last added row. Row 0 is the
                                         ' header row, so the first data row is 1, and every
