@@ -78,22 +78,19 @@ Partial Public Class SPHERA_Main
 
 #Region "Sub private"
     ''' <summary>
-    ''' Captures a screen area the size of DataGridView1, saves it under IMMAGINI with the PCLocal
-    ''' value in the file name, and opens that folder. The caller receives the bitmap and is
-    ''' responsible for disposing it.
+    ''' Captures DataGridView1 as it draws itself (the screen at the grid's client coordinates is
+    ''' another area), saves it under IMMAGINI with the PCLocal value in the file name, and opens
+    ''' that folder. The caller receives the bitmap and is responsible for disposing it.
     ''' </summary>
     Private Function CopiaAreaSchermo() As Bitmap
-        Dim DaArea As New Rectangle(DataGridView1.Left, DataGridView1.Top, DataGridView1.Width, DataGridView1.Height)
-        Dim AdArea As New Point(0, 0)
         Dim w As Integer = DataGridView1.Width
         Dim h As Integer = DataGridView1.Height
 
         Dim FotoJPG As Bitmap
         FotoJPG = New Bitmap(w, h)
         FotoJPG.Save("IMMAGINI/BOOK.BMP")
-        Dim DaCopiare As Graphics = Graphics.FromImage(FotoJPG)
 
-        DaCopiare.CopyFromScreen(DaArea.X, DaArea.Y, AdArea.X, AdArea.Y, New Size(DataGridView1.Width, DataGridView1.Height), CopyPixelOperation.SourceCopy)
+        DataGridView1.DrawToBitmap(FotoJPG, New Rectangle(0, 0, w, h))
         FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
         Process.Start("IMMAGINI")
         Return FotoJPG
