@@ -92,7 +92,12 @@ Partial Public Class SPHERA_Main
 
         DataGridView1.DrawToBitmap(FotoJPG, New Rectangle(0, 0, w, h))
         FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
-        Process.Start("IMMAGINI")
+        ' Mono opens a folder only through xdg-open by name: its shell execute of a non-program fails.
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", "IMMAGINI")
+        Else
+            Process.Start("IMMAGINI")
+        End If
         Return FotoJPG
     End Function
 
