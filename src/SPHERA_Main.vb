@@ -88,10 +88,10 @@ Partial Public Class SPHERA_Main
 
         Dim FotoJPG As Bitmap
         FotoJPG = New Bitmap(w, h)
-        FotoJPG.Save("IMMAGINI/BOOK.BMP")
+        FotoJPG.Save("IMMAGINI/BOOK.BMP", Imaging.ImageFormat.Bmp)
 
         DataGridView1.DrawToBitmap(FotoJPG, New Rectangle(0, 0, w, h))
-        FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
+        FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP", Imaging.ImageFormat.Bmp)
         ' Mono opens a folder only through xdg-open by name: its shell execute of a non-program fails.
         If Environment.OSVersion.Platform = PlatformID.Unix Then
             Process.Start("xdg-open", "IMMAGINI")
