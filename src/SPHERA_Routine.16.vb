@@ -301,10 +301,9 @@ Partial Module SPHERA_Routine
         If SPHERA_Main.ComboBox1.Items.Count > 0 Then SPHERA_Main.ComboBox1.Text = SPHERA_Main.ComboBox1.Items(0)
     End Sub
     Public Sub BackupDatabase(ByRef DriveN As String)
-        ' Dir returns "" for a path that does not exist, so Shell starts only an existing file.
-        ' Shell does not wait for it to finish.
-        Dim x As String = Dir(DriveN)
-        If x > "" Then
+        ' Only an existing file is started: Dir("") (Cancel in the InputBox) and Dir of a folder
+        ' return a file inside it, and Shell then threw. Shell does not wait for it to finish.
+        If IO.File.Exists(DriveN) Then
             Shell(DriveN, vbNormalFocus)
         End If
     End Sub
