@@ -158,7 +158,9 @@ Partial Module SPHERA_Routine
                 ' The leading space is part of the name. Three characters are shown per day,
                 ' wrapping back to the start, so " ROSSI" gives " RO", "SSI", " RO" and so on.
                 NomeClientecentrato = " " & Trim(RSSC.Fields("NomeCliente").Value)
-                NomeClientecentrato = NomeClientecentrato
+                ' Padded to whole 3-character slots: a shorter last slot shortened Cliente and moved
+                ' the days after it.
+                NomeClientecentrato = NomeClientecentrato & Space((3 - Len(NomeClientecentrato) Mod 3) Mod 3)
                 PuntaNomeClientecentrato = 1
                 '
                 ' calcola le date da trattare

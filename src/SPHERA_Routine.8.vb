@@ -397,7 +397,7 @@ Partial Module SPHERA_Routine
                                     Else
                                         TC = Left(TC, I - 1) & AM1 & Right(TC, 31 - I)
                                         TP = Left(TP, (I - 1) * 5) & C & Right(TP, (31 - I) * 5)
-                                        OC = Left(OC, (I - 1) * 3) & Mid(RC, GG, 3) & Right(OC, (31 - I) * 3)
+                                        OC = Left(OC, (I - 1) * 3) & Mid(RC & "  ", GG, 3) & Right(OC, (31 - I) * 3)
                                         ROSSO = Left(ROSSO, (I - 1) * 3) & Format(Rossomc, "000") & Right(ROSSO, (31 - I) * 3)
                                         VERDE = Left(VERDE, (I - 1) * 3) & Format(Verdemc, "000") & Right(VERDE, (31 - I) * 3)
                                         BLUE = Left(BLUE, (I - 1) * 3) & Format(Bluemc, "000") & Right(BLUE, (31 - I) * 3)
@@ -436,7 +436,7 @@ Partial Module SPHERA_Routine
                                     Else
                                         TC = Left(TC, I - 1) & AM1 & Right(TC, 31 - I)
                                         TP = Left(TP, (I - 1) * 5) & C & Right(TP, (31 - I) * 5)
-                                        OC = Left(OC, (I - 1) * 3) & Mid(RC, GG, 3) & Right(OC, (31 - I) * 3)
+                                        OC = Left(OC, (I - 1) * 3) & Mid(RC & "  ", GG, 3) & Right(OC, (31 - I) * 3)
                                         ROSSO = Left(ROSSO, (I - 1) * 3) & Format(Rossomc, "000") & Right(ROSSO, (31 - I) * 3)
                                         VERDE = Left(VERDE, (I - 1) * 3) & Format(Verdemc, "000") & Right(VERDE, (31 - I) * 3)
                                         BLUE = Left(BLUE, (I - 1) * 3) & Format(Bluemc, "000") & Right(BLUE, (31 - I) * 3)
