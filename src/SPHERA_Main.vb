@@ -83,7 +83,8 @@ Partial Public Class SPHERA_Main
     ''' responsible for disposing it.
     ''' </summary>
     Private Function CopiaAreaSchermo() As Bitmap
-        Dim DaArea As New Rectangle(DataGridView1.Left, DataGridView1.Top, DataGridView1.Width, DataGridView1.Height)
+        ' The grid's place on the screen: its Left and Top are within the window.
+        Dim DaArea As New Rectangle(PointToScreen(DataGridView1.Location), DataGridView1.Size)
         Dim AdArea As New Point(0, 0)
         Dim w As Integer = DataGridView1.Width
         Dim h As Integer = DataGridView1.Height
