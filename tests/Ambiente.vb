@@ -139,6 +139,29 @@ Public Module Ambiente
                End Sub
     End Function
 
+    ' Whether the action starts the program: a child of this process that was not there before
+    ' names it in its command line (the stand-in ends at once, so /proc is watched while it runs).
+    Public Function Avvia(ByVal Programma As String, ByVal Azione As Action) As Boolean
+        Dim Padre As String = "PPid:" & vbTab & Process.GetCurrentProcess().Id & vbLf
+        Dim Prima As New HashSet(Of String)(Directory.GetDirectories("/proc"))
+        Dim Visto As Boolean = False
+        Dim Guardia As New Threading.Thread(Sub()
+                                                Dim Fine As Date = Now.AddSeconds(10)
+                                                While Not Visto And Now < Fine
+                                                    For Each D As String In Directory.GetDirectories("/proc")
+                                                        Try
+                                                            If Not Prima.Contains(D) AndAlso File.ReadAllText(D & "/cmdline").Split(Chr(0)).Contains(Programma) AndAlso File.ReadAllText(D & "/status").Contains(Padre) Then Visto = True
+                                                        Catch
+                                                        End Try
+                                                    Next
+                                                End While
+                                            End Sub)
+        Guardia.Start()
+        Azione()
+        Guardia.Join()
+        Return Visto
+    End Function
+
     ' Rows added and read through DAO, as the program keeps them.
     Public Sub Aggiungi(ByVal Archivio As String, ByVal Tabella As String, ByVal ParamArray Campi() As Object)
         Dim Db As DAO.Database = SPHERA.DAODBEngine_definst.OpenDatabase(Environment.GetEnvironmentVariable("SHDATI") & Archivio & ".mdb")

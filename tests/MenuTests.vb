@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.InteropServices
 Imports Xunit
 
 ' The operations menu of the booking calendar (right click on DataGridView1, then an entry of
@@ -45,10 +44,10 @@ Public Class MenuTests
         Seleziona(F, "101", 1, 2)
         If Voce = "Annulla" Then Rispondi(Premi("Sì", "Si", "Yes"))
 
-        Dim Avviati As String = Uscita(Sub() Scegli(F, Voce))
+        Dim Avviato As Boolean = Avvia("HCoreManager.exe", Sub() Scegli(F, Voce))
 
         Assert.Equal({"7", "101", Giorno(1), Giorno(3)}, File.ReadAllLines(Nome & "1.txt").Select(Function(R) R.Trim()))
-        Assert.Contains("HCoreManager.exe", Avviati)
+        Assert.True(Avviato)
     End Sub
 
     <Fact>
@@ -100,39 +99,6 @@ Public Class MenuTests
         Assert.Equal("7", Numero(F, "101", 1))
     End Sub
 
-    <DllImport("libc")>
-    Private Shared Function dup(ByVal Fd As Integer) As Integer
-    End Function
-
-    <DllImport("libc")>
-    Private Shared Function dup2(ByVal Da As Integer, ByVal A As Integer) As Integer
-    End Function
-
-    <DllImport("libc")>
-    Private Shared Function close(ByVal Fd As Integer) As Integer
-    End Function
-
-    ' What the programs that an action starts write to standard output: the process's output goes
-    ' to a file while the action runs and until they have written (they inherit it).
-    Private Function Uscita(ByVal Azione As Action) As String
-        Dim Nome As String = Path.GetTempFileName()
-        Dim Salvata As Integer = dup(1)
-        Using Fs As New FileStream(Nome, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
-            dup2(CInt(Fs.SafeFileHandle.DangerousGetHandle()), 1)
-            Try
-                Azione()
-                Dim Fine As Date = Now.AddSeconds(10)
-                While Now < Fine AndAlso Not File.ReadAllText(Nome).Contains(".exe")
-                    Threading.Thread.Sleep(100)
-                End While
-            Finally
-                dup2(Salvata, 1)
-                close(Salvata)
-            End Try
-        End Using
-        Uscita = File.ReadAllText(Nome)
-        File.Delete(Nome)
-    End Function
 End Class
 
 ' What both test files put on the calendar of today (DataRif): rooms, bookings and guests, through
