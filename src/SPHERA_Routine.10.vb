@@ -129,7 +129,7 @@ Partial Module SPHERA_Routine
 
                         ' This is called with 2 before the record updates and with 1 after them.
                         ' The reservation branch uses 0 and 1 in the same way.
-                        AggDispoMon("O", NumP, 2)
+                        AggDispoMonO("O", NumP, 2)
 
                         Dim DB_Scheda_Cliente As DAO.Database
                         Dim DB_Conto_Cliente As DAO.Database
@@ -257,7 +257,7 @@ Partial Module SPHERA_Routine
                             RS_Scheda_Cliente.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Rifer & "' and Partito <> 'S'")
                         Loop
 
-                        AggDispoMon("O", NumP, 1)
+                        AggDispoMonO("O", NumP, 1)
 
 
                         'Aggiornamento TEBAIDE

@@ -1,10 +1,10 @@
-Partial Module SPHERA_Routine
+﻿Partial Module SPHERA_Routine
 
     ''' <summary>
     ''' Applies one booking (Codice) to the room-occupancy monitor and to the daily counts per room
     ''' type. In the monitor, FlagCA = 0 clears the booking's cells and any other value writes them.
     ''' In the counts, FlagCA = 1 takes rooms and any other value gives them back. Only PC = "P"
-    ''' does any work; any other value just opens and closes the availability databases.
+    ''' does any work; guests in house ("O") go through AggDispoMonO.
     ''' </summary>
     Public Sub AggDispoMon(PC As String, Codice As Long, FlagCA As Integer)
         Dim TotalCamere As Integer

@@ -195,8 +195,8 @@ Partial Module SPHERA_Routine
                     ' follows its own stay's move.
                     If CtrlDispo31(AppoData2, AppoData4, AppoData6, APPO_stringa3, "O", Val(AppoData1)) = 1 And CtrlDispo31(camera, APPO_stringa3, AppoData3, AppoData4, "O", Val(appoggio)) = 1 Then
                         'Aggiorno disponibilità con il controllo in
-                        AggDispoMon("O", Val(appoggio), 0)
-                        AggDispoMon("O", Val(AppoData1), 0)
+                        AggDispoMonO("O", Val(appoggio), 0)
+                        AggDispoMonO("O", Val(AppoData1), 0)
                         db = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Scheda_Cliente.mdb")
                         db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Conto_Cliente.mdb")
                         db3 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Ditta_Intestataria.mdb")
@@ -373,7 +373,7 @@ Partial Module SPHERA_Routine
                         End While
                         ' The first stay's availability is restored only now that its rows carry
                         ' AppoData2. The second stay's waits for phase three.
-                        AggDispoMon("O", Val(appoggio), 1)
+                        AggDispoMonO("O", Val(appoggio), 1)
                         AggiornaCambioCamera(camera, AppoData2, AppoData4, AppoData6)
 
                         ' Phase three matches only '9999' and Partito <> 'S', so it picks up
@@ -438,7 +438,7 @@ Partial Module SPHERA_Routine
                             rs.Update(1, False)
                             rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '9999' and Partito <> 'S'")
                         End While
-                        AggDispoMon("O", Val(AppoData1), 1)
+                        AggDispoMonO("O", Val(AppoData1), 1)
                         AggiornaCambioCamera("9999", camera, APPO_stringa3, AppoData3)
                         db2.Close()
                         db3.Close()

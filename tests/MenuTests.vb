@@ -76,6 +76,18 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub SpostaDiUnOspitePortaLeSueNottiNellaCameraCliccata()
+        Ospite(3, "102", "GIALLI")
+        Clic(F.Button3)
+        Seleziona(F, "102", 0, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 0)
+
+        Assert.Equal({"103"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 3", "NumeroCamera"))
+        Assert.Equal({"3", "3", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "102", 0), Numero(F, "102", 1)})
+    End Sub
+
+    <Fact>
     Public Sub InvertiPoiUnClicSuUnAltraPrenotazioneScambiaLeCamere()
         Prenota(8, "102", "BIANCHI")
         Clic(F.Button3)
@@ -131,7 +143,7 @@ Friend Module Calendario
 
     ' A guest alone in a room from today for two nights.
     Public Sub Ospite(ByVal Progressivo As Integer, ByVal Camera As String, ByVal Nome As String)
-        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", Progressivo, "NumeroCamera", Camera, "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", Nome, "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0)
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", Progressivo, "NumeroCamera", Camera, "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", Nome, "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0, "CodiceClienteAbituale", 0)
         SPHERA.AggDispoMonO("O", Progressivo, 1)
     End Sub
 
