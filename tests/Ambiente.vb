@@ -139,27 +139,36 @@ Public Module Ambiente
                End Sub
     End Function
 
-    ' Whether the action starts the program: a child of this process that was not there before
-    ' names it in its command line (the stand-in ends at once, so /proc is watched while it runs).
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Function inotify_init1(ByVal Flags As Integer) As Integer
+    End Function
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Function inotify_add_watch(ByVal Fd As Integer, ByVal Percorso As String, ByVal Maschera As UInteger) As Integer
+    End Function
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Function read(ByVal Fd As Integer, ByVal Buffer() As Byte, ByVal N As IntPtr) As IntPtr
+    End Function
+
+    <Runtime.InteropServices.DllImport("libc")>
+    Private Function close(ByVal Fd As Integer) As Integer
+    End Function
+
+    ' Whether the action starts the program: its file is opened (Mono reads it to run it) while
+    ' the kernel watches it. The stand-in ends at once, so a watch of running processes could miss
+    ' it; the children end before the watch is read, so that none opens it within a later watch.
     Public Function Avvia(ByVal Programma As String, ByVal Azione As Action) As Boolean
-        Dim Padre As String = "PPid:" & vbTab & Process.GetCurrentProcess().Id & vbLf
-        Dim Prima As New HashSet(Of String)(Directory.GetDirectories("/proc"))
-        Dim Visto As Boolean = False
-        Dim Guardia As New Threading.Thread(Sub()
-                                                Dim Fine As Date = Now.AddSeconds(10)
-                                                While Not Visto And Now < Fine
-                                                    For Each D As String In Directory.GetDirectories("/proc")
-                                                        Try
-                                                            If Not Prima.Contains(D) AndAlso File.ReadAllText(D & "/cmdline").Split(Chr(0)).Contains(Programma) AndAlso File.ReadAllText(D & "/status").Contains(Padre) Then Visto = True
-                                                        Catch
-                                                        End Try
-                                                    Next
-                                                End While
-                                            End Sub)
-        Guardia.Start()
+        Dim Fd As Integer = inotify_init1(&H800) ' IN_NONBLOCK
+        inotify_add_watch(Fd, Programma, &H20UI) ' IN_OPEN
         Azione()
-        Guardia.Join()
-        Return Visto
+        Dim Fine As Date = Now.AddSeconds(10)
+        While Now < Fine AndAlso Directory.GetDirectories("/proc/self/task").Any(Function(T) File.ReadAllText(T & "/children").Trim() <> "")
+            Threading.Thread.Sleep(20)
+        End While
+        Dim Buffer(4095) As Byte
+        Avvia = read(Fd, Buffer, New IntPtr(Buffer.Length)).ToInt64() > 0
+        close(Fd)
     End Function
 
     ' Rows added and read through DAO, as the program keeps them.
