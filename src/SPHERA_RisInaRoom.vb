@@ -77,15 +77,21 @@ Public Class SPHERA_RisInaRoom
     End Sub
 
     ' Holds live in Generico1.mdb, out-of-service periods in Generico.mdb, as in the "Annulla"
-    ' entry. The recordset holds the room's periods of that kind, ordered by start day.
-    Private Function ApriPeriodi(ByRef db2 As DAO.Database) As DAO.Recordset
+    ' entry. The recordset holds the room's periods of that kind that start on D1 (yyyymmdd), as
+    ' "Annulla" finds them by their start day alone.
+    Private Function ApriPeriodi(ByRef db2 As DAO.Database, ByVal D1 As String) As DAO.Recordset
+        Dim qd As DAO.QueryDef
         If TipoIR = "R" Then
             db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Generico1.mdb")
-            ApriPeriodi = db2.OpenRecordset("Select * from Camere_Riserva Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' Order by DataInizio;", DAO.RecordsetTypeEnum.dbOpenDynaset)
+            qd = db2.CreateQueryDef("", "PARAMETERS pHotel Long, pCamera Text, pInizio Text; Select * from Camere_Riserva Where NumeroHotel = pHotel and NumeroCamera = pCamera and DataInizio = pInizio;")
         Else
             db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Generico.mdb")
-            ApriPeriodi = db2.OpenRecordset("Select * from Camere_Inagibili Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' Order by DataInizio;", DAO.RecordsetTypeEnum.dbOpenDynaset)
+            qd = db2.CreateQueryDef("", "PARAMETERS pHotel Long, pCamera Text, pInizio Text; Select * from Camere_Inagibili Where NumeroHotel = pHotel and NumeroCamera = pCamera and DataInizio = pInizio;")
         End If
+        qd.Parameters("pHotel").Value = HotelRif
+        qd.Parameters("pCamera").Value = CameraIR
+        qd.Parameters("pInizio").Value = D1
+        ApriPeriodi = qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
     End Function
 
     ' The default instance is reused, so the module fields are read and the controls reset every
@@ -102,9 +108,8 @@ Public Class SPHERA_RisInaRoom
         UltimaNotte = DateAdd("d", -1, D2IR)
 
         db2 = Nothing
-        rs = ApriPeriodi(db2)
-        rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' and DataInizio = '" & D1 & "'")
-        If rs.NoMatch = False Then
+        rs = ApriPeriodi(db2, D1)
+        If rs.RecordCount > 0 Then
             Esistente = True
             TextTesto.Text = Trim(rs.Fields("Note").Value & "")
         Else
@@ -165,12 +170,11 @@ Public Class SPHERA_RisInaRoom
         End If
 
         db2 = Nothing
-        rs = ApriPeriodi(db2)
+        rs = ApriPeriodi(db2, D1)
 
         ' A period of this kind starting on D1IR is replaced: its own days are cleared first,
         ' exactly as "Annulla" clears them, then the new period is written.
-        rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' and DataInizio = '" & D1 & "'")
-        Trovato = (rs.NoMatch = False)
+        Trovato = (rs.RecordCount > 0)
         VecchioD1 = ""
         VecchioD2 = ""
         If Trovato Then
@@ -195,7 +199,7 @@ Public Class SPHERA_RisInaRoom
         End If
 
         db2 = Nothing
-        rs = ApriPeriodi(db2)
+        rs = ApriPeriodi(db2, D1)
         rs.AddNew()
         rs.Fields("NumeroHotel").Value = HotelRif
         rs.Fields("NumeroCamera").Value = CameraIR

@@ -101,15 +101,12 @@ Public Class SPHERA_TrasfOspite
     Private Sub CaricaOspiti()
         Dim db2 As DAO.Database
         Dim rs As DAO.Recordset
-        Dim Giorno As String
-
-        Giorno = Mid(D1IR, 7, 4) & Mid(D1IR, 4, 2) & Mid(D1IR, 1, 2)
 
         ListOspiti.Items.Clear()
         Progressivi.Clear()
 
         db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Scheda_Cliente.mdb")
-        rs = db2.OpenRecordset("Select * from Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' and Partito = 'N' and DataArrivo <= '" & Giorno & "' and DataPartenza > '" & Giorno & "' Order by NumeroProgressivo", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        rs = OspitiInCamera(db2, 0)
         rs.FindFirst("NumeroProgressivo > 0")
         Do While rs.NoMatch = False
             Progressivi.Add(CInt(rs.Fields("NumeroProgressivo").Value))
@@ -127,10 +124,22 @@ Public Class SPHERA_TrasfOspite
         End If
     End Sub
 
+    ' The guests of CaricaOspiti but the one whose NumeroProgressivo is Escluso.
+    Private Function OspitiInCamera(ByVal db2 As DAO.Database, ByVal Escluso As Integer) As DAO.Recordset
+        Dim qd As DAO.QueryDef
+        qd = db2.CreateQueryDef("", "PARAMETERS pHotel Long, pCamera Text, pGiorno Text, pEscluso Long; Select * from Scheda_Cliente Where NumeroHotel = pHotel and NumeroCamera = pCamera and Partito = 'N' and DataArrivo <= pGiorno and DataPartenza > pGiorno and NumeroProgressivo <> pEscluso Order by NumeroProgressivo")
+        qd.Parameters("pHotel").Value = HotelRif
+        qd.Parameters("pCamera").Value = CameraIR
+        qd.Parameters("pGiorno").Value = Mid(D1IR, 7, 4) & Mid(D1IR, 4, 2) & Mid(D1IR, 1, 2)
+        qd.Parameters("pEscluso").Value = Escluso
+        OspitiInCamera = qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
+    End Function
+
     Private Sub ButtonOK_Click(sender As Object, e As EventArgs) Handles ButtonOK.Click
         Dim db2 As DAO.Database
+        Dim qd As DAO.QueryDef
         Dim rs, rs2 As DAO.Recordset
-        Dim NuovaCamera, Giorno As String
+        Dim NuovaCamera As String
         Dim Progr As Integer
         Dim Trovata, AltriOspiti As Boolean
 
@@ -146,9 +155,11 @@ Public Class SPHERA_TrasfOspite
         Trovata = False
         If NuovaCamera <> "" Then
             db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "NumeriCamere.mdb")
-            rs = db2.OpenRecordset("Select * from NumeriCamere Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(NuovaCamera, "'", "''") & "'", DAO.RecordsetTypeEnum.dbOpenDynaset)
-            rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(NuovaCamera, "'", "''") & "'")
-            If rs.NoMatch = False Then
+            qd = db2.CreateQueryDef("", "PARAMETERS pHotel Long, pCamera Text; Select * from NumeriCamere Where NumeroHotel = pHotel and NumeroCamera = pCamera")
+            qd.Parameters("pHotel").Value = HotelRif
+            qd.Parameters("pCamera").Value = NuovaCamera
+            rs = qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
+            If rs.RecordCount > 0 Then
                 Trovata = True
                 NuovaCamera = Trim(rs.Fields("NumeroCamera").Value & "")
             End If
@@ -168,12 +179,12 @@ Public Class SPHERA_TrasfOspite
             Exit Sub
         End If
 
-        Giorno = Mid(D1IR, 7, 4) & Mid(D1IR, 4, 2) & Mid(D1IR, 1, 2)
-
         db2 = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Scheda_Cliente.mdb")
-        rs = db2.OpenRecordset("Select * from Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroProgressivo = " & Progr, DAO.RecordsetTypeEnum.dbOpenDynaset)
-        rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroProgressivo = " & Progr)
-        If rs.NoMatch Then
+        qd = db2.CreateQueryDef("", "PARAMETERS pHotel Long, pProgr Long; Select * from Scheda_Cliente Where NumeroHotel = pHotel and NumeroProgressivo = pProgr")
+        qd.Parameters("pHotel").Value = HotelRif
+        qd.Parameters("pProgr").Value = Progr
+        rs = qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
+        If rs.RecordCount = 0 Then
             db2.Close()
             MsgBox(TM("Ospite non trovato!"), 48, Me.Text)
             CaricaOspiti()
@@ -182,7 +193,7 @@ Public Class SPHERA_TrasfOspite
 
         ' Another guest still in the old room on the same day keeps it occupied, so the room is
         ' freed and its monitor days blanked only when the moved guest was alone in it.
-        rs2 = db2.OpenRecordset("Select NumeroProgressivo from Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(CameraIR, "'", "''") & "' and Partito = 'N' and DataArrivo <= '" & Giorno & "' and DataPartenza > '" & Giorno & "' and NumeroProgressivo <> " & Progr, DAO.RecordsetTypeEnum.dbOpenDynaset)
+        rs2 = OspitiInCamera(db2, Progr)
         AltriOspiti = (rs2.RecordCount > 0)
 
         ' AggDispoMonO reads the guest's row (room and stay) itself, so the old room is released

@@ -3,7 +3,8 @@
 ' Only the members that SPHERA calls are here, with the Jet behaviour that the program relies on:
 ' file names found whatever their case, text compared without regard to case, Jet SQL (a table read
 ' from another file with "In '<path>'", left(), right(), len()), dynaset records kept in their
-' order, and errors raised as COMException with the Jet number in the HResult (&H800A0000 + N).
+' order, queries whose "PARAMETERS" are handed on to SQLite parameters, and errors raised as
+' COMException with the Jet number in the HResult (&H800A0000 + N).
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
@@ -203,6 +204,10 @@ Namespace DAO
             Return New Recordset(Me, Name)
         End Function
 
+        Public Function CreateQueryDef(ByVal Name As String, ByVal SQLText As String) As QueryDef
+            Return New QueryDef(Me, SQLText)
+        End Function
+
         Public Sub Close()
             If Connessione IsNot Nothing Then Connessione.Close()
             Connessione = Nothing
@@ -266,6 +271,56 @@ Namespace DAO
             End Using
             Return Elenco
         End Function
+    End Class
+
+    ' Jet's "PARAMETERS name type, ...; <sql>": each declared name, outside the quoted literals,
+    ' becomes the SQLite parameter @p<its place>, bound to the Value it is given (declared types are
+    ' not checked).
+    Public Class QueryDef
+        Private ReadOnly Db As Database
+        Private ReadOnly Testo As String
+        Private ReadOnly Nomi As New List(Of String)
+        Private ReadOnly Elenco As New List(Of Parameter)
+
+        Friend Sub New(ByVal Db As Database, ByVal SQLText As String)
+            Me.Db = Db
+            Testo = SQLText
+            Dim M As Match = Regex.Match(SQLText, "^\s*PARAMETERS\s+([^;]*);(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If Not M.Success Then Exit Sub
+            Dim Parti() As String = M.Groups(2).Value.Split("'"c)
+            For Each Dichiarazione As String In M.Groups(1).Value.Split(","c)
+                Nomi.Add(Dichiarazione.Trim().Split(" "c)(0).Trim("["c, "]"c))
+                Elenco.Add(New Parameter)
+                For i As Integer = 0 To Parti.Length - 1 Step 2
+                    Parti(i) = Regex.Replace(Parti(i), "\[?\b" & Regex.Escape(Nomi.Last()) & "\b\]?", "@p" & (Nomi.Count - 1), RegexOptions.IgnoreCase)
+                Next
+            Next
+            Testo = String.Join("'", Parti)
+        End Sub
+
+        Public ReadOnly Property Parameters(ByVal Name As String) As Parameter
+            Get
+                Dim i As Integer = Nomi.FindIndex(Function(N) String.Equals(N, Name, StringComparison.OrdinalIgnoreCase))
+                If i < 0 Then Throw Errore(3265, "Item not found in this collection.")
+                Return Elenco(i)
+            End Get
+        End Property
+
+        Private Function Valori() As Object()
+            Return Elenco.Select(Function(P) P.Value).ToArray()
+        End Function
+
+        Public Function OpenRecordset(Optional ByVal Type As Object = Nothing, Optional ByVal Options As Object = Nothing, Optional ByVal LockEdit As Object = Nothing) As Recordset
+            Return New Recordset(Db, Testo, Valori())
+        End Function
+
+        Public Sub Execute(Optional ByVal Options As Object = Nothing)
+            Db.Esegui(Db.Traduci(Testo), Valori())
+        End Sub
+    End Class
+
+    Public Class Parameter
+        Public Property Value As Object
     End Class
 
     Public Class TableDefs
@@ -395,9 +450,11 @@ Namespace DAO
         Private Corrente As Integer = -1
         Private Modo As Integer = 0 ' 1 Edit, 2 AddNew
         Private ReadOnly Campi As Fields
+        Private ReadOnly Parametri() As Object
 
-        Friend Sub New(ByVal Db As Database, ByVal Name As String)
+        Friend Sub New(ByVal Db As Database, ByVal Name As String, Optional ByVal Parametri() As Object = Nothing)
             Me.Db = Db
+            Me.Parametri = If(Parametri, New Object() {})
             Campi = New Fields(Me)
             Dim Testo As String = Db.Traduci(Name.Trim())
             Dim M As Match = Regex.Match(Testo, "^select\s+(.+?)\s+from\s+(\S+)(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -426,7 +483,7 @@ Namespace DAO
             Chiavi.Clear()
             Nomi.Clear()
             Try
-                Using C As SqliteCommand = Db.Comando(Sql), L As SqliteDataReader = C.ExecuteReader()
+                Using C As SqliteCommand = Db.Comando(Sql, Parametri), L As SqliteDataReader = C.ExecuteReader()
                     Dim Primo As Integer = If(Tabella Is Nothing, 0, 1)
                     For i As Integer = Primo To L.FieldCount - 1
                         Nomi.Add(L.GetName(i))
@@ -503,7 +560,7 @@ Namespace DAO
             Dim Trovati As New HashSet(Of Long)
             Dim Domanda As String = If(Tabella Is Nothing, "SELECT (" & Db.Traduci(Criteri) & ") FROM (" & Sql & ")", "SELECT rowid FROM " & Tabella & " WHERE " & Db.Traduci(Criteri))
             Try
-                Using C As SqliteCommand = Db.Comando(Domanda), L As SqliteDataReader = C.ExecuteReader()
+                Using C As SqliteCommand = Db.Comando(Domanda, If(Tabella Is Nothing, Parametri, New Object() {})), L As SqliteDataReader = C.ExecuteReader()
                     Dim Posto As Long = 0
                     While L.Read()
                         If Tabella IsNot Nothing Then
