@@ -102,8 +102,51 @@ Partial Public Class SPHERA_Main
         End If
     End Sub
 
+    ' The rebuild writes each booking and guest onto the rows it finds, so the rows it rebuilds, this
+    ' hotel's from today's month on, go first; after it, the holds and out-of-service periods still
+    ' running, which it does not read, are put back over their nights from that month on.
     Private Sub Button11_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button11.Click
+        Dim Db As DAO.Database
+        Dim Qd As DAO.QueryDef
+        Dim Rs As DAO.Recordset
+        Dim Mese As String = Format(Now, "yyyyMM")
+        Dim D1 As String, D2 As String
+
+        Db = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Disponibilita.mdb")
+        For Each Sql As String In {"DELETE FROM Monitor WHERE NumeroHotel = pHotel and left(AMC,6) >= pMese", "DELETE FROM DisponibilitàTipi WHERE NumeroHotel = pHotel and left(AMT,6) >= pMese"}
+            Qd = Db.CreateQueryDef("", "PARAMETERS pHotel Long, pMese Text; " & Sql)
+            Qd.Parameters("pHotel").Value = HotelRif
+            Qd.Parameters("pMese").Value = Mese
+            Qd.Execute()
+        Next
+        Db.Close()
+
         RipristinoDisponibilita(Format(Now, "yyyyMMdd"))
+
+        For Each Archivio As String In {"Generico1", "Generico"}
+            Db = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & Archivio & ".mdb")
+            Qd = Db.CreateQueryDef("", If(Archivio = "Generico1", "PARAMETERS pHotel Long, pOggi Text; SELECT * FROM Camere_Riserva WHERE NumeroHotel = pHotel and DataFine >= pOggi", "PARAMETERS pHotel Long, pOggi Text; SELECT * FROM Camere_Inagibili WHERE NumeroHotel = pHotel and DataFine >= pOggi"))
+            Qd.Parameters("pHotel").Value = HotelRif
+            Qd.Parameters("pOggi").Value = Format(Now, "yyyyMMdd")
+            Rs = Qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
+            Rs.FindFirst("NumeroHotel > 0")
+            Do While Rs.NoMatch = False
+                ' DataFine is the last night; the routines stop before the day after it.
+                D1 = Rs.Fields("DataInizio").Value
+                If D1 < Mese & "01" Then D1 = Mese & "01"
+                D2 = Rs.Fields("DataFine").Value
+                D2 = Format(DateSerial(Mid(D2, 1, 4), Mid(D2, 5, 2), Mid(D2, 7, 2) + 1), "yyyyMMdd")
+                If Archivio = "Generico1" Then
+                    AggDispoMonR(Rs.Fields("NumeroCamera").Value, D1, D2, Rs.Fields("Note").Value & "", 1, HotelRif, 0)
+                Else
+                    AggDispoMonI(Rs.Fields("NumeroCamera").Value, D1, D2, 1, HotelRif)
+                    AggiornamentoDisponibilitàI(Rs.Fields("NumeroCamera").Value, D1, D2, 1, HotelRif)
+                End If
+                Rs.FindNext("NumeroHotel > 0")
+            Loop
+            Db.Close()
+        Next
+
         CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
     End Sub
 

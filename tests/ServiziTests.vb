@@ -28,7 +28,8 @@ Public Class ServiziTests
     End Function
 
     ' Room 101 (one of two DBL): guest BIANCHI in it for the nights of the 10th to the 12th of next
-    ' month, then NERI's booking for the 13th and 14th. The month row on the room plan is blank.
+    ' month, then NERI's booking for the 13th and 14th, a hold on the 17th and an out-of-service
+    ' period on the 20th and 21st. The month row on the room plan is blank. Two runs give the same.
     <Fact>
     Public Sub RipristinoRiscriveIGiorniDaPrenotazioniEOspiti()
         Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "DBL", "Tipologia", "C", "Quantita", 2)
@@ -42,15 +43,19 @@ Public Class ServiziTests
         Dim Mese As String = Left(Giorno(1), 6)
         Aggiungi("Disponibilita", "Monitor", "NumeroHotel", 1, "AMC", Mese & "101", "Uso", Space(31), "Codice", Space(155),
                  "Cliente", Space(93), "Red", Space(93), "Green", Space(93), "Blue", Space(93))
+        Aggiungi("Generico1", "Camere_Riserva", "NumeroHotel", 1, "NumeroCamera", "101", "DataInizio", Giorno(17), "DataFine", Giorno(17), "Note", "GRUPPO")
+        Aggiungi("Generico", "Camere_Inagibili", "NumeroHotel", 1, "NumeroCamera", "101", "DataInizio", Giorno(20), "DataFine", Giorno(21), "Note", "GUASTO")
 
-        Clic(F.Button11)
+        For Volta As Integer = 1 To 2
+            Clic(F.Button11)
 
-        Dim Monitor As String = "Select * From Monitor Where AMC = '" & Mese & "101'"
-        Assert.Equal(Space(9) & "OOOCC" & Space(17), Leggi("Disponibilita", Monitor, "Uso").Single())
-        Assert.Equal(Space(45) & "    5    5    5    7    7" & Space(85), Leggi("Disponibilita", Monitor, "Codice").Single())
-        Assert.Equal(Space(27) & " BIANCHI  NERI " & Space(51), Leggi("Disponibilita", Monitor, "Cliente").Single())
-        Dim Libere As String = Leggi("Disponibilita", "Select * From DisponibilitàTipi Where AMT = '" & Mese & "DBL'", "Libere").Single()
-        Assert.Equal("    1    1    1    1    1    2", Mid(Libere, 46, 30))
+            Dim Monitor As String = "Select * From Monitor Where AMC = '" & Mese & "101'"
+            Assert.Equal(Space(9) & "OOOCC  Y  XX" & Space(10), Leggi("Disponibilita", Monitor, "Uso").Single())
+            Assert.Equal(Space(45) & "    5    5    5    7    7", Left(Leggi("Disponibilita", Monitor, "Codice").Single(), 70))
+            Assert.Equal(Space(27) & " BIANCHI  NERI ", Left(Leggi("Disponibilita", Monitor, "Cliente").Single(), 42))
+            Dim Libere As String = Leggi("Disponibilita", "Select * From DisponibilitàTipi Where AMT = '" & Mese & "DBL'", "Libere").Single()
+            Assert.Equal("    1    1    1    1    1    2    2    2    2    2    1    1", Mid(Libere, 46, 60))
+        Next
     End Sub
 
     <Fact>
