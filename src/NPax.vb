@@ -37,7 +37,6 @@ Public Class NPax
         NumeroPax.Minimum = 1
         NumeroPax.Maximum = 99
         NumeroPax.Value = 1
-        NumeroPax.TextAlign = HorizontalAlignment.Right
 
         ButtonOK.Location = New Point(72, 50)
         ButtonOK.Size = New Size(75, 26)

@@ -152,13 +152,19 @@ Partial Public Class SPHERA_Main
 
     Private Sub Button12_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button12.Click
         If PrintDialog1.ShowDialog() = DialogResult.OK Then
+            ' The page copies the screen: the window draws itself again where the dialog was, and
+            ' DoEvents sends that drawing to the screen before the copy.
+            Me.Refresh()
+            Application.DoEvents()
             PrintDocument1.Print()
         End If
     End Sub
 
+    ' The capture, scaled to fit within the page's margins.
     Private Sub PrintDocument1_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
         Dim Foto As Bitmap = CopiaAreaSchermo()
-        e.Graphics.DrawImage(Foto, 0, 0)
+        Dim Scala As Single = Math.Min(e.MarginBounds.Width / Foto.Width, e.MarginBounds.Height / Foto.Height)
+        e.Graphics.DrawImage(Foto, e.MarginBounds.Left, e.MarginBounds.Top, Foto.Width * Scala, Foto.Height * Scala)
         Foto.Dispose()
     End Sub
 
@@ -181,6 +187,9 @@ Partial Public Class SPHERA_Main
     Private Sub MostraMenu(ByVal X As Integer, ByVal Y As Integer)
         ListBox2.Left = DataGridView1.Left + X
         ListBox2.Top = DataGridView1.Top + Y
+        ' No entry is chosen: ListBox2_Click acts on ListBox2.Text, so a click that picks none
+        ' does nothing instead of repeating the last entry.
+        ListBox2.SelectedIndex = -1
         ListBox2.Visible = True
         ListBox2.BringToFront()
     End Sub

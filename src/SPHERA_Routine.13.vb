@@ -607,7 +607,7 @@ exitpr0:
                         NRoccu = NRoccu + 1
                     Else
                         If DataRif = Left(Now.ToString, 10) Then
-                            If Left(DateAdd("d", NCol - start_col_calen, DataRif).ToString, 10) = Left(Now.ToString, 10) Then
+                            If Left(DateAdd("d", NCol - start_col_calen - 1, DataRif).ToString, 10) = Left(Now.ToString, 10) Then
                                 TotCam = TotCam + 1
                             End If
                         End If

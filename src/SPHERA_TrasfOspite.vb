@@ -140,7 +140,7 @@ Public Class SPHERA_TrasfOspite
         Dim qd As DAO.QueryDef
         Dim rs, rs2 As DAO.Recordset
         Dim NuovaCamera As String
-        Dim Progr As Integer
+        Dim Progr, Altro As Integer
         Dim Trovata, AltriOspiti As Boolean
 
         If ListOspiti.SelectedIndex < 0 Then
@@ -191,17 +191,15 @@ Public Class SPHERA_TrasfOspite
             Exit Sub
         End If
 
-        ' Another guest still in the old room on the same day keeps it occupied, so the room is
-        ' freed and its monitor days blanked only when the moved guest was alone in it.
+        ' Another guest still in the old room on the same day keeps it occupied.
         rs2 = OspitiInCamera(db2, Progr)
         AltriOspiti = (rs2.RecordCount > 0)
+        If AltriOspiti Then Altro = rs2.Fields("NumeroProgressivo").Value
 
         ' AggDispoMonO reads the guest's row (room and stay) itself, so the old room is released
         ' before the row changes: FlagCA 2 blanks the monitor days and gives the room back to the
         ' free count of its type.
-        If AltriOspiti = False Then
-            AggDispoMonO("O", Progr, 2)
-        End If
+        AggDispoMonO("O", Progr, 2)
 
         rs.Edit()
         rs.Fields("NumeroCamera").Value = NuovaCamera
@@ -211,6 +209,8 @@ Public Class SPHERA_TrasfOspite
         ' FlagCA 1, after the change, writes the guest into the new room and takes it from the
         ' free count of its type.
         AggDispoMonO("O", Progr, 1)
+        ' A guest who stays takes the old room back and shows on its nights.
+        If AltriOspiti Then AggDispoMonO("O", Altro, 1)
 
         Me.Close()
     End Sub

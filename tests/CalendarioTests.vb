@@ -61,7 +61,7 @@ Public Class CalendarioTests
         Return F.DataGridView2.Rows.Cast(Of DataGridViewRow).First(Function(R) R.Cells(0).Value & "" = Testo)
     End Function
 
-    ' Room 1 gets nothing of room 101's booking although 101 ends with 1.
+    ' Room 1 gets nothing of room 101's booking although 101 ends with 1. One room is taken tonight.
     <Fact>
     Public Sub AvvioMostraLeCamereEIlClienteDellaNottePrenotata()
         Chiudi()
@@ -75,6 +75,7 @@ Public Class CalendarioTests
         Assert.Equal("", Cella(R101, Stasera() + 2))
         Assert.Equal("", Cella(R1, Stasera()))
         Assert.Equal({"1", "1", "2"}, {Cella(SPHERA.nrdispo, Stasera()), Cella(SPHERA.nrdispo, Stasera() + 1), Cella(SPHERA.nrdispo, Stasera() + 2)})
+        Assert.Equal("Camere : 1", F.Label11.Text)
     End Sub
 
     <Fact>

@@ -68,17 +68,30 @@ Public Class DialoghiTests
         Assert.Equal({3, 3, 3}, {Libere(1), Libere(2), Libere(3)})
     End Sub
 
+    ' VERDI (whose check-in wrote the room) and BLU in room 101: VERDI goes to 102 and BLU stays on
+    ' 101's nights; then BLU goes to 103 and 101 is free. Two rooms stay taken.
     <Fact>
-    Public Sub LOspiteTrasferitoEnellaNuovaCameraELaVecchiaELibera()
+    Public Sub LOspiteTrasferitoEnellaNuovaCameraELaVecchiaMostraChiResta()
         Ospite(1, "101", "VERDI")
+        Ospite(2, "101", "BLU", False)
         Clic(F.Button3)
         Seleziona(F, "101", 0, 1)
-        Rispondi(Scrivi("102"))
+        Rispondi(Sub(D)
+                     Controllo(Of ListBox)(D).SelectedIndex = 0
+                     Scrivi("102")(D)
+                 End Sub)
         Scegli(F, "Trasferisci singolo Ospite")
 
         Assert.Equal({"102"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 1", "NumeroCamera"))
-        Assert.Equal({"O", "O", ""}, {Tipo(F, "102", 0), Tipo(F, "102", 1), Tipo(F, "102", 2)})
-        Assert.Equal({"", ""}, {Tipo(F, "101", 0), Tipo(F, "101", 1)})
+        Assert.Equal({"1", "1", "", "2", "2"}, {Numero(F, "102", 0), Numero(F, "102", 1), Numero(F, "102", 2), Numero(F, "101", 0), Numero(F, "101", 1)})
+        Assert.Equal({1, 1, 3}, {Libere(0), Libere(1), Libere(2)})
+
+        Seleziona(F, "101", 0, 1)
+        Rispondi(Scrivi("103"))
+        Scegli(F, "Trasferisci singolo Ospite")
+
+        Assert.Equal({"2", "2", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "101", 0), Numero(F, "101", 1)})
+        Assert.Equal({1, 1, 3}, {Libere(0), Libere(1), Libere(2)})
     End Sub
 
     ' A hold without a name and a transfer to a room the hotel does not have are refused with a

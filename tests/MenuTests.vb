@@ -141,10 +141,11 @@ Friend Module Calendario
         SPHERA.AggDispoMon("P", Numero, 1)
     End Sub
 
-    ' A guest alone in a room from today for two nights.
-    Public Sub Ospite(ByVal Progressivo As Integer, ByVal Camera As String, ByVal Nome As String)
+    ' A guest in a room from today for two nights; the first guest of a room (Capo) writes it on
+    ' the plan, as a check-in does.
+    Public Sub Ospite(ByVal Progressivo As Integer, ByVal Camera As String, ByVal Nome As String, Optional ByVal Capo As Boolean = True)
         Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", Progressivo, "NumeroCamera", Camera, "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", Nome, "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0, "CodiceClienteAbituale", 0)
-        SPHERA.AggDispoMonO("O", Progressivo, 1)
+        If Capo Then SPHERA.AggDispoMonO("O", Progressivo, 1)
     End Sub
 
     ' The menu's dialogs are default instances that ShowDialog leaves undisposed: they are disposed
