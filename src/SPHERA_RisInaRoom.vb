@@ -139,8 +139,7 @@ Public Class SPHERA_RisInaRoom
         Dim rs As DAO.Recordset
         Dim Testo As String
         Dim D1, D2, UltimaNotte As String
-        Dim VecchioD1, VecchioD2 As String
-        Dim Trovato As Boolean
+        Dim VecchioD2 As String
 
         Testo = Trim(TextTesto.Text)
         If Testo = "" Then
@@ -174,32 +173,21 @@ Public Class SPHERA_RisInaRoom
 
         ' A period of this kind starting on D1IR is replaced: its own days are cleared first,
         ' exactly as "Annulla" clears them, then the new period is written.
-        Trovato = (rs.RecordCount > 0)
-        VecchioD1 = ""
-        VecchioD2 = ""
-        If Trovato Then
-            VecchioD1 = Trim(rs.Fields("DataInizio").Value & "")
+        If rs.RecordCount > 0 Then
             VecchioD2 = Trim(rs.Fields("DataFine").Value & "")
-            If Len(VecchioD2) <> 8 Or VecchioD2 < VecchioD1 Then VecchioD2 = VecchioD1
+            If Len(VecchioD2) <> 8 Or VecchioD2 < D1 Then VecchioD2 = D1
             ' The stored DataFine is the last night; the routines stop before their end day, so
-            ' they get the day after it (yyyymmdd -> dd/mm/yyyy -> next day -> yyyymmdd).
-            VecchioD2 = DateAdd("d", 1, Mid(VecchioD2, 7, 2) & "/" & Mid(VecchioD2, 5, 2) & "/" & Mid(VecchioD2, 1, 4))
-            VecchioD2 = Mid(VecchioD2, 7, 4) & Mid(VecchioD2, 4, 2) & Mid(VecchioD2, 1, 2)
+            ' they get the day after it.
+            VecchioD2 = Format(DateSerial(Mid(VecchioD2, 1, 4), Mid(VecchioD2, 5, 2), Mid(VecchioD2, 7, 2) + 1), "yyyyMMdd")
             rs.Delete()
-        End If
-        db2.Close()
-
-        If Trovato Then
             If TipoIR = "R" Then
-                AggDispoMonR(CameraIR, VecchioD1, VecchioD2, " ", 0, HotelRif, 0)
+                AggDispoMonR(CameraIR, D1, VecchioD2, " ", 0, HotelRif, 0)
             Else
-                AggDispoMonI(CameraIR, VecchioD1, VecchioD2, 0, HotelRif)
-                AggiornamentoDisponibilitàI(CameraIR, VecchioD1, VecchioD2, 0, HotelRif)
+                AggDispoMonI(CameraIR, D1, VecchioD2, 0, HotelRif)
+                AggiornamentoDisponibilitàI(CameraIR, D1, VecchioD2, 0, HotelRif)
             End If
         End If
 
-        db2 = Nothing
-        rs = ApriPeriodi(db2, D1)
         rs.AddNew()
         rs.Fields("NumeroHotel").Value = HotelRif
         rs.Fields("NumeroCamera").Value = CameraIR
