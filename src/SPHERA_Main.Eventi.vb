@@ -204,10 +204,10 @@ Partial Public Class SPHERA_Main
             FlagSposta = False
             CaricaBooking(TipoBook, OrdineBook, DataRif, "NumeroHotel = " & HotelRif)
         ElseIf FlagInverti Then
-            ' Second click of "Inverti": the booking clicked is written as the second line of the
-            ' book file, as the menu entry wrote the first.
+            ' Second click of "Inverti": the stay clicked, all its nights in the row, is written as
+            ' the second line of the book file, as the menu entry wrote the first.
             If Trim(TabBookingT(e.RowIndex, e.ColumnIndex)) = "" Then Exit Sub
-            GiorniSelezionati()
+            NottiDelSoggiorno(e.RowIndex, e.ColumnIndex)
             NF = FreeFile()
             FileOpen(NF, "Book" & Environ("PCLocal") & ".pss", OpenMode.Append)
             Print(NF, TabBooking(e.RowIndex, e.ColumnIndex) & ",")
@@ -241,25 +241,19 @@ Partial Public Class SPHERA_Main
         End If
     End Sub
 
-    ' D1IR and D2IR of the current cell's row: the first selected night and the day after the
-    ' last, as the operations menu computes them.
-    Private Sub GiorniSelezionati()
-        Dim JJ As Integer
-        D1IR = DateAdd("d", DataGridView1.CurrentCell.ColumnIndex - start_col_calen - 1, DataRif)
-        JJ = DataGridView1.CurrentCell.ColumnIndex
-        Do While JJ > start_col_calen
-            JJ = JJ - 1
-            If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
-                D1IR = DateAdd("d", -1, D1IR)
-            End If
+    ' D1IR and D2IR of the stay clicked: its first night and the day after its last, the cells
+    ' of the clicked row that hold its booking code.
+    Private Sub NottiDelSoggiorno(ByVal Riga As Integer, ByVal Colonna As Integer)
+        Dim C1 As Integer = Colonna
+        Dim C2 As Integer = Colonna
+        Do While C1 > start_col_calen AndAlso TabBooking(Riga, C1 - 1) = TabBooking(Riga, Colonna)
+            C1 = C1 - 1
         Loop
-        D2IR = D1IR
-        Do While JJ < DataGridView1.ColumnCount - 1
-            JJ = JJ + 1
-            If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
-                D2IR = DateAdd("d", 1, D2IR)
-            End If
+        Do While C2 < DataGridView1.ColumnCount - 1 AndAlso TabBooking(Riga, C2 + 1) = TabBooking(Riga, Colonna)
+            C2 = C2 + 1
         Loop
+        D1IR = DateAdd("d", C1 - start_col_calen - 1, DataRif)
+        D2IR = DateAdd("d", C2 - start_col_calen, DataRif)
     End Sub
 
     Private Sub MostraSit()

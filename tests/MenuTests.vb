@@ -93,11 +93,23 @@ Public Class MenuTests
         Clic(F.Button3)
         Seleziona(F, "101", 1, 2)
         Scegli(F, "Inverti")
-        Clicca(F, "102", 1)
+        Clicca(F, "102", 2)
 
         Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
         Assert.Equal({"101"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 8", "NumeroCamera"))
         Assert.Equal({"8", "8", "7", "7"}, {Numero(F, "101", 1), Numero(F, "101", 2), Numero(F, "102", 1), Numero(F, "102", 2)})
+
+        ' Refused: the clicked stay (9, three nights) does not fit in 102, taken by 10 on its third.
+        Prenota(9, "103", "VERDI", 1, 4)
+        Prenota(10, "102", "NERI", 3, 5)
+        Clic(F.Button3)
+        Seleziona(F, "102", 1, 2)
+        Scegli(F, "Inverti")
+        Clicca(F, "103", 1)
+
+        Assert.Equal({"103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 9", "NumeroCamera"))
+        Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.Equal({"7", "10", "9"}, {Numero(F, "102", 1), Numero(F, "102", 3), Numero(F, "103", 3)})
     End Sub
 
     <Fact>
@@ -135,9 +147,9 @@ Friend Module Calendario
     End Sub
 
     ' A confirmed booking for two in a room, from tomorrow for two nights.
-    Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String)
+    Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String, Optional ByVal Dal As Integer = 1, Optional ByVal Al As Integer = 3)
         Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", "C", "NomeCliente", Nome, "Ditta", "", "Agenzia", "", "DataScadenza", "", "CodiceCliente", 0, "Commento", "", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0, "CodiceAgente", 0, "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
-        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(1), "DataPartenza", Amg(3), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", "C", "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
+        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(Dal), "DataPartenza", Amg(Al), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", "C", "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
         SPHERA.AggDispoMon("P", Numero, 1)
     End Sub
 
