@@ -451,26 +451,24 @@ Partial Public Class SPHERA_Main
                 RSHRCL9.FindFirst("NumeroHotel = " & HotelRif)
                 Do While RSHRCL9.NoMatch = False
                     If RSHRCL9.Fields("DataInizio").Value <= ISO And RSHRCL9.Fields("DataFine").Value >= ISO Then
-                        ' The row is added and its first five cells are filled before the
-                        ' room-type check below. When that check fails, the partial row stays in
-                        ' the grid and RO is not increased.
-                        DataGridView2.Rows.Add()
-                        CC = CC + 1
-                        For c = 0 To 18
-                            DataGridView2.Rows(CC).Cells(c).Style.BackColor = Color.Beige
-                        Next
-                        DataGridView2.Rows(CC).Cells(0).Value = TM("Inagibile")
-                        DataGridView2.Rows(CC).Cells(1).Value = RSHRCL9.Fields("Note").Value
-                        DataGridView2.Rows(CC).Cells(2).Value = " "
-                        DataGridView2.Rows(CC).Cells(3).Value = 1
+                        ' As in the guests' loop, a row is added only for a room that passes the
+                        ' room-type check.
                         RSHRCL5.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Trim(RSHRCL9.Fields("NumeroCamera").Value) & "'")
-                        If RSHRCL5.NoMatch = False Then
-                            DataGridView2.Rows(CC).Cells(4).Value = RSHRCL5.Fields("TipoCamera").Value
-                        Else
-                            DataGridView2.Rows(CC).Cells(4).Value = " "
-                        End If
-
-                        If Trim(Tipo) = "" Or Trim(RSHRCL5.Fields("TipoCamera").Value) = Trim(TipoC) Then
+                        If Trim(TipoC) = "" Or Trim(RSHRCL5.Fields("TipoCamera").Value) = Trim(TipoC) Then
+                            DataGridView2.Rows.Add()
+                            CC = CC + 1
+                            For c = 0 To 18
+                                DataGridView2.Rows(CC).Cells(c).Style.BackColor = Color.Beige
+                            Next
+                            DataGridView2.Rows(CC).Cells(0).Value = TM("Inagibile")
+                            DataGridView2.Rows(CC).Cells(1).Value = RSHRCL9.Fields("Note").Value
+                            DataGridView2.Rows(CC).Cells(2).Value = " "
+                            DataGridView2.Rows(CC).Cells(3).Value = 1
+                            If RSHRCL5.NoMatch = False Then
+                                DataGridView2.Rows(CC).Cells(4).Value = RSHRCL5.Fields("TipoCamera").Value
+                            Else
+                                DataGridView2.Rows(CC).Cells(4).Value = " "
+                            End If
                             RO = RO + 1
                             DataGridView2.Rows(CC).Cells(5).Value = RSHRCL9.Fields("NumeroCamera").Value
                             StrApp = Strings.Right(RSHRCL9.Fields("DataInizio").Value, 2) & "/" & Mid(RSHRCL9.Fields("DataInizio").Value, 5, 2) & "/" & Strings.Left(RSHRCL9.Fields("DataInizio").Value, 4)

@@ -136,6 +136,8 @@ Public Class CalendarioTests
     Public Sub SituazioneDiUnaRigaDiStatoElencaSoloQuelloStato()
         Prenota(8, "O", "NERI", "1")
         Prenota(9, "R", "VERDI", "1")
+        Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", "202", "TipoCamera", "SGL")
+        Aggiungi("Generico", "Camere_Inagibili", "NumeroHotel", 1, "NumeroCamera", "202", "DataInizio", Format(Today, "yyyyMMdd"), "DataFine", Format(Today, "yyyyMMdd"), "Note", "GUASTO")
         Clic(F.Button3)
         Clicca(Riga(0, "101"), Stasera())
         Clic(F.Button22)
@@ -149,5 +151,13 @@ Public Class CalendarioTests
         Assert.Equal({"ROSSI"}, Elencati())
         Clicca(Riga(1, "Allotment"), Stasera())
         Assert.Equal({"VERDI"}, Elencati())
+
+        ' The out-of-service room of type SGL: whole and counted among the occupied, not in DBL.
+        Clicca(Riga(1, "Occupate"), Stasera())
+        Dim Inagibile As DataGridViewRow = RigaDi("Inagibile")
+        Assert.Equal(New Object() {"202", "Camera inag."}, {Inagibile.Cells(5).Value, Inagibile.Cells(10).Value})
+        Assert.Equal(1, F.DataGridView2.Rows(RigaDi("Esci").Index - 2).Cells(3).Value)
+        Clicca(Riga(1, "DBL"), Stasera())
+        Assert.DoesNotContain("Inagibile", F.DataGridView2.Rows.Cast(Of DataGridViewRow).Select(Function(R) CStr(R.Cells(0).Value & "")))
     End Sub
 End Class
