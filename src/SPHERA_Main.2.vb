@@ -177,7 +177,7 @@ Partial Public Class SPHERA_Main
                                         ' For R, the quantity is the CamereNonUtilizzate count
                                         ' from Riserva for this day. The first search matches room
                                         ' type and number; the second drops the room number and
-                                        ' matches TipoCamere against Tipo as passed. With neither,
+                                        ' matches the room's type alone. With neither,
                                         ' 0 is shown and RO is unchanged.
                                         If RSHRCL11.Fields("TipoPrenotazione").Value = "R" Then
                                             RSHRCL3.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RSHRCL12.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & ISO & "' and TipoCamere = '" & RSHRCL12.Fields("TipoCamera").Value & "' and NumeroCamera = '" & RSHRCL12.Fields("NumeroCamera").Value & "'")
@@ -185,7 +185,7 @@ Partial Public Class SPHERA_Main
                                                 DataGridView2.Rows(CC).Cells(3).Value = RSHRCL3.Fields("CamereNonUtilizzate").Value
                                                 RO = RO + RSHRCL3.Fields("CamereNonUtilizzate").Value
                                             Else
-                                                RSHRCL3.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RSHRCL12.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & ISO & "' and TipoCamere = '" & Trim(Tipo) & "'")
+                                                RSHRCL3.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RSHRCL12.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & ISO & "' and TipoCamere = '" & Trim(RSHRCL12.Fields("TipoCamera").Value) & "'")
                                                 If RSHRCL3.NoMatch = False Then
                                                     DataGridView2.Rows(CC).Cells(3).Value = RSHRCL3.Fields("CamereNonUtilizzate").Value
                                                     RO = RO + RSHRCL3.Fields("CamereNonUtilizzate").Value
@@ -532,13 +532,12 @@ Partial Public Class SPHERA_Main
         DataGridView2.Rows(CC).Cells(17).Value = PERF
         DataGridView2.Rows(CC).Cells(18).Value = PERI
         ' Each count is right-aligned to three characters and the amount to eight. For example, RO
-        ' = 7 gives "  7" and MO = 1234.5 gives " 1234.50". A count of 1000 or more, or an amount
-        ' longer than eight characters, makes the Space argument negative and the call throws.
-        StrApp = Space(83) & Space(3 - Len(Trim(Str(RO)))) & Trim(Str(RO)) & Space(74) & " €" &
-        Space(8 - Len(Format(MO, "0.00"))) & Format(MO, "0.00") & "|        |" &
-        Space(3 - Len(Trim(Str(PERR)))) & PERR & "|" &
-        Space(3 - Len(Trim(Str(PERB)))) & PERB & "|" & Space(3 - Len(Trim(Str(PERH)))) & PERH & "|" & Space(3 - Len(Trim(Str(PERF)))) & PERF & "|" &
-        Space(3 - Len(Trim(Str(PERI)))) & PERI & "|"
+        ' = 7 gives "  7" and MO = 1234.5 gives " 1234.50". A longer count or amount is not padded.
+        StrApp = Space(83) & Space(Math.Max(0, 3 - Len(Trim(Str(RO))))) & Trim(Str(RO)) & Space(74) & " €" &
+        Space(Math.Max(0, 8 - Len(Format(MO, "0.00")))) & Format(MO, "0.00") & "|        |" &
+        Space(Math.Max(0, 3 - Len(Trim(Str(PERR))))) & PERR & "|" &
+        Space(Math.Max(0, 3 - Len(Trim(Str(PERB))))) & PERB & "|" & Space(Math.Max(0, 3 - Len(Trim(Str(PERH))))) & PERH & "|" & Space(Math.Max(0, 3 - Len(Trim(Str(PERF))))) & PERF & "|" &
+        Space(Math.Max(0, 3 - Len(Trim(Str(PERI))))) & PERI & "|"
         DataGridView2.Rows(CC).Cells(3).Style.Alignment = DataGridViewContentAlignment.MiddleCenter
         DataGridView2.Rows(CC).Cells(9).Style.Alignment = DataGridViewContentAlignment.MiddleCenter
         DataGridView2.Rows(CC).Cells(12).Style.Alignment = DataGridViewContentAlignment.MiddleRight

@@ -33,7 +33,7 @@ Partial Public Class SPHERA_Main
                 ' Column start_col_calen + 1 is day DataRif, so the current cell's day is DataRif
                 ' plus (ColumnIndex - start_col_calen - 1). The loops below turn that into the
                 ' selected range. Each selected cell to the left moves D1IR back one day. Each
-                ' selected cell from start_col_calen + 1 onward moves D2IR one day past D1IR, so
+                ' selected cell from start_col_calen onward moves D2IR one day past D1IR, so
                 ' D2IR is the day after the last selected night. Example: the current column is
                 ' start_col_calen + 5 and columns +3 to +5 are selected. That gives D1IR = DataRif
                 ' + 2 and D2IR = DataRif + 5, three nights. Only the current row is read, and a
@@ -46,10 +46,11 @@ Partial Public Class SPHERA_Main
                         D1IR = DateAdd("d", -1, D1IR)
                     End If
                 Loop
-                ' The second loop starts where the first one stopped, not at the current column.
-                ' So it counts the current cell and every selected cell to its left as well as
-                ' those to its right.
+                ' The second loop starts at the column where the first one stopped, not at the
+                ' current column. So it counts the current cell and every selected cell to its
+                ' left as well as those to its right.
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -79,6 +80,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -107,6 +109,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -146,6 +149,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -180,6 +184,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -211,6 +216,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -242,6 +248,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -265,6 +272,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -305,6 +313,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -343,6 +352,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -391,6 +401,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -438,6 +449,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -485,6 +497,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -523,6 +536,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -558,6 +572,7 @@ Partial Public Class SPHERA_Main
                         End If
                     Loop
                     D2IR = D1IR
+                    JJ = JJ - 1
                     Do While JJ < DataGridView1.ColumnCount - 1
                         JJ = JJ + 1
                         If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -596,6 +611,7 @@ Partial Public Class SPHERA_Main
                             End If
                         Loop
                         D2IR = D1IR
+                        JJ = JJ - 1
                         Do While JJ < DataGridView1.ColumnCount - 1
                             JJ = JJ + 1
                             If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -631,6 +647,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then
@@ -660,6 +677,7 @@ Partial Public Class SPHERA_Main
                     End If
                 Loop
                 D2IR = D1IR
+                JJ = JJ - 1
                 Do While JJ < DataGridView1.ColumnCount - 1
                     JJ = JJ + 1
                     If DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(JJ).Selected = True Then

@@ -24,11 +24,11 @@ Public Class CalendarioTests
     End Sub
 
     ' A booking of two persons in BB at 80 a night, for tonight and tomorrow night.
-    Private Sub Prenota(ByVal Numero As Integer, ByVal Tipo As String, ByVal Nome As String, ByVal Camera As String)
+    Private Sub Prenota(ByVal Numero As Integer, ByVal Tipo As String, ByVal Nome As String, ByVal Camera As String, Optional ByVal Prezzo As Decimal = 80)
         Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", Tipo, "NomeCliente", Nome,
                  "Ditta", " ", "Agenzia", " ", "DataScadenza", " ", "Commento", " ", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0)
         Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", Tipo, "TipoCamera", "DBL",
-                 "NumeroCamera", Camera, "QuantitàCamere", 1, "NumeroPersone", 2, "Trattamento", "BB", "Prezzo", 80,
+                 "NumeroCamera", Camera, "QuantitàCamere", 1, "NumeroPersone", 2, "Trattamento", "BB", "Prezzo", Prezzo,
                  "DataArrivo", Format(Today, "yyyyMMdd"), "DataPartenza", Format(Today.AddDays(2), "yyyyMMdd"))
     End Sub
 
@@ -120,11 +120,12 @@ Public Class CalendarioTests
         Dim Totali As DataGridViewRow = F.DataGridView2.Rows(RigaDi("Esci").Index - 2)
         Assert.Equal(New Object() {1, FormatCurrency(80, 2), 0, 2, 0, 0, 0}, {Totali.Cells(3).Value, Totali.Cells(12).Value, Totali.Cells(14).Value, Totali.Cells(15).Value, Totali.Cells(16).Value, Totali.Cells(17).Value, Totali.Cells(18).Value})
 
-        Prenota(8, "O", "NERI", "1")
+        ' A day's total of six figures is listed too.
+        Prenota(8, "O", "NERI", "1", 99920)
         ' "Aggiorna" is in column 2 of the row that starts with "Esci".
         Evento(F.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(2, RigaDi("Esci").Index))
         Assert.Equal({"ROSSI", "NERI"}, Elencati())
-        Assert.Equal(2, F.DataGridView2.Rows(RigaDi("Esci").Index - 2).Cells(3).Value)
+        Assert.Equal(New Object() {2, FormatCurrency(100000, 2)}, {F.DataGridView2.Rows(RigaDi("Esci").Index - 2).Cells(3).Value, F.DataGridView2.Rows(RigaDi("Esci").Index - 2).Cells(12).Value})
 
         Evento(F.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(0, RigaDi("Esci").Index))
         Assert.False(F.DataGridView2.Visible)
@@ -136,6 +137,8 @@ Public Class CalendarioTests
     Public Sub SituazioneDiUnaRigaDiStatoElencaSoloQuelloStato()
         Prenota(8, "O", "NERI", "1")
         Prenota(9, "R", "VERDI", "1")
+        ' VERDI's hold is kept by room type alone: its quantity is still found.
+        Aggiungi("Allotments", "Riserva", "NumeroHotel", 1, "NumeroPrenotazione", 9, "DataAllotments", Format(Today, "yyyyMMdd"), "TipoCamere", "DBL", "NumeroCamera", " ", "CamereNonUtilizzate", 2)
         Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", "202", "TipoCamera", "SGL")
         Aggiungi("Generico", "Camere_Inagibili", "NumeroHotel", 1, "NumeroCamera", "202", "DataInizio", Format(Today, "yyyyMMdd"), "DataFine", Format(Today, "yyyyMMdd"), "Note", "GUASTO")
         Clic(F.Button3)
@@ -151,6 +154,7 @@ Public Class CalendarioTests
         Assert.Equal({"ROSSI"}, Elencati())
         Clicca(Riga(1, "Allotment"), Stasera())
         Assert.Equal({"VERDI"}, Elencati())
+        Assert.Equal(2, RigaDi("VERDI").Cells(3).Value)
 
         ' The out-of-service room of type SGL: whole and counted among the occupied, not in DBL.
         Clicca(Riga(1, "Occupate"), Stasera())
