@@ -352,6 +352,7 @@ Partial Module SPHERA_Routine
                 Next
             Next
         End If
+        DbProp.Close()
 
         'Caricamento dati colonna macro e tipo camere
         '(si inseriscono dati su una colonna e poi si fanno successivamente scorrere nelle colonne disponibili x scimmiottare un foglio)
@@ -468,6 +469,9 @@ Partial Module SPHERA_Routine
         Next
 
         i = i + 1
+        ' Rows counted in for types that the groups do not list stay empty, so the loops below end
+        ' at the last row written.
+        j = i
 
         'Visualizza dati su note
         StrP = DateAdd("d", -1, DataRif)
@@ -516,6 +520,7 @@ Partial Module SPHERA_Routine
             End If
             RsAnag.FindNext("NumeroHotel = " & HotelRif)
         Loop
+        DbAnag.Close()
 
         'Caricamento Manifestazioni
         StrP = DateAdd("d", -1, DataRif)
@@ -543,15 +548,19 @@ Partial Module SPHERA_Routine
                 DataRifRif = RsAnag.Fields("AMC").Value.ToString
                 DataRifRif = Mid(DataRifRif, 7, 2) & "/" & Mid(DataRifRif, 5, 2) & "/" & Mid(DataRifRif, 1, 4)
                 jd = DateDiff("d", DataRif, DataRifRif)
-                SPHERA_Main.DataGridView1.Rows(1).Cells(start_col_calen + jd + 1).Style.BackColor = Color.FromArgb(255, Val(RsAnag.Fields("Rosso").Value), Val(RsAnag.Fields("Verde").Value), Val(RsAnag.Fields("Blu").Value))
-                SPHERA_Main.DataGridView1.Rows(1).Cells(start_col_calen + jd + 1).Value = RsAnag.Fields("DescrEstesa").Value
+                If start_col_calen + jd + 1 <= SPHERA_Main.DataGridView1.ColumnCount - 1 Then
+                    SPHERA_Main.DataGridView1.Rows(1).Cells(start_col_calen + jd + 1).Style.BackColor = Color.FromArgb(255, Val(RsAnag.Fields("Rosso").Value), Val(RsAnag.Fields("Verde").Value), Val(RsAnag.Fields("Blu").Value))
+                    SPHERA_Main.DataGridView1.Rows(1).Cells(start_col_calen + jd + 1).Value = RsAnag.Fields("DescrEstesa").Value
+                End If
             End If
             If nreven3 >= 0 And RsAnag.Fields("Livello").Value = 2 Then
                 DataRifRif = RsAnag.Fields("AMC").Value.ToString
                 DataRifRif = Mid(DataRifRif, 7, 2) & "/" & Mid(DataRifRif, 5, 2) & "/" & Mid(DataRifRif, 1, 4)
                 jd = DateDiff("d", DataRif, DataRifRif)
-                SPHERA_Main.DataGridView1.Rows(2).Cells(start_col_calen + jd + 1).Style.BackColor = Color.FromArgb(255, Val(RsAnag.Fields("Rosso").Value), Val(RsAnag.Fields("Verde").Value), Val(RsAnag.Fields("Blu").Value))
-                SPHERA_Main.DataGridView1.Rows(2).Cells(start_col_calen + jd + 1).Value = RsAnag.Fields("DescrEstesa").Value
+                If start_col_calen + jd + 1 <= SPHERA_Main.DataGridView1.ColumnCount - 1 Then
+                    SPHERA_Main.DataGridView1.Rows(2).Cells(start_col_calen + jd + 1).Style.BackColor = Color.FromArgb(255, Val(RsAnag.Fields("Rosso").Value), Val(RsAnag.Fields("Verde").Value), Val(RsAnag.Fields("Blu").Value))
+                    SPHERA_Main.DataGridView1.Rows(2).Cells(start_col_calen + jd + 1).Value = RsAnag.Fields("DescrEstesa").Value
+                End If
             End If
             RsAnag.FindNext("NumeroHotel = " & HotelRif)
         Loop

@@ -223,6 +223,7 @@ Partial Module SPHERA_Routine
             NumRig = NumRig + 1
             RsNumCam.FindNext("NumeroHotel = " & HotelRif)
         Loop
+        DbNumCam.Close()
         NumRig = NumRig + 1
         If NumRig > 0 Then
             For r = 1 To NumRig
@@ -471,6 +472,7 @@ exitpr0:
             End If
             RsNumCam.FindNext("NumeroHotel = " & HotelRif)
         Loop
+        DbDisp.Close()
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         ' Settaggio degli eventi
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
@@ -614,10 +616,12 @@ exitpr0:
                     End If
                 End If
             Next
-            RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFMIN'")
-            If RsColori.NoMatch = False Then SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.BackColor = Color.FromArgb(Val(RsColori.Fields("A").Value), Val(RsColori.Fields("R").Value), Val(RsColori.Fields("G").Value), Val(RsColori.Fields("B").Value))
-            SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.Alignment = DataGridViewContentAlignment.BottomCenter
-            SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Value = NRoccu
+            If nrdispo >= 0 Then
+                RsColori.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFMIN'")
+                If RsColori.NoMatch = False Then SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.BackColor = Color.FromArgb(Val(RsColori.Fields("A").Value), Val(RsColori.Fields("R").Value), Val(RsColori.Fields("G").Value), Val(RsColori.Fields("B").Value))
+                SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Style.Alignment = DataGridViewContentAlignment.BottomCenter
+                SPHERA_Main.DataGridView1.Rows(nrdispo).Cells(NCol).Value = NRoccu
+            End If
 
             NRoccu = 0
         Next

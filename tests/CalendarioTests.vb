@@ -78,6 +78,19 @@ Public Class CalendarioTests
         Assert.Equal("Camere : 1", F.Label11.Text)
     End Sub
 
+    ' Without the free-rooms row (VDISPO off) the calendar by room is built all the same.
+    <Fact>
+    Public Sub AvvioSenzaRigaDelleLibereMostraLeCamere()
+        Dim Db As DAO.Database = SPHERA.DAODBEngine_definst.OpenDatabase(Environment.GetEnvironmentVariable("SHDATI") & "Colori.mdb")
+        Db.CreateQueryDef("", "Update Colori Set A = 0 Where Utente = 'VDISPO'").Execute()
+        Db.Close()
+        Clic(F.Button3)
+
+        Assert.Equal(-1, SPHERA.nrdispo)
+        Assert.Equal("SSI", Cella(Riga(0, "101"), Stasera() + 1))
+        Assert.Equal("Camere : 1", F.Label11.Text)
+    End Sub
+
     <Fact>
     Public Sub VistaPerTipologieContaLeCamereLibereDiOgniGiorno()
         Clic(F.Button22)
@@ -88,6 +101,32 @@ Public Class CalendarioTests
         For C As Integer = SPHERA.start_col_calen To F.DataGridView1.ColumnCount - 1
             Assert.Equal(Cella(Tipo, C), Cella(Totale, C))
         Next
+    End Sub
+
+    ' A group of types (MARE, with DBL) takes a header row with the group's free rooms over its
+    ' type's row; the row that the view counts in for SGL, a type of no group, stays blank.
+    <Fact>
+    Public Sub VistaPerTipologieRaggruppaITipiDiUnaMacro()
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "SGL", "Tipologia", "C", "Quantita", 1)
+        Aggiungi("TipiCamere_Macro", "TipiCamere_Macro", "NumeroHotel", 1, "Sigla", "MARE", "TipoCamera", "DBL")
+        Clic(F.Button22)
+
+        Dim Gruppo As Integer = Riga(0, "MARE")
+        Assert.Equal(Gruppo + 1, Riga(1, "DBL"))
+        Assert.Equal({"1", "1", "2"}, {Cella(Gruppo, Stasera()), Cella(Gruppo, Stasera() + 1), Cella(Gruppo, Stasera() + 2)})
+        Assert.Equal("1", Cella(Riga(1, "Libere"), Stasera()))
+    End Sub
+
+    ' The event rows show an event of level 1 on the last day shown; one on the day after, which
+    ' the query still reads, is not shown.
+    <Fact>
+    Public Sub VistaPerTipologieMostraGliEventiFinoAllUltimoGiorno()
+        Aggiungi("Colori", "Colori", "NumeroHotel", 1, "NTerminale", 0, "Codice", 0, "Tipo", "CALEN", "Utente", "VDEVEN", "A", 1)
+        Aggiungi("Manifestazioni", "Manifestazioni", "NumeroHotel", 1, "AMC", Format(Today.AddDays(28), "yyyyMMdd"), "Livello", 1, "Rosso", 255, "Verde", 200, "Blu", 0, "DescrEstesa", "FIERA")
+        Aggiungi("Manifestazioni", "Manifestazioni", "NumeroHotel", 1, "AMC", Format(Today.AddDays(29), "yyyyMMdd"), "Livello", 1, "Rosso", 255, "Verde", 200, "Blu", 0, "DescrEstesa", "SAGRA")
+        Clic(F.Button22)
+
+        Assert.Equal("FIERA", Cella(1, F.DataGridView1.ColumnCount - 1))
     End Sub
 
     ' The date change keeps the view it finds: by room the booking moves one column to the left;
