@@ -36,9 +36,9 @@ Partial Module SPHERA_Routine
         End If
 
         ' If there is no book file, the routine does nothing and shows no message.
-        If Dir("Book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
+        If Dir("Book" & Environ("PCLocal") & ".pss") <> "" Then
 
-            FileOpen(215, "Book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
+            FileOpen(215, "Book" & Environ("PCLocal") & ".pss", OpenMode.Input)
             If EOF(215) = False Then
                 Riga = LineInput(215)
                 NumC = 1
@@ -231,13 +231,12 @@ Partial Module SPHERA_Routine
                             'Riassegnazione Num. Camera Ditta_Intestataria
                             RS_Ditta_Intestataria.FindFirst("NumeroHotel = " & HotelRif & " and CodiceCliente = " & RS_Scheda_Cliente.Fields("NumeroProgressivo").Value)
 
-                            ' Only the first matching Ditta_Intestataria record is updated here.
-                            ' The reservation branch updates all of them.
-                            If RS_Ditta_Intestataria.NoMatch = False Then
+                            Do While RS_Ditta_Intestataria.NoMatch = False
                                 RS_Ditta_Intestataria.Edit()
                                 RS_Ditta_Intestataria.Fields("NumeroCamera").Value = NuovaCamera
                                 RS_Ditta_Intestataria.Update()
-                            End If
+                                RS_Ditta_Intestataria.FindNext("NumeroHotel = " & HotelRif & " and CodiceCliente = " & RS_Scheda_Cliente.Fields("NumeroProgressivo").Value)
+                            Loop
 
 
                             'Riassegnazione Num. Camera Arrangiamento

@@ -41,6 +41,7 @@ Partial Module SPHERA_Routine
                 ' "Clienti".
                 Riga = Microsoft.VisualBasic.Mid(Riga, 2, InStr(Riga, "]") - 6)
                 NomeDB = Riga
+                If Not MyDB Is Nothing Then MyDB.Close()
                 ' SHDATI is joined directly to the name, so it must end with a path separator.
                 If Dir(Environ("SHDATI") & NomeDB & ".MDB") > "" Then
                     MyDB = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & NomeDB & ".MDB")
@@ -69,6 +70,7 @@ Partial Module SPHERA_Routine
 
         ' The last line read inside the loop sets EOF before it is handled, so it is processed
         ' here.
+        ErroreGen = 0
         NomeTabella = TagliaTesto(Riga, 1)
         DBTab = MyDB.TableDefs(NomeTabella)
         If ErroreGen = 3265 Then
@@ -81,6 +83,7 @@ Partial Module SPHERA_Routine
             DBTab.Fields.Append(DBTab.CreateField(TagliaTesto(Riga, 2), Val(TagliaTesto(Riga, 3)), Val(TagliaTesto(Riga, 4))))
         End If
         FileClose(IDFile)
+        MyDB.Close()
 
         Exit Sub
 

@@ -43,6 +43,18 @@ Public Class ArchiviTests
         Assert.False(F.Button6.Visible)
     End Sub
 
+    ' A schema whose last table has two fields: the last line adds its second field.
+    <Fact>
+    Public Sub UnoSchemaCheFinisceConUnaTabellaDiDueCampiLiCreaEntrambi()
+        Dim Cartella As String = NuovaCartella()
+        Environment.SetEnvironmentVariable("SHDATI", Cartella)
+        File.WriteAllLines(Cartella & "PROVA.DBT", {"[Prova.MDB]", "Prova,NumeroHotel,4,0,", "Prova,Nome,10,50,"})
+
+        SPHERA.CreazioneDatabase1(Cartella & "PROVA")
+
+        Assert.Empty(Leggi("Prova", "Select Nome From Prova", "Nome"))
+    End Sub
+
     <Fact>
     Public Sub TMAggiungeUnTestoNuovoERispondeNellaLinguaScelta()
         SPHERA.SHLingua = "I"

@@ -73,17 +73,30 @@ Public Class MenuTests
 
         Assert.Equal({"103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
         Assert.Equal({"7", "7", ""}, {Numero(F, "103", 1), Numero(F, "103", 2), Numero(F, "101", 1)})
+
+        ' A workstation written with a leading zero: the move file is read under the name it was written.
+        Environment.SetEnvironmentVariable("PCLocal", "01")
+        Seleziona(F, "103", 1, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "102", 1)
+
+        Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.False(File.Exists("Book01.pss"))
     End Sub
 
     <Fact>
     Public Sub SpostaDiUnOspitePortaLeSueNottiNellaCameraCliccata()
         Ospite(3, "102", "GIALLI")
+        For Conto As Integer = 1 To 2
+            Aggiungi("Ditta_Intestataria", "Ditta_Intestataria", "NumeroHotel", 1, "CodiceCliente", 3, "NumeroConto", Conto, "NumeroCamera", "102", "CodiceDittaAbituale", 0, "RagioneSociale", "DITTA " & Conto)
+        Next
         Clic(F.Button3)
         Seleziona(F, "102", 0, 2)
         Scegli(F, "Sposta")
         Clicca(F, "103", 0)
 
         Assert.Equal({"103"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 3", "NumeroCamera"))
+        Assert.Equal({"103", "103"}, Leggi("Ditta_Intestataria", "Select * From Ditta_Intestataria Where CodiceCliente = 3", "NumeroCamera"))
         Assert.Equal({"3", "3", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "102", 0), Numero(F, "102", 1)})
     End Sub
 
