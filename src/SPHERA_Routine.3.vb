@@ -268,7 +268,7 @@
                         End If
                         ' The name is laid out 3 characters per night after a leading space, so it
                         ' reads across consecutive days: " ABCDE" gives " AB", then "CDE", and
-                        ' then starts again.
+                        ' then starts again. A shorter last piece is padded to 3 characters.
                         Offset = 1
                         DataA = RsCamere.Fields("DataArrivo").Value
                         StrDataA = RsCamere.Fields("DataPartenza").Value
@@ -351,7 +351,7 @@
                                         ' components, e.g. 7 as "007".
                                         StringaUso = Left(StringaUso, Var - 1) & TipoPrenotazione & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & StrCodice & Right(StringaCodice, (31 - Var) * 5)
-                                        StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS, Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
+                                        StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS & "  ", Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
                                         StringaPBS = Left(StringaPBS, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaPBS, (31 - Var) * 3)
                                         StringaPvS = Left(StringaPvS, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaPvS, (31 - Var) * 3)
                                         StringPg1S = Left(StringPg1S, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringPg1S, (31 - Var) * 3)
@@ -372,6 +372,7 @@
                             Else
                                 ' When the stay continues past this month, mark to the month's
                                 ' last day, then restart on day 1 of the next month.
+                                If Bisestile(AnnoA) And MeseA = 2 Then GiorniMese(2) = 29 Else GiorniMese(2) = 28
                                 For Var = Val(GiorA) To GiorniMese(Val(MeseA))
                                     If FlagCA = "0" Then
                                         StringaUso = Left(StringaUso, Var - 1) & " " & Right(StringaUso, 31 - Var)
@@ -383,14 +384,18 @@
                                     Else
                                         StringaUso = Left(StringaUso, Var - 1) & TipoPrenotazione & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & StrCodice & Right(StringaCodice, (31 - Var) * 5)
-                                        StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS, Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
+                                        StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS & "  ", Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
                                         StringaPBS = Left(StringaPBS, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaPBS, (31 - Var) * 3)
                                         StringaPvS = Left(StringaPvS, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaPvS, (31 - Var) * 3)
                                         StringPg1S = Left(StringPg1S, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringPg1S, (31 - Var) * 3)
                                     End If
                                     Offset = Offset + 3
                                     If Offset > Len(StringaClientiUS) Then
-                                        StringaClientiUS = "  " & RsScheda.Fields("NomeCliente").Value.ToString.Trim
+                                        If RsClienti.NoMatch = False And ParamGenerali(52) = "N" Then
+                                            StringaClientiUS = " " & RsClienti.Fields("NomeCliente").Value.ToString.Trim
+                                        Else
+                                            StringaClientiUS = " " & RsScheda.Fields("NomeCliente").Value.ToString.Trim
+                                        End If
                                         Offset = 1
                                     End If
                                 Next
@@ -523,9 +528,10 @@
                             ' When the room came from an allotment of another room type, that
                             ' type's row (keyed by StringaOld) is loaded too, so its Allotment
                             ' counter can be adjusted. A missing row is created the same way as
-                            ' the booked type's row.
+                            ' the booked type's row, with the allotment type's own Quantita.
                             ManTipi.FindFirst("NumeroHotel = " & HotelCam & " and AMT = '" & Amt & StringaOld & "'")
                             If ManTipi.NoMatch Then
+                                RecManTipi.FindFirst("NumeroHotel = " & HotelCam & " and Sigla = '" & StringaOld.Trim & "'")
                                 ManTipi.AddNew()
                                 ManTipi.Fields("NumeroHotel").Value = HotelCam
                                 ManTipi.Fields("AMT").Value = Amt & StringaOld 'inserimento codice su 5 bytes
@@ -539,7 +545,7 @@
                                     ' Quantita free and 0 in the other counters. Each day is a
                                     ' 5-character right-aligned number, e.g. 12 becomes "   12",
                                     ' and 31 days fill 155 characters.
-                                    LibereRIS = Left(LibereRIS, (Var - 1) * 5) & Space(5 - Len(QuantCameraT.ToString.Trim)) & QuantCameraT.ToString.Trim & Right(LibereRIS, (31 - Var) * 5)
+                                    LibereRIS = Left(LibereRIS, (Var - 1) * 5) & Space(5 - Len(RecManTipi.Fields("Quantita").Value.ToString.Trim)) & RecManTipi.Fields("Quantita").Value.ToString.Trim & Right(LibereRIS, (31 - Var) * 5)
                                     OccRis = Left(OccRis, (Var - 1) * 5) & "    0" & Right(OccRis, (31 - Var) * 5)
                                     ConfRis = Left(ConfRis, (Var - 1) * 5) & "    0" & Right(ConfRis, (31 - Var) * 5)
                                     OpzRis = Left(OpzRis, (Var - 1) * 5) & "    0" & Right(OpzRis, (31 - Var) * 5)

@@ -70,8 +70,7 @@ Partial Module SPHERA_Routine
             RSSC.Fields("NumeroComponente").Value = IndiceAlloggio
             IndiceAlloggio = IndiceAlloggio + 1
             ' Only component 1 of each room paints the grid, unless ActivePwd holds "|", in which
-            ' case every record does. Records whose Partito is not "N" are numbered but not
-            ' painted.
+            ' case every record does. Only records whose Partito is "N" are numbered and painted.
             If (RSSC.Fields("NumeroComponente").Value = 1 Or InStr(ActivePwd, "|") > 0) And RSSC.Fields("Partito").Value = "N" Then
                 ' =========================================================
                 'Trova il colore dell'agenzia/ditta o del tipo di cliente
@@ -148,7 +147,7 @@ Partial Module SPHERA_Routine
                 ' only when RSCMC matches it.
                 TipoColoreStringa1 = Trim(CercaTipoColore(RSSC.Fields("Commento").Value))
                 If Trim(TipoColoreStringa1) > "" Then
-                    RSCMC.FindFirst("Tipo = 'TOCCUP' and Utente = '" & Replace(TipoColoreStringa1, "'", "''") & "' and Codice = 0")
+                    RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'TOCCUP' and Utente = '" & Replace(TipoColoreStringa1, "'", "''") & "' and Codice = 0")
                     If Not RSCMC.NoMatch Then
                         R_Appcnfin = RSCMC.Fields("R").Value
                         G_Appcnfin = RSCMC.Fields("G").Value
@@ -471,7 +470,7 @@ Partial Module SPHERA_Routine
             RSSC.Update(1, 0)
             ' FindNext searches onward from the current record, so the room grouping from the
             ' ORDER BY still holds.
-            RSSC.FindNext("NumeroHotel = " & HotelRif & " and NumeroProgressivo > 0 and Partito <> 'S'")
+            RSSC.FindNext("NumeroHotel = " & HotelRif & " and NumeroProgressivo > 0 and Partito = 'N'")
         End While
         DBSC.Close()
         '

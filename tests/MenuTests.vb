@@ -100,6 +100,41 @@ Public Class MenuTests
         Assert.Equal({"3", "3", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "102", 0), Numero(F, "102", 1)})
     End Sub
 
+    ' A room of booking 11 drawn from an allotment of type SGL (one room): the SGL month row that
+    ' its counts create holds the one SGL room free, not the three DBL ones.
+    <Fact>
+    Public Sub UnaCameraDaAllotmentDiAltroTipoCreaLaRigaDelSuoTipo()
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "SGL", "Tipologia", "C", "Quantita", 1)
+        Aggiungi("RifAllot_Prenotazione", "RifAllot_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", 11, "NumeroCamera", "102", "TipoCameraAll", "SGL")
+        Prenota(11, "102", "VERDI", Stato:="D")
+
+        Dim Libere As String = Leggi("Disponibilita", "Select * From DisponibilitàTipi Where AMT = '" & Left(Amg(1), 6) & "SGL'", "Libere").Single()
+        Assert.Equal("    1", Left(Libere, 5))
+    End Sub
+
+    ' VERDI for the nights of the 30th of January to the 2nd of February: the name goes on over
+    ' the month end as over any other night, " VE", "RDI", " VE", "RDI".
+    <Fact>
+    Public Sub UnaPrenotazioneACavalloDelMeseContinuaIlNome()
+        Dim Anno As Integer = Today.Year + 1
+        Prenota(12, "103", "VERDI", (DateSerial(Anno, 1, 30) - Today).Days, (DateSerial(Anno, 2, 3) - Today).Days)
+
+        Dim Cliente As Func(Of String, String) = Function(Mese) Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Anno & Mese & "103'", "Cliente").Single()
+        Assert.Equal(" VERDI", Mid(Cliente("01"), 88, 6))
+        Assert.Equal(" VERDI", Left(Cliente("02"), 6))
+    End Sub
+
+    ' ROSSI for the nights of the 12th and 13th of January, then NERI for the 10th and 11th: NERI's
+    ' last piece of name, "RI", keeps its 3 characters, so ROSSI's nights stay in place.
+    <Fact>
+    Public Sub UnNomeCortoNonSpostaLeNottiDopo()
+        Dim Anno As Integer = Today.Year + 1
+        Prenota(12, "103", "ROSSI", (DateSerial(Anno, 1, 12) - Today).Days, (DateSerial(Anno, 1, 14) - Today).Days)
+        Prenota(13, "103", "NERI", (DateSerial(Anno, 1, 10) - Today).Days, (DateSerial(Anno, 1, 12) - Today).Days)
+
+        Assert.Equal(" NERI  ROSSI", Mid(Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Anno & "01103'", "Cliente").Single(), 28, 12))
+    End Sub
+
     <Fact>
     Public Sub InvertiPoiUnClicSuUnAltraPrenotazioneScambiaLeCamere()
         Prenota(8, "102", "BIANCHI")
@@ -159,10 +194,10 @@ Friend Module Calendario
         Aggiungi("Contatori", "Contatori", "NumeroHotel", 1, "ClientiCasa", 0)
     End Sub
 
-    ' A confirmed booking for two in a room, from tomorrow for two nights.
-    Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String, Optional ByVal Dal As Integer = 1, Optional ByVal Al As Integer = 3)
-        Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", "C", "NomeCliente", Nome, "Ditta", "", "Agenzia", "", "DataScadenza", "", "CodiceCliente", 0, "Commento", "", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0, "CodiceAgente", 0, "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
-        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(Dal), "DataPartenza", Amg(Al), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", "C", "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
+    ' A booking for two in a room, confirmed unless Stato says otherwise, from tomorrow for two nights.
+    Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String, Optional ByVal Dal As Integer = 1, Optional ByVal Al As Integer = 3, Optional ByVal Stato As String = "C")
+        Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", Stato, "NomeCliente", Nome, "Ditta", "", "Agenzia", "", "DataScadenza", "", "CodiceCliente", 0, "Commento", "", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0, "CodiceAgente", 0, "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
+        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(Dal), "DataPartenza", Amg(Al), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", Stato, "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
         SPHERA.AggDispoMon("P", Numero, 1)
     End Sub
 
