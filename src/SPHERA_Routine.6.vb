@@ -88,7 +88,9 @@ Partial Module SPHERA_Routine
                 wCodiceGiorno = Space(5 - Len(Trim(Str(RSspo.Fields("NumeroProgressivo").Value)))) & Trim(Str(RSspo.Fields("NumeroProgressivo").Value))
                 wUsoSettimana = Trim(CercaTipoColore(RSspo.Fields("Commento").Value))
                 wCognome = " " & Trim(RSspo.Fields("NomeCliente").Value)
-                wCognome = wCognome
+                ' Padded to whole 3-character slots: a shorter last slot shortened Cliente and moved
+                ' the days after it.
+                wCognome = wCognome & Space((3 - Len(wCognome) Mod 3) Mod 3)
                 wClienteGiorno = 1
 
                 wGiornoArrivo = RSspo.Fields("DataArrivo").Value
@@ -440,6 +442,7 @@ Partial Module SPHERA_Routine
         GRCli.Close()
         GRDite.Close()
         GRDit.Close()
+        Grp.Close()
 
     End Sub
 

@@ -117,7 +117,9 @@ Partial Module SPHERA_Routine
                 ' The leading space makes the name start with a blank when laid out in 3-character
                 ' cells. " Abcde" paints " Ab", then "cde", then wraps back to " Ab".
                 DescMonitor = " " & Trim(RS.Fields("NomeCliente").Value)
-                DescMonitor = DescMonitor
+                ' Padded to whole 3-character slots: a shorter last slot shortened Cliente and moved
+                ' the days after it.
+                DescMonitor = DescMonitor & Space((3 - Len(DescMonitor) Mod 3) Mod 3)
                 Posizione = 1
 
                 TestoArrivo = RS.Fields("DataArrivo").Value
@@ -476,6 +478,7 @@ Partial Module SPHERA_Routine
         DBSC.Close()
         DBTC.Close()
         DBNC.Close()
+        DBDC.Close()
 
     End Sub
 

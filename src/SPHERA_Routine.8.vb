@@ -240,7 +240,7 @@ Partial Module SPHERA_Routine
                         ' and the parameter is "N". Otherwise the booking holder is used. The
                         ' leading space makes the first night's 3-character slice start with a
                         ' blank.
-                        If Not RS.NoMatch And ParamGenerali(TM("No rooming listi sul planning")) = "N" Then
+                        If Not RS.NoMatch And ParamGenerali(52) = "N" Then
                             RC = " " & Trim(RS.Fields("NomeCliente").Value)
                         Else
                             RC = " " & Trim(RST.Fields("NomeCliente").Value)

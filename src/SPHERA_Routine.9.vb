@@ -76,10 +76,10 @@ Partial Module SPHERA_Routine
         Dim appoggio2 As String
         Dim TipoPren As String = ""
 
-        ' The name uses Val, so an unset or non-numeric PCLocal reads book0.pss. Without the file
-        ' nothing happens.
-        If Dir$("Book" & Val(Environ("PCLocal")) & ".pss") <> "" Then
-            FileOpen(215, "Book" & Val(Environ("PCLocal")) & ".pss", OpenMode.Input)
+        ' The name is the one the calendar writes and the Kill below deletes, PCLocal as it is
+        ' set. Without the file nothing happens.
+        If Dir$("Book" & Environ("PCLocal") & ".pss") <> "" Then
+            FileOpen(215, "Book" & Environ("PCLocal") & ".pss", OpenMode.Input)
             If Not EOF(215) Then
                 ' Each line holds five comma-terminated fields: number, type ("O" for in-house),
                 ' room, arrival, and a fifth field passed along with the arrival. The arrival

@@ -14,6 +14,7 @@ Public Class ServiziTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete("IMPOSTAZIONI/1Parametri.txt")
         Chiudi()
     End Sub
 
@@ -55,6 +56,45 @@ Public Class ServiziTests
             Assert.Equal(Space(27) & " BIANCHI  NERI ", Left(Leggi("Disponibilita", Monitor, "Cliente").Single(), 42))
             Dim Libere As String = Leggi("Disponibilita", "Select * From DisponibilitàTipi Where AMT = '" & Mese & "DBL'", "Libere").Single()
             Assert.Equal("    1    1    1    1    1    2    2    2    2    2    1    1", Mid(Libere, 46, 60))
+        Next
+    End Sub
+
+    ' Setting 52 "S" (no rooming list on the plan): NERI's booking shows its holder, not VERDI of
+    ' the room's guest list.
+    <Fact>
+    Public Sub RipristinoColParametro52MostraIlTitolareDellaPrenotazione()
+        File.WriteAllLines("IMPOSTAZIONI/1Parametri.txt", {"S,52,", "N,90,"})
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "DBL", "Tipologia", "C", "Quantita", 2)
+        Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", "101", "TipoCamera", "DBL")
+        Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", 7, "TipoPrenotazione", "C", "NomeCliente", "NERI",
+                 "Ditta", " ", "Agenzia", " ", "DataScadenza", " ", "Commento", " ", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0)
+        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", 7, "TipoPrenotazione", "C", "TipoCamera", "DBL",
+                 "NumeroCamera", "101", "QuantitàCamere", 1, "NumeroPersone", 2, "DataArrivo", Giorno(13), "DataPartenza", Giorno(15))
+        Aggiungi("ListaClienti_Prenotazione", "ListaClienti_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", 7, "NumeroCamera", "101", "NomeCliente", "VERDI")
+
+        Clic(F.Button11)
+
+        Assert.Equal(" NERI ", Mid(Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Left(Giorno(1), 6) & "101'", "Cliente").Single(), 37, 6))
+    End Sub
+
+    ' "Mantiene le camere partite": NERI, departed, is kept on the plan of 101 (guests) and 102
+    ' (guests' history) for the 10th and 11th, each day three characters of " NERI ", the row at
+    ' its full length.
+    <Fact>
+    Public Sub RipristinoMantieneLeCamerePartite()
+        File.WriteAllLines("IMPOSTAZIONI/1Parametri.txt", {"S,Mantiene le camere partite,"})
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "DBL", "Tipologia", "C", "Quantita", 2)
+        For Each Camera As String In {"101", "102"}
+            Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", Camera, "TipoCamera", "DBL")
+            Aggiungi(If(Camera = "101", "Scheda_Cliente", "SchedaStoricoClienti"), "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", 5, "NumeroCamera", Camera, "NomeCliente", "NERI", "Partito", "S",
+                     "DataArrivo", Giorno(10), "DataPartenza", Giorno(12), "DataPartenzaReale", Giorno(12), "CodiceAgenzia", 0, "TipoCliente", " ", "Commento", " ")
+        Next
+
+        Clic(F.Button11)
+
+        For Each Camera As String In {"101", "102"}
+            Dim Cliente As String = Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Left(Giorno(1), 6) & Camera & "'", "Cliente").Single()
+            Assert.Equal(Space(27) & " NERI " & Space(60), Cliente)
         Next
     End Sub
 
