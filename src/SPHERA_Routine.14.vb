@@ -24,7 +24,7 @@ Partial Module SPHERA_Routine
         Dim DataInizio, DataFine, Utente As String
         Dim Indice, IndiceMese, IndiceAnno As Integer
         Dim LibereGG, OccupateGG, Tipo, NumeroCamere, Ditta As Integer
-        Dim i, GG, j As Integer
+        Dim i, GG, j, Ctrl As Integer
         Dim Month, OcLi As String
         Dim Useco$
         Dim Uso, CodMon, CliMon, CodiceScr, Cliente, RosMon, VerMon, BlueMon, TipoColore As String
@@ -57,9 +57,9 @@ Partial Module SPHERA_Routine
 
         ' Colour priority: usual company (DOCCUP), then agency (AOCCUP), then customer type
         ' (TOCCUP), then generic OCCUP, then white 255,255,255. The company step applies only when
-        ' a Ditta_Intestataria row exists.
+        ' a Ditta_Intestataria row exists; with no guest row for Codice no colour is looked up.
         RSDitta.FindFirst("NumeroHotel = " & HotelRif & " and CodiceCliente = " & Codice)
-        If Not RSDitta.NoMatch Then
+        If Not RSDitta.NoMatch And RSPren.RecordCount > 0 Then
             RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'DOCCUP' and Utente = 'SFONDO' and Codice = " & RSDitta.Fields("CodiceDittaAbituale").Value)
             If Not RSCMC.NoMatch Then
                 Rosso = RSCMC.Fields("R").Value
@@ -93,7 +93,7 @@ Partial Module SPHERA_Routine
                     End If
                 End If
             End If
-        Else
+        ElseIf RSPren.RecordCount > 0 Then
             RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'AOCCUP' and Utente = 'SFONDO' and Codice = " & RSPren.Fields("CodiceAgenzia").Value)
             If Not RSCMC.NoMatch Then
                 Rosso = RSCMC.Fields("R").Value
@@ -382,7 +382,8 @@ Partial Module SPHERA_Routine
             IndiceAnno = aa1
 
             ' The room number leads to its room type, and the room type gives Quantita. Quantita
-            ' seeds the free count of a new month row.
+            ' seeds the free count of a new month row. A room with no NumeriCamere row changes no
+            ' count.
             RSRout.FindFirst("NumeroHotel = " & Ditta & " and NumeroCamera = '" & Replace(Trim(RSPren.Fields("NumeroCamera").Value), "'", "''") & "'")
             RSTip.FindFirst("NumeroHotel = " & Ditta & " and Sigla = '" & Replace(Trim(RSRout.Fields("TipoCamera").Value), "'", "''") & "'")
 
@@ -392,7 +393,7 @@ Partial Module SPHERA_Routine
             ' Each booking moves exactly one room per day.
             Tipo = 1
             NumeroCamere = RSTip.Fields("Quantita").Value
-            Do While aa1 < aa2 Or aa1 = aa2 And mm1 < mm2 Or aa1 = aa2 And mm1 = mm2 And GG1 < GG2 Or aa1 = aa2 And mm1 = mm2 And GG1 = GG2
+            Do While Not RSRout.NoMatch And (aa1 < aa2 Or aa1 = aa2 And mm1 < mm2 Or aa1 = aa2 And mm1 = mm2 And GG1 < GG2 Or aa1 = aa2 And mm1 = mm2 And GG1 = GG2)
                 Month = Trim(Str(aa1))
                 If mm1 < 10 Then
                     Month = Month & "0" & Trim(Str(mm1))
@@ -448,6 +449,7 @@ Partial Module SPHERA_Routine
                         Occupate = Left(Occupate, (GG - 1) * 5) & Space(5 - Len(Trim(Str(OccupateGG)))) & Trim(Str(OccupateGG)) & Right(Occupate, (31 - GG) * 5)
                     Next GG
                     GG1 = GG2
+                    Ctrl = 1
                 End If
                 ' An earlier month is filled to its last day, then the date moves to day 1 of the
                 ' next month.
@@ -485,7 +487,7 @@ Partial Module SPHERA_Routine
                 RSDMon.Fields("Opzionate").Value = Opzionate
                 RSDMon.Fields("Allotment").Value = Allot
                 RSDMon.Update(1)
-                If GG1 = GG2 And mm1 = mm2 And aa1 = aa2 Then
+                If GG1 = GG2 And mm1 = mm2 And aa1 = aa2 And Ctrl = 1 Then
                     GG2 = GG1 - 1
                 End If
 

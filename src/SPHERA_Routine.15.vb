@@ -205,7 +205,7 @@ Partial Module SPHERA_Routine
         RS1 = DB1.OpenRecordset("Select * from Ditta_Intestataria Where " & Filtro, DAO.RecordsetTypeEnum.dbOpenDynaset)
 
         DB2 = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") & "DitteAbituali.MDB")
-        RS2 = DB2.OpenRecordset("Select * from DitteAbituali Where " & Filtro, DAO.RecordsetTypeEnum.dbOpenDynaset)
+        RS2 = DB2.OpenRecordset("Select * from DitteAbituali Where NumeroHotel = 1", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
         RS.FindFirst(Filtro & " and NumeroPrenotazione = " & Codice1)
         If RS.NoMatch = False Then

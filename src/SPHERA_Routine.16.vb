@@ -103,8 +103,6 @@ Partial Module SPHERA_Routine
                         Else
                             RsRegistrazione.Fields("Codice").Value = "1" & Codice2.ToString("00000")
                         End If
-
-                        RsRegistrazione.Fields("Codice").Value = "2" & Codice2.ToString("00000")
                         RsRegistrazione.Update()
                         RsRegistrazione.FindNext(SQL)
                     Loop
@@ -315,7 +313,7 @@ Partial Module SPHERA_Routine
 
         ' Only the form's direct controls are visited. Controls inside containers keep their text.
         For Each Ctrl As Control In Nome.Controls
-            RsA.FindFirst("Testo1 = '" & Sistema(Ctrl.Text, False) & "'")
+            RsA.FindFirst("Testo1 = '" & Replace(Sistema(Ctrl.Text, False), "´", "''") & "'")
             If RsA.NoMatch = False Then
                 ' An SHLingua outside these codes leaves the caption unchanged.
                 Select Case SHLingua

@@ -202,6 +202,7 @@ Partial Module SPHERA_Routine
             RMon.Fields("Blue").Value = Blue
             RMon.Update()
         Loop
+        DMon.Close()
 
     End Sub
 

@@ -226,15 +226,14 @@ Partial Module SPHERA_Routine
             ' clash.
             RsScheda = DBscheda.OpenRecordset("Select NumeroProgressivo,NumeroPrenotazione From Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Camera & "' and Partito <> 'S' and DataArrivo < '" & DF & "' and DataPartenza > '" & DI & "'", DAO.RecordsetTypeEnum.dbOpenDynaset)
             If RsScheda.RecordCount > 0 Then
-                CtrlDispo3 = 0
                 RsScheda.FindFirst("NumeroProgressivo > 0")
                 While Not RsScheda.NoMatch
                     Messaggio = "Trovato Cliente n. "
                     StrApp = TM(Messaggio) & RsScheda.Fields("NumeroProgressivo").Value
                     ' A stay belonging to Codice, by guest number or by a booking number above 0,
-                    ' puts the result back to 1 whatever was found before it.
-                    If RsScheda.Fields("NumeroProgressivo").Value = Codice Or (RsScheda.Fields("NumeroPrenotazione").Value = Codice And Codice > 0) Then
-                        CtrlDispo3 = 1
+                    ' is not a conflict; any other stay sets the result to 0.
+                    If Not (RsScheda.Fields("NumeroProgressivo").Value = Codice Or (RsScheda.Fields("NumeroPrenotazione").Value = Codice And Codice > 0)) Then
+                        CtrlDispo3 = 0
                     End If
                     RsScheda.FindNext("NumeroProgressivo > 0")
                 End While
@@ -293,7 +292,7 @@ Partial Module SPHERA_Routine
                 Case 0
                     If Carattere = "'" Then
                         ' An apostrophe becomes an acute accent so the text can sit inside a
-                        ' quoted query criterion, as TM uses it.
+                        ' quoted query criterion; TM turns it back into a doubled apostrophe.
                         S2 = S2 + "´"
                     Else
                         S2 = S2 + Carattere
@@ -388,7 +387,7 @@ Partial Module SPHERA_Routine
         With RsLingua
             ' Sistema trims Testo in place, so the caller's variable and a Testo1 added below lose
             ' edge spaces, while the text returned on no match keeps them.
-            .FindFirst("Testo1 = '" & Sistema(Testo, 0) & "'")
+            .FindFirst("Testo1 = '" & Replace(Sistema(Testo, 0), "´", "''") & "'")
         End With
         If Not RsLingua.NoMatch Then
             Select Case SHLingua

@@ -18,22 +18,22 @@ Partial Module SPHERA_Routine
                 ' Doubling apostrophes keeps the text one quoted literal in the FindFirst
                 ' criteria.
                 RSm.FindFirst("Testo1 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
             Case "UK"
                 RSm.FindFirst("Testo2 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
             Case "D"
                 RSm.FindFirst("Testo3 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
             Case "F"
                 RSm.FindFirst("Testo4 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
             Case "E"
                 RSm.FindFirst("Testo5 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
             Case "HR"
                 RSm.FindFirst("Testo6 = '" & Replace(Testo, "'", "''") & "'")
-                TM1 = RSm.Fields("Testo1").Value
+                If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
         End Select
         wsM.Close()
         ' A stored "?" (spaces ignored) marks an untranslated entry, so the caller's text is

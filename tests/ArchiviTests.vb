@@ -60,6 +60,10 @@ Public Class ArchiviTests
         SPHERA.SHLingua = "I"
         Assert.Equal("Camera pulita", SPHERA.TM("Camera pulita"))
         Assert.Equal(1, Leggi("Multilingua", "Select * From Multilingua Where Testo1 = 'Camera pulita'", "Testo1").Count)
+        ' A text with an apostrophe is found again, not added once more.
+        Assert.Equal("L'arrivo", SPHERA.TM("L'arrivo"))
+        Assert.Equal("L'arrivo", SPHERA.TM("L'arrivo"))
+        Assert.Equal(1, Leggi("Multilingua", "Select * From Multilingua Where Testo1 = 'L''arrivo'", "Testo1").Count)
 
         Aggiungi("Multilingua", "Multilingua", "NumeroHotel", 1, "Testo1", "Arrivi", "Testo2", "Arrivals")
         SPHERA.SHLingua = "UK"

@@ -58,6 +58,18 @@ Public Class ComandiTests
         Assert.Equal({"Arrivi"}, File.ReadAllLines("SS" & SPHERA.PCLocal))
     End Sub
 
+    ' In English, a command that the translations do not list is looked up as typed.
+    <Fact>
+    Public Sub ComandoInIngleseSenzaTraduzioneCercaIlDizionario()
+        Aggiungi("Multilingua", "Multilingua", "NumeroHotel", 1, "Testo1", "Riduci", "Testo2", "Minimize")
+        Aggiungi("Dizionario", "Dizionario", "Comando", "clienti", "Operazione", "UT Clienti")
+        Dim F = Finestra()
+        SPHERA.SHLingua = "UK"
+
+        Assert.True(Avvia("APPLICAZIONI/HUTApp.exe", Sub() Digita(F, "clienti")))
+        Assert.Equal(FormWindowState.Normal, F.WindowState)
+    End Sub
+
     <Fact>
     Public Sub ComandoSconosciutoNonScriveFileEDiceDiRiprovare()
         Dim F = Finestra()

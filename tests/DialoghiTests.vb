@@ -123,4 +123,33 @@ Public Class DialoghiTests
         Assert.Empty(Leggi("Scheda_Cliente", "Select * From Scheda_Cliente", "NomeCliente"))
         Assert.Equal({"C"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione", "TipoPrenotazione"))
     End Sub
+
+    ' A quick check-in in hotel 2 bills the booking's regular company (kept under hotel 1) with its
+    ' address.
+    <Fact>
+    Public Sub CheckInVeloceInUnAltroHotelIntestaLaDittaAbituale()
+        SPHERA.HotelRif = 2
+        Aggiungi("DitteAbituali", "DitteAbituali", "NumeroHotel", 1, "Codice", 4, "RagioneSociale", "ACME", "Indirizzo", "VIA ROMA 1", "CAP", "00100", "Localita", "ROMA", "Provincia", "RM", "Nazione", "I", "PartitaIva", "01234567890", "CodiceFiscale", "01234567890", "CodicePA", "ABC123", "SPPA", "N", "EMailPec", "")
+        Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 2, "NumeroPrenotazione", 7, "TipoPrenotazione", "C", "NomeCliente", "ROSSI", "Ditta", "ACME", "Agenzia", "", "CodiceDitta", 4, "CodiceAgenzia", 0, "CodiceAgente", 0, "Commento", "", "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
+
+        SPHERA.CheckInVeloce(7, "201", 1, Giorno(1), Giorno(3))
+
+        Assert.Equal({"VIA ROMA 1"}, Leggi("Ditta_Intestataria", "Select * From Ditta_Intestataria Where NumeroHotel = 2", "Indirizzo"))
+    End Sub
+
+    ' A guest written on the plan (as a check-in does) takes a room on each night, the 1st of the
+    ' next month too; a code without a guest, or a guest without a room, changes no count.
+    <Fact>
+    Public Sub UnOspiteTogliUnaCameraOgniNotteAncheIlPrimoDelMese()
+        Dim k As Integer = DateSerial(Today.Year, Today.Month + 1, 0).Subtract(Today).Days
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", 5, "NumeroCamera", "101", "DataArrivo", Amg(k), "DataPartenza", Amg(k + 2), "NomeCliente", "VERDI", "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0, "CodiceClienteAbituale", 0)
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", 6, "NumeroCamera", "", "DataArrivo", Amg(k), "DataPartenza", Amg(k + 2), "NomeCliente", "BLU", "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 0, "CodiceClienteAbituale", 0)
+
+        SPHERA.AggDispoMonO("O", 5, 1)
+        Assert.Equal({2, 2}, {Libere(k), Libere(k + 1)})
+
+        SPHERA.AggDispoMonO("O", 99, 1)
+        SPHERA.AggDispoMonO("O", 6, 1)
+        Assert.Equal({2, 2}, {Libere(k), Libere(k + 1)})
+    End Sub
 End Class

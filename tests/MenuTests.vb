@@ -98,6 +98,16 @@ Public Class MenuTests
         Assert.Equal({"103"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 3", "NumeroCamera"))
         Assert.Equal({"103", "103"}, Leggi("Ditta_Intestataria", "Select * From Ditta_Intestataria Where CodiceCliente = 3", "NumeroCamera"))
         Assert.Equal({"3", "3", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "102", 0), Numero(F, "102", 1)})
+
+        ' Refused: 102 now holds NERI, beside a guest of booking 3 (the moving guest's number).
+        Ospite(4, "102", "NERI")
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", 5, "NumeroCamera", "102", "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", "BIANCHI", "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 3, "CodiceClienteAbituale", 0)
+        Clic(F.Button3)
+        Seleziona(F, "103", 0, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "102", 0)
+
+        Assert.Equal({"103"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 3", "NumeroCamera"))
     End Sub
 
     ' A room of booking 11 drawn from an allotment of type SGL (one room): the SGL month row that
