@@ -30,6 +30,7 @@ Partial Module SPHERA_Routine
                 Else
                     CameraFissa = 0
                 End If
+                DBCA.Close()
             Else
                 CameraFissa = 0
             End If
@@ -53,6 +54,7 @@ Partial Module SPHERA_Routine
                 Else
                     CameraFissa = 0
                 End If
+                DBCA.Close()
             Else
                 CameraFissa = 0
             End If
@@ -139,6 +141,8 @@ Partial Module SPHERA_Routine
                 End If
             Loop
             FileClose(NumeroFile)
+            ' A key that no line holds reads as "N", as a missing file does.
+            If Stessi = 0 Then Titolo = "N"
 
             ParamGenerali = Microsoft.VisualBasic.Left(Titolo, 1)
         Else

@@ -24,6 +24,7 @@ Partial Module SPHERA_Routine
                 CodiceRed = DB4.Fields("R").Value
                 CodiceGreen = DB4.Fields("G").Value
                 CodiceBlue = DB4.Fields("B").Value
+                Db2.Close()
                 Exit Sub
             Else
                 ' After a per-user miss, the first character of Tipo1 is dropped before the
@@ -86,6 +87,7 @@ Partial Module SPHERA_Routine
                     DB5.FindNext("NumeroProgressivo > 0")
                 End While
             End If
+            DB1.Close()
         End If
 
         Db = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Camere_Prenotazione.mdb")
@@ -106,5 +108,6 @@ Partial Module SPHERA_Routine
             End If
             DB3.FindNext("NumeroPrenotazione > 0")
         End While
+        Db.Close()
     End Function
 End Module

@@ -180,7 +180,9 @@ Partial Module SPHERA_Routine
                             If Val(Mid(RSDispo.Fields("Codice").Value, 1 + (GiornoInt - 1) * 5, 5)) <> Codice And Val(Mid(RSDispo.Fields("Codice").Value, 1 + (GiornoInt - 1) * 5, 5)) <> CodPreno Then
                                 Prosegui = 0
                             Else
-                                If Mid(RSDispo.Fields("Uso").Value, GiornoInt, 1) > " " Then
+                                ' The day holds the booking's own code, so it passes, unless it is a
+                                ' guest's stay ("O"), whose code is a guest number.
+                                If Mid(RSDispo.Fields("Uso").Value, GiornoInt, 1) = "O" Then
                                     Prosegui = 0
                                 End If
                             End If
@@ -239,12 +241,12 @@ Partial Module SPHERA_Routine
         DBTipoCam = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "NumeriCamere.mdb")
         RSTipoCam = DBTipoCam.OpenRecordset("NumeriCamere", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
-        ' Both lookups match on the room number alone, with no NumeroHotel condition.
-        RSTipoCam.FindFirst("NumeroCamera = '" & Replace(Trim(Cam1), "'", "''") & "'")
+        ' Both lookups match the room number within HotelRif.
+        RSTipoCam.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(Trim(Cam1), "'", "''") & "'")
         If Not RSTipoCam.NoMatch Then
             TipoCamera1 = RSTipoCam.Fields("TipoCamera").Value
         End If
-        RSTipoCam.FindFirst("NumeroCamera = '" & Replace(Trim(Cam2), "'", "''") & "'")
+        RSTipoCam.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & Replace(Trim(Cam2), "'", "''") & "'")
         If Not RSTipoCam.NoMatch Then
             TipoCamera2 = RSTipoCam.Fields("TipoCamera").Value
         End If
@@ -389,6 +391,7 @@ Partial Module SPHERA_Routine
         Dim DBCamere As DAO.Database
         Dim RSCamere As DAO.Recordset
         Dim NotePref As String
+        Dim OperazRiga As String
 
 
         ' Setting "N" disables the export entirely.
@@ -426,7 +429,9 @@ Partial Module SPHERA_Routine
                         CtrlVett(k, 4) = NP
                         CtrlVett(k, 5) = Tipo
                         CtrlVett(k, 6) = Operaz
-                        CtrlVett(k, 7) = Trim(Sistema(RSPren.Fields("Preferenze").Value, 0))
+                        ' In parentheses the field goes as a copy: Sistema writes its ByRef
+                        ' argument back, which a field out of Edit refuses.
+                        CtrlVett(k, 7) = Trim(Sistema((RSPren.Fields("Preferenze").Value), 0))
                         k = 51
                     Else
                         k = k + 1
@@ -451,11 +456,11 @@ Partial Module SPHERA_Routine
                 RSCamere.FindFirst("NumeroPrenotazione = " & RSSchedaC.Fields("NumeroPrenotazione").Value)
                 If Not RSCamere.NoMatch Then
                     NotePref = Trim(RSCamere.Fields("Preferenze").Value)
+                    OperazRiga = Operaz
                 Else
                     NotePref = " "
-                    ' Operaz is the ByVal copy, so once a booking without room rows is found,
-                    ' every later row of this call is also written as "Add".
-                    Operaz = "Add"
+                    ' A booking without room rows is written as "Add" for this row only.
+                    OperazRiga = "Add"
                 End If
                 DBCamere.Close()
 
@@ -472,7 +477,7 @@ Partial Module SPHERA_Routine
                         CtrlVett(k, 3) = Trim(RSSchedaC.Fields("DataPartenza").Value)
                         CtrlVett(k, 4) = NP
                         CtrlVett(k, 5) = Tipo
-                        CtrlVett(k, 6) = Operaz
+                        CtrlVett(k, 6) = OperazRiga
                         CtrlVett(k, 7) = NotePref
                         k = 51
                     Else
@@ -493,7 +498,7 @@ Partial Module SPHERA_Routine
             ' file, and OpenMode.Output empties it first.
             FileOpen(nf, "WBValuesRooms" & Format(Now.Year, "00") & Format(Now.Month, "00") & Format(Now.Day, "00") & Format(Now.Hour, "00") & Format(Now.Minute, "00") & Format(Second(Now), "00") & ".txt", OpenMode.Output)
             k = 1
-            While CtrlVett(k, 1) > ""
+            While k < 51 AndAlso CtrlVett(k, 1) > ""
                 ' Each line holds arrival and departure as dd/mm/yyyy, followed by the room,
                 ' booking, type, operation and preferences, with a trailing comma. Val keeps only
                 ' the leading number of the room, so "12A" is written as 12.

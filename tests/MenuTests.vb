@@ -20,6 +20,9 @@ Public Class MenuTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ChiudiDialoghi()
+        For Each F As String In Directory.GetFiles(".", "WBValuesRooms*.txt").Concat({"TipiCamO.txt", "IMPOSTAZIONI/1Parametri.txt"})
+            File.Delete(F)
+        Next
     End Sub
 
     <Fact>
@@ -84,6 +87,64 @@ Public Class MenuTests
         Assert.False(File.Exists("Book01.pss"))
     End Sub
 
+    ' The selection takes in night 3, where booking 7 already stays in 103: the nights of the same
+    ' booking are no clash.
+    <Fact>
+    Public Sub SpostaSulleNottiDellaStessaPrenotazioneLaPorta()
+        Stanza(7, "103", 3, 5)
+        SPHERA.AggDispoMon("P", 7, 1)
+        Clic(F.Button3)
+        Seleziona(F, "101", 1, 3)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 1)
+
+        Assert.Equal({"103", "103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+    End Sub
+
+    ' Hotel 2 has a room 104 of type DBL too: hotel 1's 104 is a SUI, which the move asks about.
+    <Fact>
+    Public Sub SpostaInUnaCameraDiAltroTipoLoChiedeAncheSeUnAltroHotelHaLoStessoNumero()
+        File.WriteAllText("TipiCamO.txt", ",DBL," & vbCrLf)
+        Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 2, "NumeroCamera", "104", "TipoCamera", "DBL", "PostiLetto", 2, "TipoCamera1", "", "Attributi", "")
+        Aggiungi("TipiCamere", "TipiCamere", "NumeroHotel", 1, "Sigla", "SUI", "Tipologia", "C", "Quantita", 1)
+        Aggiungi("NumeriCamere", "NumeriCamere", "NumeroHotel", 1, "NumeroCamera", "104", "TipoCamera", "SUI", "PostiLetto", 2, "TipoCamera1", "", "Attributi", "")
+        Clic(F.Button3)
+        Seleziona(F, "101", 1, 2)
+        Scegli(F, "Sposta")
+        Rispondi(Premi("No"))
+        Clicca(F, "104", 1)
+
+        Assert.Equal({"101"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+    End Sub
+
+    ' With the export on (setting 3), a move of one of the fifty rooms of a booking writes them all,
+    ' one a line.
+    <Fact>
+    Public Sub SpostaDiUnaPrenotazioneDiCinquantaCamereLeEsportaTutte()
+        File.WriteAllText("IMPOSTAZIONI/1Parametri.txt", "S,3,Aggiornamento automatico," & vbCrLf)
+        For N As Integer = 201 To 249
+            Stanza(7, CStr(N), 1, 3)
+        Next
+        Clic(F.Button3)
+        Seleziona(F, "101", 1, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 1)
+
+        Assert.Equal(50, File.ReadAllLines(Directory.GetFiles(".", "WBValuesRooms*.txt").Single()).Length)
+    End Sub
+
+    ' A settings file without setting 3 leaves the export off.
+    <Fact>
+    Public Sub SpostaSenzaLImpostazioneDellEsportazioneNonEsporta()
+        File.WriteAllText("IMPOSTAZIONI/1Parametri.txt", "S,1,Colloquio PC," & vbCrLf)
+        Seleziona(F, "101", 1, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 1)
+
+        Assert.Equal({"103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.Empty(Directory.GetFiles(".", "WBValuesRooms*.txt"))
+    End Sub
+
     <Fact>
     Public Sub SpostaDiUnOspitePortaLeSueNottiNellaCameraCliccata()
         Ospite(3, "102", "GIALLI")
@@ -143,6 +204,21 @@ Public Class MenuTests
         Prenota(13, "103", "NERI", (DateSerial(Anno, 1, 10) - Today).Days, (DateSerial(Anno, 1, 12) - Today).Days)
 
         Assert.Equal(" NERI  ROSSI", Mid(Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Anno & "01103'", "Cliente").Single(), 28, 12))
+    End Sub
+
+    ' Card 3 has a row of no booking, then a row of booking 7: the export of its move adds the first
+    ' and changes the second.
+    <Fact>
+    Public Sub SpostaDiUnOspiteEsportaComeAggiuntaSoloLaRigaSenzaPrenotazione()
+        File.WriteAllText("IMPOSTAZIONI/1Parametri.txt", "S,3,Aggiornamento automatico," & vbCrLf)
+        Ospite(3, "102", "GIALLI")
+        Aggiungi("Scheda_Cliente", "Scheda_Cliente", "NumeroHotel", 1, "NumeroProgressivo", 3, "NumeroCamera", "102", "DataArrivo", Amg(0), "DataPartenza", Amg(2), "NomeCliente", "ROSSI", "Partito", "N", "CodiceAgenzia", 0, "TipoCliente", "", "Commento", "", "NumeroPrenotazione", 7, "CodiceClienteAbituale", 0)
+        Clic(F.Button3)
+        Seleziona(F, "102", 0, 2)
+        Scegli(F, "Sposta")
+        Clicca(F, "103", 0)
+
+        Assert.Equal({"Add", "Mod"}, File.ReadAllLines(Directory.GetFiles(".", "WBValuesRooms*.txt").Single()).Select(Function(R) R.Split(","c)(5)))
     End Sub
 
     <Fact>
@@ -222,8 +298,13 @@ Friend Module Calendario
     ' A booking for two in a room, confirmed unless Stato says otherwise, from tomorrow for two nights.
     Public Sub Prenota(ByVal Numero As Integer, ByVal Camera As String, ByVal Nome As String, Optional ByVal Dal As Integer = 1, Optional ByVal Al As Integer = 3, Optional ByVal Stato As String = "C")
         Aggiungi("Scheda_Prenotazione", "Scheda_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "TipoPrenotazione", Stato, "NomeCliente", Nome, "Ditta", "", "Agenzia", "", "DataScadenza", "", "CodiceCliente", 0, "Commento", "", "CodiceAgenzia", 0, "CodiceDitta", 0, "CodiceAllotment", 0, "CodiceAgente", 0, "EMail", "", "NVoucher", "", "TipoCliente", "", "OraArrivo", "", "OffertaS", "", "Pagamento", "", "ContoExtra", 0)
-        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(Dal), "DataPartenza", Amg(Al), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", Stato, "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
+        Stanza(Numero, Camera, Dal, Al, Stato)
         SPHERA.AggDispoMon("P", Numero, 1)
+    End Sub
+
+    ' A room of a booking for two, from day Dal to day Al.
+    Public Sub Stanza(ByVal Numero As Integer, ByVal Camera As String, ByVal Dal As Integer, ByVal Al As Integer, Optional ByVal Stato As String = "C")
+        Aggiungi("Camere_Prenotazione", "Camere_Prenotazione", "NumeroHotel", 1, "NumeroPrenotazione", Numero, "DataArrivo", Amg(Dal), "DataPartenza", Amg(Al), "TipoCamera", "DBL", "TipoCameraOrig", "DBL", "QuantitàCamere", 1, "NumeroCamera", Camera, "Trattamento", "BB", "NumeroPersone", 2, "DataRegistrazione", Amg(0), "DataModifica", Amg(0), "OraRegistrazione", "", "TipoPrenotazione", Stato, "Note", "", "Prezzo", 100, "GiorniTariffa", 2, "OffertaS", "", "CodiceAllotment", 0, "Food", 1, "Beverage", 1, "Allestimento", "", "Preferenze", "")
     End Sub
 
     ' A guest in a room from today for two nights; the first guest of a room (Capo) writes it on
