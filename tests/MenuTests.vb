@@ -244,20 +244,14 @@ Public Class MenuTests
         Assert.Equal({"103"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 9", "NumeroCamera"))
         Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
         Assert.Equal({"7", "10", "9"}, {Numero(F, "102", 1), Numero(F, "102", 3), Numero(F, "103", 3)})
-    End Sub
 
-    ' A workstation number written with a leading zero: the book file is read under the name the
-    ' calendar gave it.
-    <Fact>
-    Public Sub InvertiConPCLocal01ScambiaLeCamere()
+        ' A workstation written with a leading zero: the book file is read under the name it was written.
         Environment.SetEnvironmentVariable("PCLocal", "01")
-        Prenota(8, "102", "BIANCHI")
-        Clic(F.Button3)
         Seleziona(F, "101", 1, 2)
         Scegli(F, "Inverti")
         Clicca(F, "102", 2)
 
-        Assert.Equal({"102"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
+        Assert.Equal({"101"}, Leggi("Camere_Prenotazione", "Select * From Camere_Prenotazione Where NumeroPrenotazione = 7", "NumeroCamera"))
         Assert.False(File.Exists("Book01.pss"))
     End Sub
 
