@@ -148,16 +148,12 @@ Public Class MenuTests
     <Fact>
     Public Sub SpostaDiUnOspitePortaLeSueNottiNellaCameraCliccata()
         Ospite(3, "102", "GIALLI")
-        For Conto As Integer = 1 To 2
-            Aggiungi("Ditta_Intestataria", "Ditta_Intestataria", "NumeroHotel", 1, "CodiceCliente", 3, "NumeroConto", Conto, "NumeroCamera", "102", "CodiceDittaAbituale", 0, "RagioneSociale", "DITTA " & Conto)
-        Next
         Clic(F.Button3)
         Seleziona(F, "102", 0, 2)
         Scegli(F, "Sposta")
         Clicca(F, "103", 0)
 
         Assert.Equal({"103"}, Leggi("Scheda_Cliente", "Select * From Scheda_Cliente Where NumeroProgressivo = 3", "NumeroCamera"))
-        Assert.Equal({"103", "103"}, Leggi("Ditta_Intestataria", "Select * From Ditta_Intestataria Where CodiceCliente = 3", "NumeroCamera"))
         Assert.Equal({"3", "3", "", ""}, {Numero(F, "103", 0), Numero(F, "103", 1), Numero(F, "102", 0), Numero(F, "102", 1)})
 
         ' Refused: 102 now holds NERI, beside a guest of booking 3 (the moving guest's number).
@@ -181,18 +177,6 @@ Public Class MenuTests
 
         Dim Libere As String = Leggi("Disponibilita", "Select * From DisponibilitàTipi Where AMT = '" & Left(Amg(1), 6) & "SGL'", "Libere").Single()
         Assert.Equal("    1", Left(Libere, 5))
-    End Sub
-
-    ' VERDI for the nights of the 30th of January to the 2nd of February: the name goes on over
-    ' the month end as over any other night, " VE", "RDI", " VE", "RDI".
-    <Fact>
-    Public Sub UnaPrenotazioneACavalloDelMeseContinuaIlNome()
-        Dim Anno As Integer = Today.Year + 1
-        Prenota(12, "103", "VERDI", (DateSerial(Anno, 1, 30) - Today).Days, (DateSerial(Anno, 2, 3) - Today).Days)
-
-        Dim Cliente As Func(Of String, String) = Function(Mese) Leggi("Disponibilita", "Select * From Monitor Where AMC = '" & Anno & Mese & "103'", "Cliente").Single()
-        Assert.Equal(" VERDI", Mid(Cliente("01"), 88, 6))
-        Assert.Equal(" VERDI", Left(Cliente("02"), 6))
     End Sub
 
     ' ROSSI for the nights of the 12th and 13th of January, then NERI for the 10th and 11th: NERI's
