@@ -197,6 +197,7 @@ Partial Module SPHERA_Routine
             num_col_tipo = num_col_tipo + 1
             RsAnag.FindNext("NumeroHotel = " & HotelRif)
         Loop
+        DbAnag.Close()
         ' The row count here adds both sources, although only one of them is listed below.
         num_col_tipo = num_col_tipo + 1
         If num_col_tipo > 0 Then

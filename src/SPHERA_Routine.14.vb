@@ -135,7 +135,7 @@ Partial Module SPHERA_Routine
                 Utente = TipoColore
                 CodiceColore = 6
                 Useco$ = "OCCUP"
-                RSCMC.FindFirst("Tipo = '" & Useco$ & "' and Utente = '" & Replace(Utente, "'", "''") & "' and Codice = " & CodiceColore)
+                RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Useco$ & "' and Utente = '" & Replace(Utente, "'", "''") & "' and Codice = " & CodiceColore)
                 If Not RSCMC.NoMatch Then
                     Rosso = RSCMC.Fields("R").Value
                     Verde = RSCMC.Fields("G").Value
@@ -503,6 +503,9 @@ Partial Module SPHERA_Routine
         DBPren.Close()
         DBDitta.Close()
         DBCMC.Close()
+        DBTip.Close()
+        DBRout.Close()
+        DMon.Close()
 
         'Output per smaltire eventuali messaggi pendenti dal Server di Sincronizzazione
         For j = 0 To Environ("NTerm")

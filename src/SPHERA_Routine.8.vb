@@ -555,6 +555,7 @@ Partial Module SPHERA_Routine
 
                     'stores the amount of room blocks
                     Qta = RSP.Fields("QuantitàCamere").Value
+                    Dmc = 0
                     'total rooms of the type
                     PrimaCera = RSN.Fields("Quantita").Value
 
@@ -633,8 +634,8 @@ Partial Module SPHERA_Routine
                                 If TOCC = "R" Then
                                     ' The room-specific allotment row is tried first, then the row
                                     ' for the type alone. If neither is found, Qta and Dmc keep
-                                    ' their previous values; Dmc starts at 0 and carries over
-                                    ' between days and bookings.
+                                    ' the room's previous day: QuantitàCamere and 0 before the
+                                    ' first match, as in AggDispoMon.
                                     RSAlt.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & RST.Fields("NumeroPrenotazione").Value & " and DataAllotments = '" & Indice & "' and TipoCamere = '" & AM1 & "' and NumeroCamera = '" & CaNum & "'")
 
                                     If Not RSAlt.NoMatch Then
@@ -961,6 +962,8 @@ Partial Module SPHERA_Routine
             RST.FindNext("NumeroHotel = " & HotelRif)
         Loop
 
+        DBA.Close()
+        DBT.Close()
         DBAlt.Close()
         DBP.Close()
         DBF.Close()
