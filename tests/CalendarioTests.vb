@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Issue 3: the calendar by room and by room type, the date change and the day situation.
+' The calendar by room and by room type, the date change and the day situation.
 Public Class CalendarioTests
     Implements IDisposable
 

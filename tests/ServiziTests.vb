@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports System.IO
 Imports Xunit
 
-' Issue 7: rebuild of the availability, print, help and backup.
+' Rebuild of the availability, print, help and backup.
 Public Class ServiziTests
     Implements IDisposable
 
