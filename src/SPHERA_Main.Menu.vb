@@ -290,7 +290,7 @@ Partial Public Class SPHERA_Main
                 ' Blocked users are refused before the cell type is read, so no kind of
                 ' cancellation is reachable for them.
                 If Utente_blocco_c = 1 Then
-                    MsgBox(TM("Utente non autorizzato!"), 48, TM("Cancella"))
+                    MsgBox(TM("Utente non autorizzato!"), vbExclamation, TM("Cancella"))
                     Exit Sub
                 End If
 
@@ -593,14 +593,14 @@ Partial Public Class SPHERA_Main
                             ' with digits gives 0.
                             CheckInVeloce((Val(TabBooking(DataGridView1.CurrentCell.RowIndex, DataGridView1.CurrentCell.ColumnIndex))), DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(0).Value.ToString.Trim, NPaxCV, D1IR, D2IR)
                             Synt.SpeakAsync(TM("Pre check-in effettuato!"))
-                            MsgBox(TM("Pre check-in effettuato!"), 0, TM("Pre check-in"))
+                            MsgBox(TM("Pre check-in effettuato!"), vbOKOnly, TM("Pre check-in"))
                         End If
 
                     Else
                         ' After the warning, the full check-in is opened through Checkin_ins for
                         ' the same booking and range.
                         Synt.SpeakAsync(TM("Pre check-in già fatto sulla camera selezionata!"))
-                        MsgBox(TM("Pre check-in già fatto sulla camera selezionata!"), 16, TM("Pre check-in"))
+                        MsgBox(TM("Pre check-in già fatto sulla camera selezionata!"), vbCritical, TM("Pre check-in"))
 
                         D1IR = DateAdd("d", DataGridView1.CurrentCell.ColumnIndex - start_col_calen - 1, DataRif)
                         JJ = DataGridView1.CurrentCell.ColumnIndex

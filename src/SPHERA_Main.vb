@@ -108,7 +108,7 @@ Partial Public Class SPHERA_Main
 
     Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress
 
-        If e.KeyChar = Chr(13) Then
+        If e.KeyChar = ControlChars.Cr Then
             Dim Db As DAO.Database
             Dim RSh As DAO.Recordset
             Dim Canale As Integer
@@ -264,7 +264,7 @@ Partial Public Class SPHERA_Main
         ' DBLog is closed and cleared on both paths, so it is released before any program starts.
         If RSHot.NoMatch Then
             Synt.SpeakAsync(TM("Mi dispiace, non sei autorizzato ad accedere a questa funzione"))
-            MsgBox(TM("Utente non autorizzato!"), 16, TM("Accesso negato"))
+            MsgBox(TM("Utente non autorizzato!"), vbCritical, TM("Accesso negato"))
             DBLog.Close()
             DBLog = Nothing
         Else

@@ -145,10 +145,10 @@ Public Class SPHERA_RisInaRoom
         If Testo = "" Then
             If TipoIR = "R" Then
                 Synt.SpeakAsync(TM("Inserire il nome della riserva!"))
-                MsgBox(TM("Inserire il nome della riserva!"), 48, Me.Text)
+                MsgBox(TM("Inserire il nome della riserva!"), vbExclamation, Me.Text)
             Else
                 Synt.SpeakAsync(TM("Inserire una nota per la camera inagibile!"))
-                MsgBox(TM("Inserire una nota per la camera inagibile!"), 48, Me.Text)
+                MsgBox(TM("Inserire una nota per la camera inagibile!"), vbExclamation, Me.Text)
             End If
             TextTesto.Focus()
             Exit Sub
@@ -164,7 +164,7 @@ Public Class SPHERA_RisInaRoom
 
         ' A selection that gives no night at all (current cell not selected) is not written.
         If D2 <= D1 Then
-            MsgBox(TM("Periodo non valido!"), 48, Me.Text)
+            MsgBox(TM("Periodo non valido!"), vbExclamation, Me.Text)
             Exit Sub
         End If
 

@@ -277,11 +277,11 @@
                         ' An invalid date or a wrong order shows the error and stops the whole
                         ' routine.
                         If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                         If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                         GiorA = Right(DataA, 2) 'giorno arrivo
@@ -460,13 +460,13 @@
                         ' For allotments (R) bad dates are not reported, and the counts run on
                         ' whatever Val reads from them.
                         If StringBk <> "R" Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                     End If
                     If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
                         If StringBk <> "R" Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                     End If

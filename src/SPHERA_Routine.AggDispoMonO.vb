@@ -511,7 +511,7 @@ Partial Module SPHERA_Routine
         For j = 0 To Environ("NTerm")
             FileNum = FreeFile()
             FileOpen(FileNum, "T" & j, OpenMode.Output)
-            Print(FileNum, " " & Chr(13) & Chr(10))
+            Print(FileNum, " " & vbCrLf)
             FileClose(FileNum)
         Next j
 

@@ -292,7 +292,7 @@ Partial Module SPHERA_Routine
             End If
 
             If nrgstt >= 0 Then
-                If Weekday(CDate(dataall), FirstDayOfWeek.Sunday) = 1 Then
+                If Weekday(CDate(dataall), FirstDayOfWeek.Sunday) = vbSunday Then
                     SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Value = WeekdayName(7, , FirstDayOfWeek.System)
                 Else
                     SPHERA_Main.DataGridView1.Rows(nrgstt).Cells(Giorno).Value = WeekdayName(Weekday(CDate(dataall), FirstDayOfWeek.Sunday) - 1, , FirstDayOfWeek.System)

@@ -162,30 +162,29 @@ Partial Module SPHERA_Routine
                 ' different rooms take the branch below. Every other pairing falls to the
                 ' reservation branch with the "P" checks.
                 If (appoggio1 = "O" And appoggio2 <> "O") Or (appoggio2 = "O" And appoggio1 <> "O") Then
-                    MsgBox(TM("L'inversione può essere fatta solo tra due camere di alloggiati o tra due camere prenotate!"), 16, TM("Inverti Camere"))
+                    MsgBox(TM("L'inversione può essere fatta solo tra due camere di alloggiati o tra due camere prenotate!"), vbCritical, TM("Inverti Camere"))
                     'Errore inversione
                 ElseIf appoggio1 = "O" And camera <> AppoData2 Then
                     'Controllo che La Camera inserita in Arrivo non sia stata Bloccata
                     If CameraFissa1("O", camera, Val(appoggio)) = 1 Then
-                        ' MsgBox style 0 offers only OK. The routine then ends with nothing
-                        ' changed, and the file is already gone.
-                        IntApp = MsgBox(TM("La camera ") & camera & TM(" è stata bloccata per questo Cliente!"), 0, TM("Camera Bloccata"))
+                        ' Only OK is offered. The routine then ends with nothing changed, and the file is
+                        ' already gone.
+                        IntApp = MsgBox(TM("La camera ") & camera & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If
                     If CameraFissa1("O", AppoData2, Val(AppoData1)) = 1 Then
-                        IntApp = MsgBox(TM("La camera ") & AppoData2 & TM(" è stata bloccata per questo Cliente!"), 0, TM("Camera Bloccata"))
+                        IntApp = MsgBox(TM("La camera ") & AppoData2 & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If
 
-                    ' Style 4 is Yes/No and 7 is No. The operator may override a preference, but
-                    ' not a block checked above.
+                    ' The operator may override a preference, but not a block checked above.
                     If CameraFissa("O", camera, Val(appoggio), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If IntApp = 7 Then Exit Sub
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If IntApp = vbNo Then Exit Sub
                     End If
                     If CameraFissa("O", AppoData2, Val(AppoData1), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If IntApp = 7 Then Exit Sub
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If IntApp = vbNo Then Exit Sub
                     End If
                     ' Each room is checked against the other selection's fields. AppoData2 is
                     ' checked with the first line's arrival and fifth field; camera with the
@@ -449,20 +448,20 @@ Partial Module SPHERA_Routine
                 Else
                     ' Same block and preference checks as for in-house stays, with type "P".
                     If CameraFissa1("P", camera, Val(appoggio)) = 1 Then
-                        IntApp = MsgBox(TM("La camera ") & camera & TM(" è stata bloccata per questo Cliente!"), 0, TM("Camera Bloccata"))
+                        IntApp = MsgBox(TM("La camera ") & camera & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If
                     If CameraFissa1("P", AppoData2, Val(AppoData1)) = 1 Then
-                        IntApp = MsgBox(TM("La camera ") & AppoData2 & TM(" è stata bloccata per questo Cliente!"), 0, TM("Camera Bloccata"))
+                        IntApp = MsgBox(TM("La camera ") & AppoData2 & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If
                     If CameraFissa("P", camera, Val(appoggio), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If IntApp = 7 Then Exit Sub
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If IntApp = vbNo Then Exit Sub
                     End If
                     If CameraFissa("P", AppoData2, Val(AppoData1), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If IntApp = 7 Then Exit Sub
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If IntApp = vbNo Then Exit Sub
                     End If
                     ' Same cross-check of each room against the other selection's fields as for
                     ' in-house stays. A failing check moves nothing and shows no message here.

@@ -327,11 +327,11 @@ Partial Module SPHERA_Routine
                         ' yyyymmdd is rearranged to dd/mm/yyyy for the checks. A zero from either
                         ' check stops the whole routine.
                         If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(DataP, 7, 2) & "/" & Mid(DataP, 5, 2) & "/" & Mid(DataP, 1, 4)) = 0 Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                         If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(DataP, 7, 2) & "/" & Mid(DataP, 5, 2) & "/" & Mid(DataP, 1, 4)) = 0 Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                         ' Text is assigned to Integer variables, so leading zeros drop: "07"
@@ -506,13 +506,13 @@ Partial Module SPHERA_Routine
                     ' values the parsing below yields.
                     If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(DataP, 7, 2) & "/" & Mid(DataP, 5, 2) & "/" & Mid(DataP, 1, 4)) = 0 Then
                         If TOCC <> "R" Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                     End If
                     If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(DataP, 7, 2) & "/" & Mid(DataP, 5, 2) & "/" & Mid(DataP, 1, 4)) = 0 Then
                         If TOCC <> "R" Then
-                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, 0, TM("Errore"))
+                            IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n. ") & RSP.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                     End If

@@ -31,7 +31,7 @@ Partial Module SPHERA_Routine
 
         ' A blank target is rejected before the book file is read, so that file stays on disk.
         If NuovaCamera.Trim = "" Then
-            MsgBox(TM("Selezionare una camera valida!"), 16, TM("Sposta Camera"))
+            MsgBox(TM("Selezionare una camera valida!"), vbCritical, TM("Sposta Camera"))
             Exit Sub
         End If
 
@@ -91,11 +91,10 @@ Partial Module SPHERA_Routine
 
                     If PostiLetto("O", NuovaCamera, Rifer, NumP) = 0 Then
 
-                        Risp = MsgBox(TM("La camera selezionata non ha posti letto sufficienti.") & vbCrLf & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        ' 7 is the No answer. Setting the target back to Rifer makes the
-                        ' availability check fail, so no record is changed, but the later checks
-                        ' and prompts still run.
-                        If Risp = 7 Then
+                        Risp = MsgBox(TM("La camera selezionata non ha posti letto sufficienti.") & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        ' On No, setting the target back to Rifer makes the availability check fail,
+                        ' so no record is changed, but the later checks and prompts still run.
+                        If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
 
@@ -112,14 +111,14 @@ Partial Module SPHERA_Routine
                     ' A lock on the current room overrides every earlier answer and offers no
                     ' choice to continue.
                     If CameraFissa1("O", Rifer, NumP) = 1 Then
-                        Risp = MsgBox(TM("La camera è stata bloccata per questo Cliente!"), 64, TM("Camera Bloccata"))
+                        Risp = MsgBox(TM("La camera è stata bloccata per questo Cliente!"), vbInformation, TM("Camera Bloccata"))
                         NuovaCamera = Rifer
                     End If
 
 
                     If CameraFissa("O", NuovaCamera, NumP, daEliminare) = 1 Then
                         Risp = MsgBox("La preferenza del Cliente è per la camera n." & daEliminare & vbCrLf & "Continuo?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Camera Richiesta")
-                        If Risp = 7 Then
+                        If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
                     End If
@@ -297,8 +296,8 @@ Partial Module SPHERA_Routine
                     TipoNuovaC = TipoNuovaCamera(Rifer, NuovaCamera)
 
                     If TipoNuovaC <> "" Then
-                        Risp = MsgBox(TM("La camera selezionata non è dello stesso tipo di quella originaria.") & vbCrLf & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If Risp = 7 Then
+                        Risp = MsgBox(TM("La camera selezionata non è dello stesso tipo di quella originaria.") & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If Risp = vbNo Then
                             ' Declining a change of room type leaves the routine at once, whereas
                             ' the other prompts only reset the target. The book file is already
                             ' deleted at this point.
@@ -311,22 +310,22 @@ Partial Module SPHERA_Routine
 
                     If PostiLetto("P", NuovaCamera, Rifer, NumP) = 0 Then
 
-                        Risp = MsgBox(TM("La camera selezionata non ha posti letto sufficienti.") & vbCrLf & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If Risp = 7 Then
+                        Risp = MsgBox(TM("La camera selezionata non ha posti letto sufficienti.") & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
 
                     End If
 
                     If CameraFissa1("P", Rifer, NumP) = 1 Then
-                        Risp = MsgBox(TM("La camera è stata bloccata per questo Cliente!"), 16, TM("Camera Bloccata"))
+                        Risp = MsgBox(TM("La camera è stata bloccata per questo Cliente!"), vbCritical, TM("Camera Bloccata"))
                         NuovaCamera = Rifer
                     End If
 
 
                     If CameraFissa("P", NuovaCamera, NumP, daEliminare) = 1 Then
-                        Risp = MsgBox(TM("La preferenza del Cliente è per la camera n.") & daEliminare & vbCrLf & TM("Continuo?"), 4, TM("Camera Richiesta"))
-                        If Risp = 7 Then
+                        Risp = MsgBox(TM("La preferenza del Cliente è per la camera n.") & daEliminare & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                        If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
                     End If

@@ -145,7 +145,7 @@ Public Class SPHERA_TrasfOspite
 
         If ListOspiti.SelectedIndex < 0 Then
             Synt.SpeakAsync(TM("Selezionare un ospite da trasferire!"))
-            MsgBox(TM("Selezionare un ospite da trasferire!"), 48, Me.Text)
+            MsgBox(TM("Selezionare un ospite da trasferire!"), vbExclamation, Me.Text)
             Exit Sub
         End If
         Progr = Progressivi(ListOspiti.SelectedIndex)
@@ -167,13 +167,13 @@ Public Class SPHERA_TrasfOspite
         End If
         If Trovata = False Then
             Synt.SpeakAsync(TM("Camera inesistente!"))
-            MsgBox(TM("Camera inesistente!"), 48, Me.Text)
+            MsgBox(TM("Camera inesistente!"), vbExclamation, Me.Text)
             TextNuovaCamera.Focus()
             TextNuovaCamera.SelectAll()
             Exit Sub
         End If
         If UCase(NuovaCamera) = UCase(Trim(CameraIR)) Then
-            MsgBox(TM("Ospite già presente nella camera indicata!"), 48, Me.Text)
+            MsgBox(TM("Ospite già presente nella camera indicata!"), vbExclamation, Me.Text)
             TextNuovaCamera.Focus()
             TextNuovaCamera.SelectAll()
             Exit Sub
@@ -186,7 +186,7 @@ Public Class SPHERA_TrasfOspite
         rs = qd.OpenRecordset(DAO.RecordsetTypeEnum.dbOpenDynaset)
         If rs.RecordCount = 0 Then
             db2.Close()
-            MsgBox(TM("Ospite non trovato!"), 48, Me.Text)
+            MsgBox(TM("Ospite non trovato!"), vbExclamation, Me.Text)
             CaricaOspiti()
             Exit Sub
         End If
