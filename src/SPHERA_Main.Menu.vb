@@ -591,7 +591,7 @@ Partial Public Class SPHERA_Main
                         If NPaxCV > 0 Then
                             ' Val turns the booking cell into a number; text that does not start
                             ' with digits gives 0.
-                            CheckInVeloce((Val(TabBooking(DataGridView1.CurrentCell.RowIndex, DataGridView1.CurrentCell.ColumnIndex))), DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(0).Value.ToString.Trim, NPaxCV, D1IR, D2IR)
+                            CheckInVeloce(Val(TabBooking(DataGridView1.CurrentCell.RowIndex, DataGridView1.CurrentCell.ColumnIndex)), DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(0).Value.ToString.Trim, NPaxCV, D1IR, D2IR)
                             Synt.SpeakAsync(TM("Pre check-in effettuato!"))
                             MsgBox(TM("Pre check-in effettuato!"), vbOKOnly, TM("Pre check-in"))
                         End If
@@ -662,7 +662,7 @@ Partial Public Class SPHERA_Main
                 NPax.ShowDialog()
 
                 If NPaxCV > 0 Then
-                    CheckInVeloce((Val(TabBooking(DataGridView1.CurrentCell.RowIndex, DataGridView1.CurrentCell.ColumnIndex))), DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(0).Value.ToString.Trim, NPaxCV, D1IR, D2IR)
+                    CheckInVeloce(Val(TabBooking(DataGridView1.CurrentCell.RowIndex, DataGridView1.CurrentCell.ColumnIndex)), DataGridView1.Rows(DataGridView1.CurrentCell.RowIndex).Cells(0).Value.ToString.Trim, NPaxCV, D1IR, D2IR)
                 End If
 
 

@@ -86,24 +86,22 @@ Partial Public Class SPHERA_Main
         ' The grid's place on the screen: its Left and Top are within the window.
         Dim DaArea As New Rectangle(PointToScreen(DataGridView1.Location), DataGridView1.Size)
         Dim AdArea As New Point(0, 0)
-        Dim w As Integer = DataGridView1.Width
-        Dim h As Integer = DataGridView1.Height
 
-        Dim FotoJPG As Bitmap
-        FotoJPG = New Bitmap(w, h)
-        FotoJPG.Save("IMMAGINI/BOOK.BMP")
-        Dim DaCopiare As Graphics = Graphics.FromImage(FotoJPG)
+        Dim Foto As Bitmap
+        Foto = New Bitmap(DataGridView1.Width, DataGridView1.Height)
+        Foto.Save("IMMAGINI/BOOK.BMP")
+        Dim DaCopiare As Graphics = Graphics.FromImage(Foto)
 
         DaCopiare.CopyFromScreen(DaArea.X, DaArea.Y, AdArea.X, AdArea.Y, New Size(DataGridView1.Width, DataGridView1.Height), CopyPixelOperation.SourceCopy)
         DaCopiare.Dispose()
-        FotoJPG.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
+        Foto.Save("IMMAGINI/" & "Book" & Environ("PCLocal") & ".BMP")
         ' Mono opens no folder through the shell: there xdg-open does it.
         If Environment.OSVersion.Platform = PlatformID.Unix Then
             Process.Start("xdg-open", "IMMAGINI")
         Else
             Process.Start("IMMAGINI")
         End If
-        Return FotoJPG
+        Return Foto
     End Function
 
     Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress

@@ -334,7 +334,7 @@
                             ' When departure falls in this month, mark from GiorA up to the night
                             ' before departure. The departure day stays free.
                             If AnnoA = AnnoP And MeseA = MeseP Then
-                                For Var = Val(GiorA) To Val(GiorP) - 1
+                                For Var = GiorA To GiorP - 1
                                     If FlagCA = 0 Then
                                         ' Clearing writes blanks, and "00000" in Codice, into the
                                         ' same slots the booking used.
@@ -373,8 +373,8 @@
                                 ' When the stay continues past this month, mark to the month's
                                 ' last day, then restart on day 1 of the next month.
                                 If Bisestile(AnnoA) And MeseA = 2 Then GiorniMese(2) = 29 Else GiorniMese(2) = 28
-                                For Var = Val(GiorA) To GiorniMese(Val(MeseA))
-                                    If FlagCA = "0" Then
+                                For Var = GiorA To GiorniMese(MeseA)
+                                    If FlagCA = 0 Then
                                         StringaUso = Left(StringaUso, Var - 1) & " " & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & "00000" & Right(StringaCodice, (31 - Var) * 5)
                                         StringaClienti = Left(StringaClienti, (Var - 1) * 3) & "   " & Right(StringaClienti, (31 - Var) * 3)
@@ -399,14 +399,11 @@
                                         Offset = 1
                                     End If
                                 Next
-                                GiorA = "01"
-                                MeseA = Trim(Str(Val(MeseA) + 1))
-                                If Val(MeseA) > 12 Then
-                                    MeseA = "01"
-                                    AnnoA = CDbl(Val(AnnoA).ToString.Trim) + 1
-                                End If
-                                If Len(MeseA) < 2 Then
-                                    MeseA = "0" & MeseA
+                                GiorA = 1
+                                MeseA = MeseA + 1
+                                If MeseA > 12 Then
+                                    MeseA = 1
+                                    AnnoA = AnnoA + 1
                                 End If
                             End If
                             ' Each month row is written back once, after all its days are changed.
@@ -970,6 +967,6 @@
         DbDisp.Close()
 
         DbDisponibilita.Close()
-    End Sub '8.1.4.1.1
+    End Sub
 
 End Module

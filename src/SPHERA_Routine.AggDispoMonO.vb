@@ -20,13 +20,11 @@ Partial Module SPHERA_Routine
         Dim RSDMon As DAO.Recordset
 
         Dim GG1, mm1, GG2, mm2, aa1, aa2 As Integer
-        Dim CodiceColore As Long
-        Dim DataInizio, DataFine, Utente As String
+        Dim DataInizio, DataFine As String
         Dim Indice, IndiceMese, IndiceAnno As Integer
         Dim LibereGG, OccupateGG, Tipo, NumeroCamere, Ditta As Integer
         Dim i, GG, j, Ctrl As Integer
         Dim Month, OcLi As String
-        Dim Useco$
         Dim Uso, CodMon, CliMon, CodiceScr, Cliente, RosMon, VerMon, BlueMon, TipoColore As String
         Dim Inizio, Rosso, Verde, Blue, FileNum As Integer
 
@@ -132,10 +130,7 @@ Partial Module SPHERA_Routine
             ' A colour type from CercaTipoColore overrides the colour chosen above, but only when
             ' a matching OCCUP row with Codice 6 exists.
             If Trim(TipoColore) > "" Then
-                Utente = TipoColore
-                CodiceColore = 6
-                Useco$ = "OCCUP"
-                RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = '" & Useco$ & "' and Utente = '" & Replace(Utente, "'", "''") & "' and Codice = " & CodiceColore)
+                RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'OCCUP' and Utente = '" & Replace(TipoColore, "'", "''") & "' and Codice = 6")
                 If Not RSCMC.NoMatch Then
                     Rosso = RSCMC.Fields("R").Value
                     Verde = RSCMC.Fields("G").Value
@@ -272,7 +267,7 @@ Partial Module SPHERA_Routine
                 BlueMon = RMon.Fields("Blue").Value
                 If aa1 = aa2 And mm1 = mm2 Then
                     'lavoro a spezzoni
-                    For i = Val(GG1) To Val(GG2) - 1
+                    For i = GG1 To GG2 - 1
                         If FlagCA = 0 And ParamGenerali(90) = "N" Or FlagCA = 2 Then
                             Uso = Left(Uso, i - 1) & " " & Right(Uso, 31 - i)
                             CodMon = Left(CodMon, (i - 1) * 5) & "00000" & Right(CodMon, (31 - i) * 5)
@@ -304,7 +299,7 @@ Partial Module SPHERA_Routine
                     Else
                         GiorniMese(2) = 28
                     End If
-                    For i = Val(GG1) To GiorniMese(Val(mm1))
+                    For i = GG1 To GiorniMese(mm1)
                         If FlagCA = 0 And ParamGenerali(90) = "N" Or FlagCA = 2 Then
                             Uso = Left(Uso, i - 1) & " " & Right(Uso, 31 - i)
                             CodMon = Left(CodMon, (i - 1) * 5) & "00000" & Right(CodMon, (31 - i) * 5)
@@ -328,14 +323,11 @@ Partial Module SPHERA_Routine
                     Next i
                     ' Moves to day 1 of the next month. December rolls over to January of the next
                     ' year.
-                    GG1 = "01"
-                    mm1 = Trim(Str(Val(mm1) + 1))
-                    If Val(mm1) > 12 Then
-                        mm1 = "01"
-                        aa1 = Trim(Str(Val(aa1) + 1))
-                    End If
-                    If Len(mm1) < 2 Then
-                        mm1 = "0" & mm1
+                    GG1 = 1
+                    mm1 = mm1 + 1
+                    If mm1 > 12 Then
+                        mm1 = 1
+                        aa1 = aa1 + 1
                     End If
 
                 End If

@@ -69,7 +69,7 @@ Partial Module SPHERA_Routine
 
         ' The room number gives its type, and the type gives Quantita. Quotes are doubled so the
         ' number stays inside the string literal.
-        RNumCam.FindFirst("NumeroHotel = " & NumHotel & " and NumeroCamera = '" & Replace(NC.ToString.Trim, "'", "''") & "'")
+        RNumCam.FindFirst("NumeroHotel = " & NumHotel & " and NumeroCamera = '" & Replace(NC.Trim, "'", "''") & "'")
         RCamere.FindFirst("NumeroHotel = " & NumHotel & " and Sigla = '" & RNumCam.Fields("TipoCamera").Value.ToString.Trim & "'")
         AMT = RNumCam.Fields("TipoCamera").Value.ToString.Trim
         Agg = 1

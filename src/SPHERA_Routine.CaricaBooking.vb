@@ -552,7 +552,7 @@ exitpr0:
                 RedCli = RsNumCam.Fields("Red").Value
                 GreenCli = RsNumCam.Fields("Green").Value
                 BlueCli = RsNumCam.Fields("Blue").Value
-                If NomeCli.ToString.Trim > "" Then
+                If NomeCli.Trim > "" Then
 
                     LunMese = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 1, 4))
                     Anno = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 5, 2))

@@ -678,7 +678,7 @@ Partial Module SPHERA_Routine
                     DataRifRif = RsAnag.Fields("Allotment").Value
 
 
-                    If CellValue.ToString.Trim > "" Then
+                    If CellValue.Trim > "" Then
                         'Mese/anno dagli indici
                         varAnno = Val(Mid(RsAnag.Fields("AMT").Value.ToString.Trim, 1, 4))
                         varMese = Val(Mid(RsAnag.Fields("AMT").Value.ToString.Trim, 5, 2))

@@ -313,7 +313,7 @@ Partial Module SPHERA_Routine
 
         ' Only the form's direct controls are visited. Controls inside containers keep their text.
         For Each Ctrl As Control In Nome.Controls
-            RsA.FindFirst("Testo1 = '" & Replace(Sistema(Ctrl.Text, False), "´", "''") & "'")
+            RsA.FindFirst("Testo1 = '" & Replace(Sistema(Ctrl.Text, 0), "´", "''") & "'")
             If RsA.NoMatch = False Then
                 ' An SHLingua outside these codes leaves the caption unchanged.
                 Select Case SHLingua

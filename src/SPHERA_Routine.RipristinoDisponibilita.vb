@@ -383,7 +383,7 @@ Partial Module SPHERA_Routine
                             If AIni = AFin And MIni = MFin Then
                                 ' Same month: nights from arrival up to the night before
                                 ' departure. The departure day stays free.
-                                For I = Val(GIni) To Val(GFin) - 1
+                                For I = GIni To GFin - 1
                                     If CVuoti = 0 Then
                                         ' Left + slot + Right keeps the fixed length. For I = 3: 2
                                         ' + 1 + 28 = 31 characters in Uso, 10 + 5 + 140 = 155 in
@@ -425,8 +425,8 @@ Partial Module SPHERA_Routine
                                 If Bisestile(AIni) And MIni = 2 Then GiorniMese(2) = 29 Else GiorniMese(2) = 28
                                 ' Stay crosses the month end: fill to the last day, then continue
                                 ' with the next month from day 1.
-                                For I = Val(GIni) To GiorniMese(Val(MIni))
-                                    If CVuoti = "0" Then
+                                For I = GIni To GiorniMese(MIni)
+                                    If CVuoti = 0 Then
                                         TC = Left(TC, I - 1) & " " & Right(TC, 31 - I)
                                         TP = Left(TP, (I - 1) * 5) & "00000" & Right(TP, (31 - I) * 5)
                                         OC = Left(OC, (I - 1) * 3) & "   " & Right(OC, (31 - I) * 3)
@@ -452,14 +452,13 @@ Partial Module SPHERA_Routine
                                         GG = 1
                                     End If
                                 Next I
-                                GIni = "01"
-                                MIni = Trim(Str(Val(MIni) + 1))
-                                If Val(MIni) > 12 Then
+                                GIni = 1
+                                MIni = MIni + 1
+                                If MIni > 12 Then
                                     ' December rolls over to January of the next year.
-                                    MIni = "01"
-                                    AIni = Trim(Str(Val(AIni) + 1))
+                                    MIni = 1
+                                    AIni = AIni + 1
                                 End If
-                                If Len(MIni) < 2 Then MIni = "0" & MIni
                             End If
                             RMon.Fields("Uso").Value = TC
                             RMon.Fields("Codice").Value = TP

@@ -270,7 +270,7 @@ Partial Module SPHERA_Routine
                     'whenever the month period is not completely filled
                     If WY = DY And WM = DM Then
                         ' Final month: days WD to DD-1, so the departure day stays free.
-                        For N1 = Val(WD) To Val(DD) - 1
+                        For N1 = WD To DD - 1
                             If VerificaMovimenti = 0 Then
                                 AppUsoIn = Left(AppUsoIn, N1 - 1) & " " & Right(AppUsoIn, 31 - N1)
                                 AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & "00000" & Right(AppCodIn, (31 - N1) * 5)
@@ -297,7 +297,7 @@ Partial Module SPHERA_Routine
                         ' being painted before each use.
                         If Bisestile(WY) And WM = 2 Then GiorniMese(2) = 29 Else GiorniMese(2) = 28
 
-                        For N1 = Val(WD) To GiorniMese(Val(WM))
+                        For N1 = WD To GiorniMese(WM)
                             If VerificaMovimenti = 0 Then
                                 AppUsoIn = Left(AppUsoIn, N1 - 1) & " " & Right(AppUsoIn, 31 - N1)
                                 AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & "00000" & Right(AppCodIn, (31 - N1) * 5)
@@ -318,13 +318,12 @@ Partial Module SPHERA_Routine
                         Next
                         'after filling, changes the next month. 
                         'if the last month has been reached, change the next year
-                        WD = "01"
-                        WM = Trim(Str(Val(WM) + 1))
-                        If Val(WM) > 12 Then
-                            WM = "01"
-                            WY = Trim(Str(Val(WY) + 1))
+                        WD = 1
+                        WM = WM + 1
+                        If WM > 12 Then
+                            WM = 1
+                            WY = WY + 1
                         End If
-                        If Len(WM) < 2 Then WM = "0" & WM
                     End If
                     '
                     RMon.Fields("Uso").Value = AppUsoIn
@@ -474,11 +473,9 @@ Partial Module SPHERA_Routine
         End While
         DBSC.Close()
         '
-        Dim C As String
-        C = "Mantiene le camere partite"
         ' DMon, DBDIT and the type and room databases are closed only after these two calls
         ' return.
-        If ParamGenerali(TM(C)) = "S" Then
+        If ParamGenerali(TM("Mantiene le camere partite")) = "S" Then
             Call RipristinoDisponibilita2(Oggi)
             Call RipristinoDisponibilita3(Oggi)
         End If

@@ -203,7 +203,7 @@ Partial Module SPHERA_Routine
                     If wAGOccupato = wNuovoAGOccupato And wMOccupato = wNuovoMOccupato Then
                         ' The departure day is left unpainted: arrival 5 and departure 8 paint
                         ' days 5 to 7, matching the nights counted below.
-                        For Comodo = Val(wGGOccupato) To Val(wNuovoGGOccupato) - 1
+                        For Comodo = wGGOccupato To wNuovoGGOccupato - 1
                             If Scelta = 0 Then
                                 wUsoAttuale = Left(wUsoAttuale, Comodo - 1) & " " & Right(wUsoAttuale, 31 - Comodo)
                                 wCodiceAttuale = Left(wCodiceAttuale, (Comodo - 1) * 5) & "00000" & Right(wCodiceAttuale, (31 - Comodo) * 5)
@@ -240,7 +240,7 @@ Partial Module SPHERA_Routine
                         Else
                             GiorniMese(2) = 28
                         End If
-                        For Comodo = Val(wGGOccupato) To GiorniMese(Val(wMOccupato))
+                        For Comodo = wGGOccupato To GiorniMese(wMOccupato)
                             If Scelta = 0 Then
                                 wUsoAttuale = Left(wUsoAttuale, Comodo - 1) & " " & Right(wUsoAttuale, 31 - Comodo)
                                 wCodiceAttuale = Left(wCodiceAttuale, (Comodo - 1) * 5) & "00000" & Right(wCodiceAttuale, (31 - Comodo) * 5)
@@ -265,16 +265,13 @@ Partial Module SPHERA_Routine
                                 wClienteGiorno = 1
                             End If
                         Next
-                        ' wMOccupato and wGGOccupato are Integer, so "01" is stored as 1. The
-                        ' lookups restore the zero with Format(..., "00").
-                        wGGOccupato = "01"
-                        wMOccupato = Trim(Str(Val(wMOccupato) + 1))
-                        If Val(wMOccupato) > 12 Then
-                            wMOccupato = "01"
-                            wAGOccupato = Trim(Str(Val(wAGOccupato) + 1))
-                        End If
-                        If Len(wMOccupato) < 2 Then
-                            wMOccupato = "0" & wMOccupato
+                        ' wMOccupato and wGGOccupato are Integer: the lookups add the leading zero with
+                        ' Format(..., "00").
+                        wGGOccupato = 1
+                        wMOccupato = wMOccupato + 1
+                        If wMOccupato > 12 Then
+                            wMOccupato = 1
+                            wAGOccupato = wAGOccupato + 1
                         End If
                     End If
 

@@ -230,7 +230,7 @@ Partial Module SPHERA_Routine
                     ' only to GGCheckFine - 1.
                     If (AACheck = AACheckFine And MMCheck = MMCheckFine) Then
 
-                        For JJ = Val(GGCheck) To Val(GGCheckFine) - 1
+                        For JJ = GGCheck To GGCheckFine - 1
 
                             If StepInc = 0 Then
                                 StringaUso = Left(StringaUso, JJ - 1) & " " & Right(StringaUso, 31 - JJ)
@@ -267,7 +267,7 @@ Partial Module SPHERA_Routine
                             GiorniMese(2) = 28
                         End If
 
-                        For JJ = Val(GGCheck) To GiorniMese(Val(MMCheck))
+                        For JJ = GGCheck To GiorniMese(MMCheck)
                             If StepInc = 0 Then
                                 StringaUso = Left(StringaUso, JJ - 1) & " " & Right(StringaUso, 31 - JJ)
                                 StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & "00000" & Right(StringaCodice, (31 - JJ) * 5)
@@ -291,14 +291,11 @@ Partial Module SPHERA_Routine
                         Next JJ
                         ' The next pass starts on day 1 of the following month, with December
                         ' rolling into January of the next year.
-                        GGCheck = "01"
-                        MMCheck = Trim(Str(Val(MMCheck) + 1))
-                        If Val(MMCheck) > 12 Then
-                            MMCheck = "01"
-                            AACheck = Trim(Str(Val(AACheck) + 1))
-                        End If
-                        If Len(MMCheck) < 2 Then
-                            MMCheck = "0" & MMCheck
+                        GGCheck = 1
+                        MMCheck = MMCheck + 1
+                        If MMCheck > 12 Then
+                            MMCheck = 1
+                            AACheck = AACheck + 1
                         End If
                     End If
 

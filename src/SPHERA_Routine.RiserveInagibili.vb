@@ -83,13 +83,13 @@ Partial Module SPHERA_Routine
         Do While GF < GF1 Or (GF = GF1 And MD < MD1) Or (GF = GF1 And MD = MD1 And GD < GD1)
             ' The key is year, two-digit month and the trimmed NC. For example, year 2024, month 3
             ' and NC "12" give "20240312".
-            RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim & "'")
+            RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim & "'")
             If RMon.NoMatch = False Then
                 RMon.Edit()
             Else
                 RMon.AddNew()
                 RMon.Fields("NumeroHotel").Value = NHotel
-                RMon.Fields("AMC").Value = GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim
+                RMon.Fields("AMC").Value = GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim
                 ' A new month record starts as blanks at full width: 31 days times 1, 5 or 3
                 ' characters. The slot splicing below relies on these exact lengths.
                 RMon.Fields("Uso").Value = Microsoft.VisualBasic.Space(31)
@@ -102,7 +102,7 @@ Partial Module SPHERA_Routine
                 ' After AddNew and Update, DAO does not leave the new row as the current record.
                 ' The row is found again so that Edit works on it and not on whatever record was
                 ' current before.
-                RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim & "'")
+                RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim & "'")
                 RMon.Edit()
             End If
 
@@ -254,13 +254,13 @@ Partial Module SPHERA_Routine
 
         Do While GF < GF1 Or (GF = GF1 And MD < MD1) Or (GF = GF1 And MD = MD1 And GD < GD1) Or (GF = GF1 And MD = MD1 And GD = GD1)
 
-            RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim & "'")
+            RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim & "'")
             If RMon.NoMatch = False Then
                 RMon.Edit()
             Else
                 RMon.AddNew()
                 RMon.Fields("NumeroHotel").Value = NHotel
-                RMon.Fields("AMC").Value = GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim
+                RMon.Fields("AMC").Value = GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim
                 RMon.Fields("Uso").Value = Microsoft.VisualBasic.Space(31)
                 RMon.Fields("Codice").Value = Microsoft.VisualBasic.Space(155)
                 RMon.Fields("Cliente").Value = Microsoft.VisualBasic.Space(93)
@@ -268,7 +268,7 @@ Partial Module SPHERA_Routine
                 RMon.Fields("Green").Value = Microsoft.VisualBasic.Space(93)
                 RMon.Fields("Blue").Value = Microsoft.VisualBasic.Space(93)
                 RMon.Update()
-                RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & (NC).ToString.Trim & "'")
+                RMon.FindFirst("NumeroHotel = " & NHotel & " and AMC = '" & GF & (CreaStringa(2 - (Len((MD).ToString.Trim)), "0")) & (MD).ToString.Trim & NC.Trim & "'")
                 RMon.Edit()
             End If
 
@@ -312,7 +312,7 @@ Partial Module SPHERA_Routine
             Else
                 If Bisestile(GF) And MD = 2 Then GiorniMese(2) = 29 Else GiorniMese(2) = 28
                 For j = GD To GiorniMese(MD)
-                    If FlagCA = "0" Then
+                    If FlagCA = 0 Then
                         Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & " " & Microsoft.VisualBasic.Right(Uso, 31 - j)
                         Codice = Microsoft.VisualBasic.Left(Codice, (j - 1) * 5) & "00000" & Microsoft.VisualBasic.Right(Codice, (31 - j) * 5)
                         Cliente = Microsoft.VisualBasic.Left(Cliente, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Cliente, (31 - j) * 3)

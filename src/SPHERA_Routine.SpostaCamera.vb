@@ -550,12 +550,12 @@ Partial Module SPHERA_Routine
                             DB_Pren_Cli = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Sottoconto_Prenotazione.mdb")
                             RS_Pren_Cli = DB_Pren_Cli.OpenRecordset("Sottoconto_Prenotazione", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
-                            RS_Pren_Cli.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & CStr(NumP) & " and NumeroCamera = '" & Rifer & "'")
+                            RS_Pren_Cli.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumP & " and NumeroCamera = '" & Rifer & "'")
                             Do While RS_Pren_Cli.NoMatch = False
                                 RS_Pren_Cli.Edit()
                                 RS_Pren_Cli.Fields("NumeroCamera").Value = NuovaCamera
                                 RS_Pren_Cli.Update()
-                                RS_Pren_Cli.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & CStr(NumP) & " and NumeroCamera = '" & Rifer & "'")
+                                RS_Pren_Cli.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumP & " and NumeroCamera = '" & Rifer & "'")
                             Loop
 
                             DB_Pren_Cli.Close()

@@ -10,8 +10,8 @@ Partial Module SPHERA_Routine
         '*****************************************************************
         TM1 = Testo
         ' SHDATI is joined without a separator, so it must end with a backslash.
-        wsM = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Multilingua.mdb", Type.Missing, Type.Missing, Type.Missing)
-        RSm = wsM.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset, Type.Missing, Type.Missing)
+        wsM = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Multilingua.mdb")
+        RSm = wsM.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset)
         ' A code not listed here returns the original text unchanged, as there is no Case Else.
         Select Case SHLingua
             Case "I"
