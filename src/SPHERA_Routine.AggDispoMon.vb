@@ -41,7 +41,7 @@
         Dim CodUt As Long
 
         Dim DataA As String
-        Dim StrDataA As String
+        Dim StrDataP As String
         Dim CurrData As String
         Dim Utente As String
 
@@ -76,9 +76,9 @@
         Dim StringaClienti As String
         Dim StringaClientiUS As String
         Dim StrCodice As String
-        Dim StringaPBS As String
-        Dim StringaPvS As String
-        Dim StringPg1S As String
+        Dim StringaRed As String
+        Dim StringaGreen As String
+        Dim StringaBlue As String
         Dim Offset As String
         Dim Colore As String
 
@@ -271,25 +271,25 @@
                         ' then starts again. A shorter last piece is padded to 3 characters.
                         Offset = 1
                         DataA = RsCamere.Fields("DataArrivo").Value
-                        StrDataA = RsCamere.Fields("DataPartenza").Value
+                        StrDataP = RsCamere.Fields("DataPartenza").Value
 
                         ' Dates are stored as yyyymmdd and reordered to dd/mm/yyyy for the checks.
                         ' An invalid date or a wrong order shows the error and stops the whole
                         ' routine.
-                        If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
+                        If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(StrDataP, 7, 2) & "/" & Mid(StrDataP, 5, 2) & "/" & Mid(StrDataP, 1, 4)) = 0 Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
-                        If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
+                        If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataP, 7, 2) & "/" & Mid(StrDataP, 5, 2) & "/" & Mid(StrDataP, 1, 4)) = 0 Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
                         End If
                         GiorA = Right(DataA, 2) 'giorno arrivo
                         MeseA = Mid(DataA, 5, 2) 'mese arrivo
                         AnnoA = Left(DataA, 4) 'anno arrivo
-                        GiorP = Right(StrDataA, 2) 'giorno partenza
-                        MeseP = Mid(StrDataA, 5, 2) 'mese partenza
-                        AnnoP = Left(StrDataA, 4) 'anno partenza
+                        GiorP = Right(StrDataP, 2) 'giorno partenza
+                        MeseP = Mid(StrDataP, 5, 2) 'mese partenza
+                        AnnoP = Left(StrDataP, 4) 'anno partenza
 
                         Do While (Not (AnnoA = AnnoP And MeseA = MeseP And GiorA = GiorP))
 
@@ -327,9 +327,9 @@
                             StringaUso = RsMon.Fields("Uso").Value
                             StringaCodice = RsMon.Fields("Codice").Value
                             StringaClienti = RsMon.Fields("Cliente").Value
-                            StringaPBS = RsMon.Fields("Red").Value
-                            StringaPvS = RsMon.Fields("Green").Value
-                            StringPg1S = RsMon.Fields("Blue").Value
+                            StringaRed = RsMon.Fields("Red").Value
+                            StringaGreen = RsMon.Fields("Green").Value
+                            StringaBlue = RsMon.Fields("Blue").Value
 
                             ' When departure falls in this month, mark from GiorA up to the night
                             ' before departure. The departure day stays free.
@@ -341,9 +341,9 @@
                                         StringaUso = Left(StringaUso, Var - 1) & " " & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & "00000" & Right(StringaCodice, (31 - Var) * 5)
                                         StringaClienti = Left(StringaClienti, (Var - 1) * 3) & "   " & Right(StringaClienti, (31 - Var) * 3)
-                                        StringaPBS = Left(StringaPBS, (Var - 1) * 3) & "   " & Right(StringaPBS, (31 - Var) * 3)
-                                        StringaPvS = Left(StringaPvS, (Var - 1) * 3) & "   " & Right(StringaPvS, (31 - Var) * 3)
-                                        StringPg1S = Left(StringPg1S, (Var - 1) * 3) & "   " & Right(StringPg1S, (31 - Var) * 3)
+                                        StringaRed = Left(StringaRed, (Var - 1) * 3) & "   " & Right(StringaRed, (31 - Var) * 3)
+                                        StringaGreen = Left(StringaGreen, (Var - 1) * 3) & "   " & Right(StringaGreen, (31 - Var) * 3)
+                                        StringaBlue = Left(StringaBlue, (Var - 1) * 3) & "   " & Right(StringaBlue, (31 - Var) * 3)
                                     Else
                                         ' Day Var goes to character Var of Uso, to character (Var
                                         ' - 1) * 5 + 1 of Codice and to character (Var - 1) * 3 +
@@ -352,9 +352,9 @@
                                         StringaUso = Left(StringaUso, Var - 1) & TipoPrenotazione & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & StrCodice & Right(StringaCodice, (31 - Var) * 5)
                                         StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS & "  ", Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
-                                        StringaPBS = Left(StringaPBS, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaPBS, (31 - Var) * 3)
-                                        StringaPvS = Left(StringaPvS, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaPvS, (31 - Var) * 3)
-                                        StringPg1S = Left(StringPg1S, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringPg1S, (31 - Var) * 3)
+                                        StringaRed = Left(StringaRed, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaRed, (31 - Var) * 3)
+                                        StringaGreen = Left(StringaGreen, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaGreen, (31 - Var) * 3)
+                                        StringaBlue = Left(StringaBlue, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringaBlue, (31 - Var) * 3)
                                     End If
                                     Offset = Offset + 3
                                     If Offset > Len(StringaClientiUS) Then
@@ -378,16 +378,16 @@
                                         StringaUso = Left(StringaUso, Var - 1) & " " & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & "00000" & Right(StringaCodice, (31 - Var) * 5)
                                         StringaClienti = Left(StringaClienti, (Var - 1) * 3) & "   " & Right(StringaClienti, (31 - Var) * 3)
-                                        StringaPBS = Left(StringaPBS, (Var - 1) * 3) & "   " & Right(StringaPBS, (31 - Var) * 3)
-                                        StringaPvS = Left(StringaPvS, (Var - 1) * 3) & "   " & Right(StringaPvS, (31 - Var) * 3)
-                                        StringPg1S = Left(StringPg1S, (Var - 1) * 3) & "   " & Right(StringPg1S, (31 - Var) * 3)
+                                        StringaRed = Left(StringaRed, (Var - 1) * 3) & "   " & Right(StringaRed, (31 - Var) * 3)
+                                        StringaGreen = Left(StringaGreen, (Var - 1) * 3) & "   " & Right(StringaGreen, (31 - Var) * 3)
+                                        StringaBlue = Left(StringaBlue, (Var - 1) * 3) & "   " & Right(StringaBlue, (31 - Var) * 3)
                                     Else
                                         StringaUso = Left(StringaUso, Var - 1) & TipoPrenotazione & Right(StringaUso, 31 - Var)
                                         StringaCodice = Left(StringaCodice, (Var - 1) * 5) & StrCodice & Right(StringaCodice, (31 - Var) * 5)
                                         StringaClienti = Left(StringaClienti, (Var - 1) * 3) & Mid(StringaClientiUS & "  ", Offset, 3) & Right(StringaClienti, (31 - Var) * 3)
-                                        StringaPBS = Left(StringaPBS, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaPBS, (31 - Var) * 3)
-                                        StringaPvS = Left(StringaPvS, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaPvS, (31 - Var) * 3)
-                                        StringPg1S = Left(StringPg1S, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringPg1S, (31 - Var) * 3)
+                                        StringaRed = Left(StringaRed, (Var - 1) * 3) & Format(RedM0, "000") & Right(StringaRed, (31 - Var) * 3)
+                                        StringaGreen = Left(StringaGreen, (Var - 1) * 3) & Format(GreenM0, "000") & Right(StringaGreen, (31 - Var) * 3)
+                                        StringaBlue = Left(StringaBlue, (Var - 1) * 3) & Format(BlueM0, "000") & Right(StringaBlue, (31 - Var) * 3)
                                     End If
                                     Offset = Offset + 3
                                     If Offset > Len(StringaClientiUS) Then
@@ -410,9 +410,9 @@
                             RsMon.Fields("Uso").Value = StringaUso
                             RsMon.Fields("Codice").Value = StringaCodice
                             RsMon.Fields("Cliente").Value = StringaClienti
-                            RsMon.Fields("Red").Value = StringaPBS
-                            RsMon.Fields("Green").Value = StringaPvS
-                            RsMon.Fields("Blue").Value = StringPg1S
+                            RsMon.Fields("Red").Value = StringaRed
+                            RsMon.Fields("Green").Value = StringaGreen
+                            RsMon.Fields("Blue").Value = StringaBlue
                             RsMon.Update(1, False)
                         Loop
 
@@ -451,9 +451,9 @@
                         DataA = RsCamere.Fields("DataArrivo").Value
                     End If
 
-                    StrDataA = RsCamere.Fields("DataPartenza").Value
+                    StrDataP = RsCamere.Fields("DataPartenza").Value
 
-                    If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
+                    If ControllaData(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4)) = 0 Or ControllaData(Mid(StrDataP, 7, 2) & "/" & Mid(StrDataP, 5, 2) & "/" & Mid(StrDataP, 1, 4)) = 0 Then
                         ' For allotments (R) bad dates are not reported, and the counts run on
                         ' whatever Val reads from them.
                         If StringBk <> "R" Then
@@ -461,7 +461,7 @@
                             Exit Sub
                         End If
                     End If
-                    If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataA, 7, 2) & "/" & Mid(StrDataA, 5, 2) & "/" & Mid(StrDataA, 1, 4)) = 0 Then
+                    If ControllaDate(Mid(DataA, 7, 2) & "/" & Mid(DataA, 5, 2) & "/" & Mid(DataA, 1, 4), Mid(StrDataP, 7, 2) & "/" & Mid(StrDataP, 5, 2) & "/" & Mid(StrDataP, 1, 4)) = 0 Then
                         If StringBk <> "R" Then
                             IntApp = MsgBox(TM("Errore riscontrato nella Prenotazione n.") & " " & RsCamere.Fields("NumeroPrenotazione").Value, vbOKOnly, TM("Errore"))
                             Exit Sub
@@ -470,9 +470,9 @@
                     GiorA = Val(Right(DataA, 2))
                     MeseA = Val(Mid(DataA, 5, 2))
                     AnnoA = Val(Left(DataA, 4))
-                    GiorP = Val(Right(StrDataA, 2))
-                    MeseP = Val(Mid(StrDataA, 5, 2))
-                    AnnoP = Val(Left(StrDataA, 4))
+                    GiorP = Val(Right(StrDataP, 2))
+                    MeseP = Val(Mid(StrDataP, 5, 2))
+                    AnnoP = Val(Left(StrDataP, 4))
 
                     'GESTIONE Gg di occ di mons.
                     GiorP = GiorP - 1

@@ -1,12 +1,12 @@
 Partial Module SPHERA_Routine
 
     Public Sub AggiornamentoDisponibilitàI(ByVal NC As String, ByVal DL1 As String, ByVal DL2 As String, ByVal Carica As Integer, ByVal NHotel As Integer)
-        Dim Da As Integer
-        Dim Ds As Integer
-        Dim Aa As Integer
-        Dim Dasso As Integer
-        Dim A As Integer
-        Dim Asso As Integer
+        Dim GG1 As Integer
+        Dim mm1 As Integer
+        Dim aa2 As Integer
+        Dim mm2 As Integer
+        Dim GG2 As Integer
+        Dim aa1 As Integer
         Dim Gg As Integer
         Dim Mm As Integer
         Dim Aaaa As Integer
@@ -39,33 +39,33 @@ Partial Module SPHERA_Routine
         NumHotel = NHotel
 
         ' DL1 and DL2 are yyyymmdd strings: year in characters 1-4, month in 5-6, day in 7-8.
-        Da = Val(Right$(DL1, 2))
-        Ds = Val(Mid(DL1, 5, 2))
-        Asso = Val(Left$(DL1, 4))
-        A = Val(Right$(DL2, 2))
-        Dasso = Val(Mid(DL2, 5, 2))
-        Aa = Val(Left$(DL2, 4))
+        GG1 = Val(Right$(DL1, 2))
+        mm1 = Val(Mid(DL1, 5, 2))
+        aa1 = Val(Left$(DL1, 4))
+        GG2 = Val(Right$(DL2, 2))
+        mm2 = Val(Mid(DL2, 5, 2))
+        aa2 = Val(Left$(DL2, 4))
         ' An end day of 00 means the last day of the month before. Month 03 becomes month 02 with
         ' 28 or 29 days, and month 01 rolls back to month 12 of the year before.
-        If A = 0 Then
-            Dasso = Dasso - 1
-            If Dasso = 0 Then
-                Dasso = 12
-                Aa = Aa - 1
+        If GG2 = 0 Then
+            mm2 = mm2 - 1
+            If mm2 = 0 Then
+                mm2 = 12
+                aa2 = aa2 - 1
             End If
             ' GiorniMese is shared and must hold the day counts for months 1 to 12; only February
             ' is set here, just before each use.
-            If Bisestile(Aa) And Dasso = 2 Then
+            If Bisestile(aa2) And mm2 = 2 Then
                 GiorniMese(2) = 29
             Else
                 GiorniMese(2) = 28
             End If
-            A = GiorniMese(Dasso)
+            GG2 = GiorniMese(mm2)
         End If
 
-        Gg = Da
-        Mm = Ds
-        Aaaa = Asso
+        Gg = GG1
+        Mm = mm1
+        Aaaa = aa1
 
         ' The room number gives its type, and the type gives Quantita. Quotes are doubled so the
         ' number stays inside the string literal.
@@ -74,12 +74,12 @@ Partial Module SPHERA_Routine
         AMT = RNumCam.Fields("TipoCamera").Value.ToString.Trim
         Agg = 1
         mQuantita = RCamere.Fields("Quantita").Value
-        While Asso < Aa Or (Asso = Aa And Ds < Dasso) Or (Asso = Aa And Ds = Dasso And Da < A) Or (Asso = Aa And Ds = Dasso And Da = A)
-            AnnoMese = Asso.ToString.Trim
-            If Ds < 10 Then
-                AnnoMese = AnnoMese & "0" & Ds.ToString.Trim
+        While aa1 < aa2 Or (aa1 = aa2 And mm1 < mm2) Or (aa1 = aa2 And mm1 = mm2 And GG1 < GG2) Or (aa1 = aa2 And mm1 = mm2 And GG1 = GG2)
+            AnnoMese = aa1.ToString.Trim
+            If mm1 < 10 Then
+                AnnoMese = AnnoMese & "0" & mm1.ToString.Trim
             Else
-                AnnoMese = AnnoMese & Ds.ToString.Trim
+                AnnoMese = AnnoMese & mm1.ToString.Trim
             End If
             ' Rows are keyed by hotel and by yyyymm followed by the room type code, so there is
             ' one row per month and type.
@@ -115,10 +115,10 @@ Partial Module SPHERA_Routine
                 Opzionate = RDis.Fields("Opzionate").Value
                 Allotment = RDis.Fields("Allotment").Value
             End If
-            If Asso = Aa And Ds = Dasso Then
-                ' In the final month the day in A is not counted, so a stay from day 10 to day 13
+            If aa1 = aa2 And mm1 = mm2 Then
+                ' In the final month the day in GG2 is not counted, so a stay from day 10 to day 13
                 ' changes days 10, 11 and 12.
-                For k = Da To (A - 1)
+                For k = GG1 To (GG2 - 1)
                     L = Val(Mid$(Libere, 1 + (k - 1) * 5, 5))
                     ' Carica = 1 books the room (one fewer free, one more occupied); any other
                     ' value releases it.
@@ -130,16 +130,16 @@ Partial Module SPHERA_Routine
                     If Carica = 1 Then L = L + Agg Else L = L - Agg
                     Occupate = Left$(Occupate, (k - 1) * 5) & Space(5 - Len(L.ToString.Trim)) & L.ToString.Trim & Right$(Occupate, (31 - k) * 5)
                 Next
-                Da = A
+                GG1 = GG2
                 Ctrl = 1
             End If
-            If (Asso = Aa And Ds < Dasso) Or (Asso < Aa) Then
-                If Bisestile(Asso) And Ds = 2 Then
+            If (aa1 = aa2 And mm1 < mm2) Or (aa1 < aa2) Then
+                If Bisestile(aa1) And mm1 = 2 Then
                     GiorniMese(2) = 29
                 Else
                     GiorniMese(2) = 28
                 End If
-                For k = Da To GiorniMese(Ds)
+                For k = GG1 To GiorniMese(mm1)
                     L = Val(Mid$(Libere, 1 + (k - 1) * 5, 5))
                     If Carica = 1 Then L = L - Agg Else L = L + Agg
                     Libere = Left$(Libere, (k - 1) * 5) & Space(5 - Len(L.ToString.Trim)) & L.ToString.Trim & Right$(Libere, (31 - k) * 5)
@@ -147,11 +147,11 @@ Partial Module SPHERA_Routine
                     If Carica = 1 Then L = L + Agg Else L = L - Agg
                     Occupate = Left$(Occupate, (k - 1) * 5) & Space(5 - Len(L.ToString.Trim)) & L.ToString.Trim & Right$(Occupate, (31 - k) * 5)
                 Next
-                Da = 1
-                Ds = Ds + 1
-                If Ds > 12 Then
-                    Ds = 1
-                    Asso = Asso + 1
+                GG1 = 1
+                mm1 = mm1 + 1
+                If mm1 > 12 Then
+                    mm1 = 1
+                    aa1 = aa1 + 1
                 End If
             End If
             RDis.Fields("Libere").Value = Libere
@@ -160,9 +160,9 @@ Partial Module SPHERA_Routine
             RDis.Fields("Opzionate").Value = Opzionate
             RDis.Fields("Allotment").Value = Allotment
             RDis.Update(1, False)
-            ' Making A smaller than Da is what ends the loop after the final month is written; the
-            ' While test alone still holds when Da equals A.
-            If Da = A And Ds = Dasso And Asso = Aa And Ctrl = 1 Then A = Da - 1
+            ' Making GG2 smaller than GG1 is what ends the loop after the final month is written; the
+            ' While test alone still holds when GG1 equals GG2.
+            If GG1 = GG2 And mm1 = mm2 And aa1 = aa2 And Ctrl = 1 Then GG2 = GG1 - 1
         End While
 
         DMon.Close()
@@ -172,12 +172,12 @@ Partial Module SPHERA_Routine
     End Sub
 
     Public Function Bisestile(ByVal Anno As Integer) As Integer
-        Dim Mm As Integer
+        Dim Resto As Integer
 
         ' Only divisibility by 4 is tested, so century years such as 1900 also return 1.
-        Mm = Int(Anno / 4)
-        Mm = Anno - Mm * 4
-        If Mm = 0 Then Bisestile = 1 Else Bisestile = 0
+        Resto = Int(Anno / 4)
+        Resto = Anno - Resto * 4
+        If Resto = 0 Then Bisestile = 1 Else Bisestile = 0
 
     End Function
 

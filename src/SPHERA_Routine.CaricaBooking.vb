@@ -16,10 +16,10 @@ Partial Module SPHERA_Routine
         Dim Giorno As Integer
         Dim dataall As String
         Dim dataoggi As String
-        Dim NumColFss As Integer
+        Dim LarghezzaGiorno As Integer
         Dim DbDisp As DAO.Database
-        Dim LunMese As Integer
         Dim Anno As Integer
+        Dim Mese As Integer
         Dim NomeCli As String
         Dim NRoccu As Integer
         Dim RedCli As String
@@ -27,7 +27,7 @@ Partial Module SPHERA_Routine
         Dim BlueCli As String
         Dim NumGioni As Integer, NumGionif As Integer
         Dim DataFoto As String
-        Dim AZ As String
+        Dim CodMon As String
         Dim TipoOcc As String
         Dim dbCliente As DAO.Database
         Dim RsCliente As DAO.Recordset
@@ -141,11 +141,11 @@ Partial Module SPHERA_Routine
         If RsColori.NoMatch = False Then
             If RsColori.Fields("A").Value > 0 Then
                 ngg = RsColori.Fields("A").Value
-                NumColFss = Int((SPHERA_Main.DataGridView1.Width - MaxColWidth) / RsColori.Fields("A").Value)
+                LarghezzaGiorno = Int((SPHERA_Main.DataGridView1.Width - MaxColWidth) / RsColori.Fields("A").Value)
                 For NLElleto = 1 To RsColori.Fields("A").Value
                     appostr = RsColori.Fields("Utente").Value & NLElleto
                     SPHERA_Main.DataGridView1.Columns.Add(appostr, appostr)
-                    SPHERA_Main.DataGridView1.Columns.Item(NCol).Width = NumColFss
+                    SPHERA_Main.DataGridView1.Columns.Item(NCol).Width = LarghezzaGiorno
                     NCol = NCol + 1
                 Next
             End If
@@ -547,16 +547,16 @@ exitpr0:
             RsNumCam.FindFirst("NumeroHotel = " & HotelRif & " and len(AMC) = " & (6 + Len(appoltt)) & " and right(AMC," & Len(appoltt) & ")='" & appoltt & "'")
             Do While RsNumCam.NoMatch = False
                 NomeCli = RsNumCam.Fields("Cliente").Value
-                AZ = RsNumCam.Fields("Codice").Value
+                CodMon = RsNumCam.Fields("Codice").Value
                 TipoOcc = RsNumCam.Fields("Uso").Value
                 RedCli = RsNumCam.Fields("Red").Value
                 GreenCli = RsNumCam.Fields("Green").Value
                 BlueCli = RsNumCam.Fields("Blue").Value
                 If NomeCli.Trim > "" Then
 
-                    LunMese = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 1, 4))
-                    Anno = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 5, 2))
-                    NumGionif = DateTime.DaysInMonth(LunMese, Anno)
+                    Anno = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 1, 4))
+                    Mese = Val(Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 5, 2))
+                    NumGionif = DateTime.DaysInMonth(Anno, Mese)
                     For NumGioni = 1 To NumGionif Step 1
                         If Mid(NomeCli, 3 * (NumGioni - 1) + 1, 3).Trim > "" Then
                             DataFoto = Format(NumGioni, "00") & "/" & Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 5, 2) & "/" & Mid(RsNumCam.Fields("AMC").Value.ToString.Trim, 1, 4)
@@ -567,7 +567,7 @@ exitpr0:
                                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Style.Alignment = DataGridViewContentAlignment.BottomLeft
                                     SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Style.Font = New Font(RsColori.Fields("Testo").Value.ToString, RsColori.Fields("A").Value)
                                 End If
-                                TabBooking(NumRig, NRoccu + start_col_calen + 1) = Mid(AZ, 5 * (NumGioni - 1) + 1, 5)
+                                TabBooking(NumRig, NRoccu + start_col_calen + 1) = Mid(CodMon, 5 * (NumGioni - 1) + 1, 5)
                                 TabBookingT(NumRig, NRoccu + start_col_calen + 1) = Mid(TipoOcc, 1 * (NumGioni - 1) + 1, 1)
                                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Style.BackColor = Color.FromArgb(255, Val(Mid(RedCli, 3 * (NumGioni - 1) + 1, 3)), Val(Mid(GreenCli, 3 * (NumGioni - 1) + 1, 3)), Val(Mid(BlueCli, 3 * (NumGioni - 1) + 1, 3)))
                                 SPHERA_Main.DataGridView1.Rows(NumRig).Cells(NRoccu + start_col_calen + 1).Value = Mid(NomeCli, 3 * (NumGioni - 1) + 1, 3)

@@ -13,10 +13,10 @@ Partial Module SPHERA_Routine
         Dim RsProp As DAO.Recordset
         Dim i As Integer
         Dim j As Integer
-        Dim m As Integer
+        Dim LarghezzaGiorno As Integer
         Dim col As Integer
-        Dim righe As Integer
-        Dim StrP As String
+        Dim AltezzaRiga As Integer
+        Dim DataDa As String
 
         Dim i2 As Integer
         Dim DataRifA As String
@@ -99,12 +99,12 @@ Partial Module SPHERA_Routine
                 ngg = RsTemp1.Fields("A").Value
                 ' Day columns share the width left after the two 80-pixel columns; a 1200-pixel
                 ' grid with 30 days gives Int(1040 / 30) = 34.
-                m = Int((SPHERA_Main.DataGridView1.Width - TotWidth) / RsTemp1.Fields("A").Value)
+                LarghezzaGiorno = Int((SPHERA_Main.DataGridView1.Width - TotWidth) / RsTemp1.Fields("A").Value)
                 NG = RsTemp1.Fields("A").Value
                 For i = 1 To NG
                     CellValue = RsTemp1.Fields("Utente").Value & i
                     SPHERA_Main.DataGridView1.Columns.Add(CellValue, CellValue)
-                    SPHERA_Main.DataGridView1.Columns(col).Width = m
+                    SPHERA_Main.DataGridView1.Columns(col).Width = LarghezzaGiorno
                     col = col + 1
                 Next
             End If
@@ -169,8 +169,8 @@ Partial Module SPHERA_Routine
         If Not RsTemp1.NoMatch Then
             If RsTemp1.Fields("A").Value > 0 Then
                 ' Row height spreads the grid height over room rows plus header rows; 600 pixels
-                ' with NCAM 20 and j 5 gives 24. With no NCAM entry above 0, righe stays 0.
-                righe = Int((SPHERA_Main.DataGridView1.Height) / (RsTemp1.Fields("A").Value + j))
+                ' with NCAM 20 and j 5 gives 24. With no NCAM entry above 0, AltezzaRiga stays 0.
+                AltezzaRiga = Int((SPHERA_Main.DataGridView1.Height) / (RsTemp1.Fields("A").Value + j))
             End If
         End If
 
@@ -217,7 +217,7 @@ Partial Module SPHERA_Routine
         'Ricerca SFONDO
         RsProp.FindFirst("NumeroHotel = 1 and Tipo = 'GENER' and Utente = 'SFONDO'")
         For i = 0 To j - 1
-            SPHERA_Main.DataGridView1.Rows(i).Height = righe
+            SPHERA_Main.DataGridView1.Rows(i).Height = AltezzaRiga
             If Not RsProp.NoMatch Then
                 For i2 = 0 To col - 1
                     SPHERA_Main.DataGridView1.Rows(i).Cells(i2).Style.BackColor = Color.FromArgb(Val(RsProp.Fields("A").Value), Val(RsProp.Fields("R").Value), Val(RsProp.Fields("G").Value), Val(RsProp.Fields("B").Value))
@@ -270,8 +270,8 @@ Partial Module SPHERA_Routine
                 If nrmese >= 0 Then
                     SPHERA_Main.DataGridView1.Rows(nrmese).Cells(i).Value = MonthName(Mid(DataRifA, 4, 2)) & " " & Mid(DataRifA, 7, 4)
                     SPHERA_Main.DataGridView1.Rows(nrmese).Cells(i).Style.WrapMode = DataGridViewTriState.True
-                    ' The month row is half as tall again as the others, so righe 24 makes it 36.
-                    SPHERA_Main.DataGridView1.Rows(nrmese).Height = righe + Int(righe / 2)
+                    ' The month row is half as tall again as the others, so AltezzaRiga 24 makes it 36.
+                    SPHERA_Main.DataGridView1.Rows(nrmese).Height = AltezzaRiga + Int(AltezzaRiga / 2)
                 End If
             End If
 
@@ -475,10 +475,10 @@ Partial Module SPHERA_Routine
         j = i
 
         'Visualizza dati su note
-        StrP = DateAdd("d", -1, DataRif)
+        DataDa = DateAdd("d", -1, DataRif)
         ' Query bounds are built as yyyymmdd so that text comparison in the query orders them like
         ' dates.
-        StrP = Mid(StrP, 7, 4) & Mid(StrP, 4, 2) & Mid(StrP, 1, 2)
+        DataDa = Mid(DataDa, 7, 4) & Mid(DataDa, 4, 2) & Mid(DataDa, 1, 2)
         DataRifTom = DateAdd("d", ngg, DataRif)
         DataRifTom = Mid(DataRifTom, 7, 4) & Mid(DataRifTom, 4, 2) & Mid(DataRifTom, 1, 2)
 
@@ -489,7 +489,7 @@ Partial Module SPHERA_Routine
 
         'Caricamento agenda generale per data
         DbAnag = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") + "AgendaGiorno.mdb")
-        RsAnag = DbAnag.OpenRecordset("Select * From AgendaGiorno Where NumeroHotel = " & HotelRif & " and Datarif >= '" & StrP & "' and Datarif <= '" & DataRifTom & "' Order by DataRif;", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        RsAnag = DbAnag.OpenRecordset("Select * From AgendaGiorno Where NumeroHotel = " & HotelRif & " and Datarif >= '" & DataDa & "' and Datarif <= '" & DataRifTom & "' Order by DataRif;", DAO.RecordsetTypeEnum.dbOpenDynaset)
         RsAnag.FindFirst("NumeroHotel = " & HotelRif)
         Do While Not RsAnag.NoMatch
             DataRifRif = RsAnag.Fields("Datarif").Value.ToString
@@ -504,7 +504,7 @@ Partial Module SPHERA_Routine
         Loop
 
         'Caricamento agenda oraria per data
-        RsAnag = DbAnag.OpenRecordset("Select * From AgendaGiornoOraria Where NumeroHotel = " & HotelRif & " and Datarif >= '" & StrP & "' and Datarif <= '" & DataRifTom & "' Order by DataRif;", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        RsAnag = DbAnag.OpenRecordset("Select * From AgendaGiornoOraria Where NumeroHotel = " & HotelRif & " and Datarif >= '" & DataDa & "' and Datarif <= '" & DataRifTom & "' Order by DataRif;", DAO.RecordsetTypeEnum.dbOpenDynaset)
         RsAnag.FindFirst("NumeroHotel = " & HotelRif)
         Do While Not RsAnag.NoMatch
             DataRifRif = RsAnag.Fields("Datarif").Value.ToString()
@@ -524,13 +524,13 @@ Partial Module SPHERA_Routine
         DbAnag.Close()
 
         'Caricamento Manifestazioni
-        StrP = DateAdd("d", -1, DataRif)
-        StrP = Mid(StrP, 7, 4) & Mid(StrP, 4, 2) & Mid(StrP, 1, 2)
+        DataDa = DateAdd("d", -1, DataRif)
+        DataDa = Mid(DataDa, 7, 4) & Mid(DataDa, 4, 2) & Mid(DataDa, 1, 2)
         DataRifTom = DateAdd("d", ngg, DataRif)
         DataRifTom = Mid(DataRifTom, 7, 4) & Mid(DataRifTom, 4, 2) & Mid(DataRifTom, 1, 2)
         DbAnag = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") + "Manifestazioni.MDB")
 
-        RsAnag = DbAnag.OpenRecordset("Select * From Manifestazioni Where NumeroHotel = " & HotelRif & " and AMC >= '" & StrP & "' and AMC <= '" & DataRifTom & "' Order by AMC;", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        RsAnag = DbAnag.OpenRecordset("Select * From Manifestazioni Where NumeroHotel = " & HotelRif & " and AMC >= '" & DataDa & "' and AMC <= '" & DataRifTom & "' Order by AMC;", DAO.RecordsetTypeEnum.dbOpenDynaset)
         RsAnag.FindFirst("NumeroHotel = " & HotelRif)
         Do While Not RsAnag.NoMatch
             ' Livello 0, 1 and 2 go to event rows 0, 1 and 2, and each level is shown only when
@@ -573,8 +573,8 @@ Partial Module SPHERA_Routine
         Next
 
         'Carica dati camera
-        StrP = DateAdd("d", -1, DataRif)
-        StrP = Mid(StrP, 7, 4) & Mid(StrP, 4, 2) & Mid(StrP, 1, 2)
+        DataDa = DateAdd("d", -1, DataRif)
+        DataDa = Mid(DataDa, 7, 4) & Mid(DataDa, 4, 2) & Mid(DataDa, 1, 2)
         DataRifTom = DateAdd("d", ngg, DataRif)
         DataRifTom = Mid(DataRifTom, 7, 4) & Mid(DataRifTom, 4, 2) & Mid(DataRifTom, 1, 2)
 
@@ -603,7 +603,7 @@ Partial Module SPHERA_Routine
         Dim giorni As Integer
         Dim giorno As Integer
         Dim DgvPos As Integer
-        Dim datavalue As String
+        Dim AttesaCaparra As String
         Dim CamereValue As String
 
         Dim i_esternor As Integer
@@ -657,7 +657,7 @@ Partial Module SPHERA_Routine
         DbAnag = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") + "Disponibilita.MDB")
         ' AMT starts with yyyymm and carries the room Sigla after it, so the month filter uses its
         ' first 6 characters and the per-type search below uses the rest.
-        RsAnag = DbAnag.OpenRecordset("Select * From DisponibilitàTipi Where NumeroHotel = " & HotelRif & " and left(AMT,6) >= '" & Left(StrP, 6) _
+        RsAnag = DbAnag.OpenRecordset("Select * From DisponibilitàTipi Where NumeroHotel = " & HotelRif & " and left(AMT,6) >= '" & Left(DataDa, 6) _
                               & "' and left(AMT,6) <= '" & Left(DataRifTom, 6) & "' Order by AMT;", DAO.RecordsetTypeEnum.dbOpenDynaset)
         For i_esternor = nrowcam + 1 To j - 1
             tab_key = SPHERA_Main.DataGridView1.Rows(i_esternor).Cells(1).Value.ToString.Trim
@@ -671,9 +671,9 @@ Partial Module SPHERA_Routine
                     ' A null AttesaCaparra becomes 155 spaces, one empty 5-character slot for each
                     ' of 31 days, so Val adds 0 for every day.
                     If IsDBNull(RsAnag.Fields("AttesaCaparra").Value) Then
-                        datavalue = Space(155)
+                        AttesaCaparra = Space(155)
                     Else
-                        datavalue = RsAnag.Fields("AttesaCaparra").Value
+                        AttesaCaparra = RsAnag.Fields("AttesaCaparra").Value
                     End If
                     DataRifRif = RsAnag.Fields("Allotment").Value
 
@@ -706,7 +706,7 @@ Partial Module SPHERA_Routine
                                     ' columns must stay within index 200.
                                     RowAus_occupate(DgvPos + start_col_calen + 1) += Val(Mid(valfield, (5 * (giorno - 1) + 1), 5))
                                     RowAus_confermate(DgvPos + start_col_calen + 1) += Val(Mid(CellValue1, (5 * (giorno - 1) + 1), 5))
-                                    RowAus_attesa_caparra(DgvPos + start_col_calen + 1) += Val(Mid(datavalue, (5 * (giorno - 1) + 1), 5))
+                                    RowAus_attesa_caparra(DgvPos + start_col_calen + 1) += Val(Mid(AttesaCaparra, (5 * (giorno - 1) + 1), 5))
                                     RowAus_opzionate(DgvPos + start_col_calen + 1) += Val(Mid(CamereValue, (5 * (giorno - 1) + 1), 5))
                                     RowAus_allotment(DgvPos + start_col_calen + 1) += Val(Mid(DataRifRif, (5 * (giorno - 1) + 1), 5))
                                     'Cerca colonna macro

@@ -232,9 +232,9 @@ Partial Module SPHERA_Routine
     Public Function CercaPaxCamPreno(ByVal NumPreno As Integer, ByVal Camera As String, ByVal DataA As String, ByVal Tipo As Integer) As Integer
         Dim NumeroPax As Integer
         Dim SQL As String
-        Dim RsDb As DAO.Database
+        Dim Db As DAO.Database
         Dim RsRs As DAO.Recordset
-        Dim DataOggi As String
+        Dim DataArrivo As String
 
         NumeroPax = 0
         ' Escaped once here because Camera is reused in every filter below.
@@ -243,22 +243,22 @@ Partial Module SPHERA_Routine
         If Tipo = 1 Then
             ' DataA must be dd/mm/yyyy, and it is rebuilt as yyyymmdd text to compare with
             ' DataArrivo as a string.
-            DataOggi = Mid(DataA, 7, 4) & Mid(DataA, 4, 2) & Mid(DataA, 1, 2)
-            RsDb = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") & "Camere_Prenotazione.mdb")
-            RsRs = RsDb.OpenRecordset("Select * from Camere_Prenotazione Where NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno, DAO.RecordsetTypeEnum.dbOpenDynaset)
-            RsRs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataOggi & "'")
+            DataArrivo = Mid(DataA, 7, 4) & Mid(DataA, 4, 2) & Mid(DataA, 1, 2)
+            Db = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") & "Camere_Prenotazione.mdb")
+            RsRs = Db.OpenRecordset("Select * from Camere_Prenotazione Where NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno, DAO.RecordsetTypeEnum.dbOpenDynaset)
+            RsRs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataArrivo & "'")
             If RsRs.NoMatch = False Then NumeroPax = RsRs.Fields("NumeroPersone").Value
-            RsDb.Close()
+            Db.Close()
         Else
-            DataOggi = Mid(DataA, 7, 4) & Mid(DataA, 4, 2) & Mid(DataA, 1, 2)
-            RsDb = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") & "Scheda_Cliente.mdb")
-            RsRs = RsDb.OpenRecordset("Select * from Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno, DAO.RecordsetTypeEnum.dbOpenDynaset)
-            RsRs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataOggi & "'")
+            DataArrivo = Mid(DataA, 7, 4) & Mid(DataA, 4, 2) & Mid(DataA, 1, 2)
+            Db = DAODBEngine_definst.Workspaces(0).OpenDatabase(Environ("SHDATI") & "Scheda_Cliente.mdb")
+            RsRs = Db.OpenRecordset("Select * from Scheda_Cliente Where NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno, DAO.RecordsetTypeEnum.dbOpenDynaset)
+            RsRs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataArrivo & "'")
             Do While RsRs.NoMatch = False
                 NumeroPax = NumeroPax + 1
-                RsRs.FindNext("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataOggi & "'")
+                RsRs.FindNext("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & NumPreno & " and NumeroCamera = '" & Camera & "' and DataArrivo = '" & DataArrivo & "'")
             Loop
-            RsDb.Close()
+            Db.Close()
         End If
 
         CercaPaxCamPreno = NumeroPax
@@ -298,21 +298,21 @@ Partial Module SPHERA_Routine
         ' With no map files the combo stays empty and nothing is selected.
         If SPHERA_Main.ComboBox1.Items.Count > 0 Then SPHERA_Main.ComboBox1.Text = SPHERA_Main.ComboBox1.Items(0)
     End Sub
-    Public Sub BackupDatabase(ByRef DriveN As String)
+    Public Sub BackupDatabase(ByRef Percorso As String)
         ' Only an existing file is started: Dir("") (Cancel in the InputBox) and Dir of a folder
         ' return a file inside it, and Shell then threw. Shell does not wait for it to finish.
-        If IO.File.Exists(DriveN) Then
-            Shell(DriveN, vbNormalFocus)
+        If IO.File.Exists(Percorso) Then
+            Shell(Percorso, vbNormalFocus)
         End If
     End Sub
-    Public Sub TraduzioniTesto(ByRef Nome As Form)
+    Public Sub TraduzioniTesto(ByRef Modulo As Form)
         Dim Dba As DAO.Database
         Dim RsA As DAO.Recordset
         Dba = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Multilingua.mdb")
         RsA = Dba.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
         ' Only the form's direct controls are visited. Controls inside containers keep their text.
-        For Each Ctrl As Control In Nome.Controls
+        For Each Ctrl As Control In Modulo.Controls
             RsA.FindFirst("Testo1 = '" & Replace(Sistema(Ctrl.Text, 0), "´", "''") & "'")
             If RsA.NoMatch = False Then
                 ' An SHLingua outside these codes leaves the caption unchanged.

@@ -41,40 +41,40 @@ Partial Module SPHERA_Routine
         Dim rs8 As DAO.Recordset
         Dim rs9 As DAO.Recordset
 
-        Dim APPO_stringa1 As String
-        Dim APPO_Stringa2 As String
-        Dim PrenotazioneR1 As String
-        Dim PrenotazioneR2 As Integer
-        Dim APPO_NumeroPr As String
-        Dim APPO_stringa4 As String
-        Dim appo_tipo As String
+        Dim OrgPreferenze As String
+        Dim OrgAllestimento As String
+        Dim OrgTipoCameraOrig As String
+        Dim OrgGiorniTariffa As Integer
+        Dim OrgNote As String
+        Dim OrgTrattamento As String
+        Dim OrgOffertaS As String
         Dim Tipo_Camera As String = ""
         Dim Tipo_Camera2 As String = ""
 
-        Dim CamereC As Integer
-        Dim CamereI As Integer
+        Dim OrgFood As Integer
+        Dim OrgBeverage As Integer
 
         Dim AppoData1 As String
         Dim AppoData2 As String
         Dim AppoData3 As String
         Dim AppoData4 As String
-        Dim AppoData5 As Integer
+        Dim OrgCodiceAllotment As Integer
         Dim AppoData6 As String
         Dim APPO_stringa3 As String
-        Dim Controllo As Integer
-        Dim DataInvArr As String
-        Dim DataInvPart As String
+        Dim OrgNumeroPersone As Integer
+        Dim OrgTipoPrenotazione As String
+        Dim OrgOraRegistrazione As String
         Dim DataOrg1 As String
         Dim DataOrg2 As String
         Dim DataOrg3 As String
-        Dim DataOrg4 As Decimal
-        Dim NumInvPren As String
+        Dim OrgPrezzo As Decimal
+        Dim OrgDataPartenza As String
         Dim camera As String
         Dim prenotazione As Long
         Dim appoggio As String
         Dim appoggio1 As String
         Dim appoggio2 As String
-        Dim TipoPren As String = ""
+        Dim CameraPref As String = ""
 
         ' The name is the one the calendar writes and the Kill below deletes, PCLocal as it is
         ' set. Without the file nothing happens.
@@ -178,12 +178,12 @@ Partial Module SPHERA_Routine
                     End If
 
                     ' The operator may override a preference, but not a block checked above.
-                    If CameraFissa("O", camera, Val(appoggio), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                    If CameraFissa("O", camera, Val(appoggio), CameraPref) = 1 Then
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & CameraPref & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
                         If IntApp = vbNo Then Exit Sub
                     End If
-                    If CameraFissa("O", AppoData2, Val(AppoData1), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                    If CameraFissa("O", AppoData2, Val(AppoData1), CameraPref) = 1 Then
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & CameraPref & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
                         If IntApp = vbNo Then Exit Sub
                     End If
                     ' Each room is checked against the other selection's fields. AppoData2 is
@@ -455,12 +455,12 @@ Partial Module SPHERA_Routine
                         IntApp = MsgBox(TM("La camera ") & AppoData2 & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If
-                    If CameraFissa("P", camera, Val(appoggio), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                    If CameraFissa("P", camera, Val(appoggio), CameraPref) = 1 Then
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & camera & TM(" è per la camera n.") & CameraPref & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
                         If IntApp = vbNo Then Exit Sub
                     End If
-                    If CameraFissa("P", AppoData2, Val(AppoData1), TipoPren) = 1 Then
-                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & TipoPren & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                    If CameraFissa("P", AppoData2, Val(AppoData1), CameraPref) = 1 Then
+                        IntApp = MsgBox(TM("La preferenza del Cliente della camera ") & AppoData2 & TM(" è per la camera n.") & CameraPref & vbNewLine & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
                         If IntApp = vbNo Then Exit Sub
                     End If
                     ' Same cross-check of each room against the other selection's fields as for
@@ -484,74 +484,74 @@ Partial Module SPHERA_Routine
                             ' with the new room. A column not listed in these copies is not
                             ' carried over to the new row. A column added to Camere_Prenotazione
                             ' must therefore be added to all three rebuild blocks.
-                            APPO_stringa4 = rs.Fields("Trattamento").Value
-                            Controllo = rs.Fields("NumeroPersone").Value
-                            APPO_NumeroPr = rs.Fields("Note").Value
-                            DataOrg4 = FormatCurrency(rs.Fields("Prezzo").Value, 2)
+                            OrgTrattamento = rs.Fields("Trattamento").Value
+                            OrgNumeroPersone = rs.Fields("NumeroPersone").Value
+                            OrgNote = rs.Fields("Note").Value
+                            OrgPrezzo = FormatCurrency(rs.Fields("Prezzo").Value, 2)
                             DataOrg3 = rs.Fields("DataRegistrazione").Value
                             DataOrg2 = rs.Fields("DataModifica").Value
                             DataOrg1 = rs.Fields("DataArrivo").Value
-                            NumInvPren = rs.Fields("DataPartenza").Value
-                            DataInvPart = rs.Fields("OraRegistrazione").Value
-                            DataInvArr = rs.Fields("TipoPrenotazione").Value
+                            OrgDataPartenza = rs.Fields("DataPartenza").Value
+                            OrgOraRegistrazione = rs.Fields("OraRegistrazione").Value
+                            OrgTipoPrenotazione = rs.Fields("TipoPrenotazione").Value
                             ' A null TipoCameraOrig, Allestimento or Preferenze becomes a single
                             ' space, so the new row carries " " instead of Null.
                             If IsDBNull(rs.Fields("TipoCameraOrig").Value) Then
-                                PrenotazioneR1 = " "
+                                OrgTipoCameraOrig = " "
                             Else
-                                PrenotazioneR1 = rs.Fields("TipoCameraOrig").Value
+                                OrgTipoCameraOrig = rs.Fields("TipoCameraOrig").Value
                             End If
-                            PrenotazioneR2 = rs.Fields("GiorniTariffa").Value
-                            appo_tipo = rs.Fields("OffertaS").Value
-                            AppoData5 = rs.Fields("CodiceAllotment").Value
+                            OrgGiorniTariffa = rs.Fields("GiorniTariffa").Value
+                            OrgOffertaS = rs.Fields("OffertaS").Value
+                            OrgCodiceAllotment = rs.Fields("CodiceAllotment").Value
                             If IsDBNull(rs.Fields("Allestimento").Value) = False Then
-                                APPO_Stringa2 = rs.Fields("Allestimento").Value
+                                OrgAllestimento = rs.Fields("Allestimento").Value
                             Else
-                                APPO_Stringa2 = " "
+                                OrgAllestimento = " "
                             End If
                             If IsDBNull(rs.Fields("Preferenze").Value) = False Then
-                                APPO_stringa1 = rs.Fields("Preferenze").Value
+                                OrgPreferenze = rs.Fields("Preferenze").Value
                             Else
-                                APPO_stringa1 = " "
+                                OrgPreferenze = " "
                             End If
                             ' A null Food sets both Food and Beverage to 1; Beverage is read only
                             ' when Food is not null.
                             If IsDBNull(rs.Fields("Food").Value) Then
-                                CamereC = 1
-                                CamereI = 1
+                                OrgFood = 1
+                                OrgBeverage = 1
                             Else
-                                CamereC = rs.Fields("Food").Value
-                                CamereI = rs.Fields("Beverage").Value
+                                OrgFood = rs.Fields("Food").Value
+                                OrgBeverage = rs.Fields("Beverage").Value
                             End If
                             rs.Delete()
                             rs.AddNew()
                             rs.Fields("NumeroHotel").Value = HotelRif
                             rs.Fields("NumeroPrenotazione").Value = Val(AppoData1)
                             rs.Fields("DataArrivo").Value = DataOrg1
-                            rs.Fields("DataPartenza").Value = NumInvPren
+                            rs.Fields("DataPartenza").Value = OrgDataPartenza
                             ' While parked on 9999 the row gets the type "XXXXXX". Phase three
                             ' replaces it with the NumeriCamere type of camera.
                             rs.Fields("TipoCamera").Value = "XXXXXX"
-                            rs.Fields("TipoCameraOrig").Value = PrenotazioneR1
+                            rs.Fields("TipoCameraOrig").Value = OrgTipoCameraOrig
                             rs.Fields("QuantitàCamere").Value = 1
                             rs.Fields("NumeroCamera").Value = "9999"
-                            rs.Fields("Trattamento").Value = APPO_stringa4
-                            rs.Fields("NumeroPersone").Value = Controllo
+                            rs.Fields("Trattamento").Value = OrgTrattamento
+                            rs.Fields("NumeroPersone").Value = OrgNumeroPersone
                             rs.Fields("DataRegistrazione").Value = DataOrg3
                             ' Format pads the month and day to two digits, giving an
                             ' eight-character yyyymmdd value.
                             rs.Fields("DataModifica").Value = Format(Now.Year, "0000") & Format(Now.Month, "00") & Format(Now.Day, "00")
-                            rs.Fields("OraRegistrazione").Value = DataInvPart
-                            rs.Fields("TipoPrenotazione").Value = DataInvArr
-                            rs.Fields("Note").Value = APPO_NumeroPr
-                            rs.Fields("Prezzo").Value = DataOrg4
-                            rs.Fields("GiorniTariffa").Value = PrenotazioneR2
-                            rs.Fields("OffertaS").Value = appo_tipo
-                            rs.Fields("CodiceAllotment").Value = AppoData5
-                            rs.Fields("Food").Value = CamereC
-                            rs.Fields("Beverage").Value = CamereI
-                            rs.Fields("Allestimento").Value = APPO_Stringa2
-                            rs.Fields("Preferenze").Value = APPO_stringa1
+                            rs.Fields("OraRegistrazione").Value = OrgOraRegistrazione
+                            rs.Fields("TipoPrenotazione").Value = OrgTipoPrenotazione
+                            rs.Fields("Note").Value = OrgNote
+                            rs.Fields("Prezzo").Value = OrgPrezzo
+                            rs.Fields("GiorniTariffa").Value = OrgGiorniTariffa
+                            rs.Fields("OffertaS").Value = OrgOffertaS
+                            rs.Fields("CodiceAllotment").Value = OrgCodiceAllotment
+                            rs.Fields("Food").Value = OrgFood
+                            rs.Fields("Beverage").Value = OrgBeverage
+                            rs.Fields("Allestimento").Value = OrgAllestimento
+                            rs.Fields("Preferenze").Value = OrgPreferenze
                             rs.Update(1, False)
                         End If
                         db1.Close()
@@ -667,70 +667,70 @@ Partial Module SPHERA_Routine
                         rs4 = db1.OpenRecordset("NumeriCamere", DAO.RecordsetTypeEnum.dbOpenDynaset)
                         rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Val(appoggio) & " and NumeroCamera = '" & camera & "' and DataArrivo = '" & Mid(AppoData4, 7, 4) & Mid(AppoData4, 4, 2) & Mid(AppoData4, 1, 2) & "'")
                         If Not rs.NoMatch Then
-                            APPO_stringa4 = rs.Fields("Trattamento").Value
-                            Controllo = rs.Fields("NumeroPersone").Value
-                            APPO_NumeroPr = rs.Fields("Note").Value
-                            DataOrg4 = FormatCurrency(rs.Fields("Prezzo").Value, 2)
+                            OrgTrattamento = rs.Fields("Trattamento").Value
+                            OrgNumeroPersone = rs.Fields("NumeroPersone").Value
+                            OrgNote = rs.Fields("Note").Value
+                            OrgPrezzo = FormatCurrency(rs.Fields("Prezzo").Value, 2)
                             DataOrg3 = rs.Fields("DataRegistrazione").Value
                             DataOrg2 = rs.Fields("DataModifica").Value
                             DataOrg1 = rs.Fields("DataArrivo").Value
-                            NumInvPren = rs.Fields("DataPartenza").Value
-                            DataInvPart = rs.Fields("OraRegistrazione").Value
-                            DataInvArr = rs.Fields("TipoPrenotazione").Value
+                            OrgDataPartenza = rs.Fields("DataPartenza").Value
+                            OrgOraRegistrazione = rs.Fields("OraRegistrazione").Value
+                            OrgTipoPrenotazione = rs.Fields("TipoPrenotazione").Value
                             If IsDBNull(rs.Fields("TipoCameraOrig").Value) Then
-                                PrenotazioneR1 = " "
+                                OrgTipoCameraOrig = " "
                             Else
-                                PrenotazioneR1 = rs.Fields("TipoCameraOrig").Value
+                                OrgTipoCameraOrig = rs.Fields("TipoCameraOrig").Value
                             End If
-                            PrenotazioneR2 = rs.Fields("GiorniTariffa").Value
-                            appo_tipo = rs.Fields("OffertaS").Value
-                            AppoData5 = rs.Fields("CodiceAllotment").Value
+                            OrgGiorniTariffa = rs.Fields("GiorniTariffa").Value
+                            OrgOffertaS = rs.Fields("OffertaS").Value
+                            OrgCodiceAllotment = rs.Fields("CodiceAllotment").Value
                             If IsDBNull(rs.Fields("Allestimento").Value) = False Then
-                                APPO_Stringa2 = rs.Fields("Allestimento").Value
+                                OrgAllestimento = rs.Fields("Allestimento").Value
                             Else
-                                APPO_Stringa2 = " "
+                                OrgAllestimento = " "
                             End If
                             If IsDBNull(rs.Fields("Preferenze").Value) = False Then
-                                APPO_stringa1 = rs.Fields("Preferenze").Value
+                                OrgPreferenze = rs.Fields("Preferenze").Value
                             Else
-                                APPO_stringa1 = " "
+                                OrgPreferenze = " "
                             End If
                             If IsDBNull(rs.Fields("Food").Value) Then
-                                CamereC = 1
-                                CamereI = 1
+                                OrgFood = 1
+                                OrgBeverage = 1
                             Else
-                                CamereC = rs.Fields("Food").Value
-                                CamereI = rs.Fields("Beverage").Value
+                                OrgFood = rs.Fields("Food").Value
+                                OrgBeverage = rs.Fields("Beverage").Value
                             End If
                             rs.Delete()
                             rs.AddNew()
                             rs.Fields("NumeroHotel").Value = HotelRif
                             rs.Fields("NumeroPrenotazione").Value = Val(appoggio)
                             rs.Fields("DataArrivo").Value = DataOrg1
-                            rs.Fields("DataPartenza").Value = NumInvPren
+                            rs.Fields("DataPartenza").Value = OrgDataPartenza
                             ' The new type is read from NumeriCamere for room AppoData2 and kept
                             ' in Tipo_Camera for the ListaClienti rows below.
                             rs4.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & AppoData2 & "'")
                             rs.Fields("TipoCamera").Value = rs4.Fields("TipoCamera").Value
                             Tipo_Camera = rs4.Fields("TipoCamera").Value
-                            rs.Fields("TipoCameraOrig").Value = PrenotazioneR1
+                            rs.Fields("TipoCameraOrig").Value = OrgTipoCameraOrig
                             rs.Fields("QuantitàCamere").Value = 1
                             rs.Fields("NumeroCamera").Value = AppoData2
-                            rs.Fields("Trattamento").Value = APPO_stringa4
-                            rs.Fields("NumeroPersone").Value = Controllo
+                            rs.Fields("Trattamento").Value = OrgTrattamento
+                            rs.Fields("NumeroPersone").Value = OrgNumeroPersone
                             rs.Fields("DataRegistrazione").Value = DataOrg3
                             rs.Fields("DataModifica").Value = Format(Now.Year, "0000") & Format(Now.Month, "00") & Format(Now.Day, "00")
-                            rs.Fields("OraRegistrazione").Value = DataInvPart
-                            rs.Fields("TipoPrenotazione").Value = DataInvArr
-                            rs.Fields("Note").Value = APPO_NumeroPr
-                            rs.Fields("Prezzo").Value = DataOrg4
-                            rs.Fields("GiorniTariffa").Value = PrenotazioneR2
-                            rs.Fields("OffertaS").Value = appo_tipo
-                            rs.Fields("CodiceAllotment").Value = AppoData5
-                            rs.Fields("Food").Value = CamereC
-                            rs.Fields("Beverage").Value = CamereI
-                            rs.Fields("Allestimento").Value = APPO_Stringa2
-                            rs.Fields("Preferenze").Value = APPO_stringa1
+                            rs.Fields("OraRegistrazione").Value = OrgOraRegistrazione
+                            rs.Fields("TipoPrenotazione").Value = OrgTipoPrenotazione
+                            rs.Fields("Note").Value = OrgNote
+                            rs.Fields("Prezzo").Value = OrgPrezzo
+                            rs.Fields("GiorniTariffa").Value = OrgGiorniTariffa
+                            rs.Fields("OffertaS").Value = OrgOffertaS
+                            rs.Fields("CodiceAllotment").Value = OrgCodiceAllotment
+                            rs.Fields("Food").Value = OrgFood
+                            rs.Fields("Beverage").Value = OrgBeverage
+                            rs.Fields("Allestimento").Value = OrgAllestimento
+                            rs.Fields("Preferenze").Value = OrgPreferenze
                             rs.Update(1, False)
                         End If
                         db1.Close()
@@ -843,65 +843,65 @@ Partial Module SPHERA_Routine
                         ' same arrival key used in phase one, and rebuilds it with room camera.
                         rs.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Val(AppoData1) & " and NumeroCamera = '9999' and DataArrivo = '" & Mid(APPO_stringa3, 7, 4) & Mid(APPO_stringa3, 4, 2) & Mid(APPO_stringa3, 1, 2) & "'")
                         If Not rs.NoMatch Then
-                            APPO_stringa4 = rs.Fields("Trattamento").Value
-                            Controllo = rs.Fields("NumeroPersone").Value
-                            APPO_NumeroPr = rs.Fields("Note").Value
-                            DataOrg4 = FormatCurrency(rs.Fields("Prezzo").Value, 2)
+                            OrgTrattamento = rs.Fields("Trattamento").Value
+                            OrgNumeroPersone = rs.Fields("NumeroPersone").Value
+                            OrgNote = rs.Fields("Note").Value
+                            OrgPrezzo = FormatCurrency(rs.Fields("Prezzo").Value, 2)
                             DataOrg3 = rs.Fields("DataRegistrazione").Value
                             DataOrg2 = rs.Fields("DataModifica").Value
                             DataOrg1 = rs.Fields("DataArrivo").Value
-                            NumInvPren = rs.Fields("DataPartenza").Value
-                            DataInvPart = rs.Fields("OraRegistrazione").Value
-                            DataInvArr = rs.Fields("TipoPrenotazione").Value
+                            OrgDataPartenza = rs.Fields("DataPartenza").Value
+                            OrgOraRegistrazione = rs.Fields("OraRegistrazione").Value
+                            OrgTipoPrenotazione = rs.Fields("TipoPrenotazione").Value
                             If IsDBNull(rs.Fields("TipoCameraOrig").Value) Then
-                                PrenotazioneR1 = " "
+                                OrgTipoCameraOrig = " "
                             Else
-                                PrenotazioneR1 = rs.Fields("TipoCameraOrig").Value
+                                OrgTipoCameraOrig = rs.Fields("TipoCameraOrig").Value
                             End If
-                            PrenotazioneR2 = rs.Fields("GiorniTariffa").Value
-                            appo_tipo = rs.Fields("OffertaS").Value
-                            AppoData5 = rs.Fields("CodiceAllotment").Value
+                            OrgGiorniTariffa = rs.Fields("GiorniTariffa").Value
+                            OrgOffertaS = rs.Fields("OffertaS").Value
+                            OrgCodiceAllotment = rs.Fields("CodiceAllotment").Value
                             If IsDBNull(rs.Fields("Allestimento").Value) = False Then
-                                APPO_Stringa2 = rs.Fields("Allestimento").Value
+                                OrgAllestimento = rs.Fields("Allestimento").Value
                             Else
-                                APPO_Stringa2 = " "
+                                OrgAllestimento = " "
                             End If
-                            APPO_stringa1 = rs.Fields("Preferenze").Value
+                            OrgPreferenze = rs.Fields("Preferenze").Value
                             If IsDBNull(rs.Fields("Food").Value) Then
-                                CamereC = 1
-                                CamereI = 1
+                                OrgFood = 1
+                                OrgBeverage = 1
                             Else
-                                CamereC = rs.Fields("Food").Value
-                                CamereI = rs.Fields("Beverage").Value
+                                OrgFood = rs.Fields("Food").Value
+                                OrgBeverage = rs.Fields("Beverage").Value
                             End If
                             rs.Delete()
                             rs.AddNew()
                             rs.Fields("NumeroHotel").Value = HotelRif
                             rs.Fields("NumeroPrenotazione").Value = Val(AppoData1)
                             rs.Fields("DataArrivo").Value = DataOrg1
-                            rs.Fields("DataPartenza").Value = NumInvPren
+                            rs.Fields("DataPartenza").Value = OrgDataPartenza
                             ' rs4 is the NumeriCamere recordset again here.
                             rs4.FindFirst("NumeroHotel = " & HotelRif & " and NumeroCamera = '" & camera & "'")
                             rs.Fields("TipoCamera").Value = rs4.Fields("TipoCamera").Value
                             Tipo_Camera2 = rs4.Fields("TipoCamera").Value
                             rs.Fields("QuantitàCamere").Value = 1
                             rs.Fields("NumeroCamera").Value = camera
-                            rs.Fields("TipoCameraOrig").Value = PrenotazioneR1
-                            rs.Fields("Trattamento").Value = APPO_stringa4
-                            rs.Fields("NumeroPersone").Value = Controllo
+                            rs.Fields("TipoCameraOrig").Value = OrgTipoCameraOrig
+                            rs.Fields("Trattamento").Value = OrgTrattamento
+                            rs.Fields("NumeroPersone").Value = OrgNumeroPersone
                             rs.Fields("DataRegistrazione").Value = DataOrg3
                             rs.Fields("DataModifica").Value = Format(Now.Year, "0000") & Format(Now.Month, "00") & Format(Now.Day, "00")
-                            rs.Fields("OraRegistrazione").Value = DataInvPart
-                            rs.Fields("TipoPrenotazione").Value = DataInvArr
-                            rs.Fields("Note").Value = APPO_NumeroPr
-                            rs.Fields("Prezzo").Value = DataOrg4
-                            rs.Fields("GiorniTariffa").Value = PrenotazioneR2
-                            rs.Fields("OffertaS").Value = appo_tipo
-                            rs.Fields("CodiceAllotment").Value = AppoData5
-                            rs.Fields("Food").Value = CamereC
-                            rs.Fields("Beverage").Value = CamereI
-                            rs.Fields("Allestimento").Value = APPO_Stringa2
-                            rs.Fields("Preferenze").Value = APPO_stringa1
+                            rs.Fields("OraRegistrazione").Value = OrgOraRegistrazione
+                            rs.Fields("TipoPrenotazione").Value = OrgTipoPrenotazione
+                            rs.Fields("Note").Value = OrgNote
+                            rs.Fields("Prezzo").Value = OrgPrezzo
+                            rs.Fields("GiorniTariffa").Value = OrgGiorniTariffa
+                            rs.Fields("OffertaS").Value = OrgOffertaS
+                            rs.Fields("CodiceAllotment").Value = OrgCodiceAllotment
+                            rs.Fields("Food").Value = OrgFood
+                            rs.Fields("Beverage").Value = OrgBeverage
+                            rs.Fields("Allestimento").Value = OrgAllestimento
+                            rs.Fields("Preferenze").Value = OrgPreferenze
                             rs.Update(1, False)
                         End If
                         db1.Close()

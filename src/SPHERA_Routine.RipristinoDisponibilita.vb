@@ -27,8 +27,8 @@ Partial Module SPHERA_Routine
         ' The 0 branch would blank the night instead.
         Dim CVuoti As Integer = 1
         Dim DataA As String, DataP As String, Indice As String
-        Dim TOCC As String, C As String, AM1 As String, CaNum As String, TC12 As String
-        Dim GiornoA, MeseA, AnnoA, PrimaCera, HotelRif1 As Integer
+        Dim TOCC As String, CodicePren As String, AM1 As String, CaNum As String, TC12 As String
+        Dim GiornoA, MeseA, AnnoA, QuantitaTipo, HotelRif1 As Integer
 
         Dim Svuota As String
 
@@ -99,7 +99,7 @@ Partial Module SPHERA_Routine
                 ' Booking number right-aligned in 5 characters, e.g. 42 becomes "   42". It must
                 ' fit 5 digits, because a longer number makes the Space argument negative, which
                 ' throws.
-                C = Space(5 - Len(Trim(RST.Fields("NumeroPrenotazione").Value.ToString))) & Trim(RST.Fields("NumeroPrenotazione").Value.ToString)
+                CodicePren = Space(5 - Len(Trim(RST.Fields("NumeroPrenotazione").Value.ToString))) & Trim(RST.Fields("NumeroPrenotazione").Value.ToString)
                 ' Stays empty for the agency and company lookups. It is filled only from the
                 ' comment further down.
                 TC12 = ""
@@ -396,7 +396,7 @@ Partial Module SPHERA_Routine
                                         BLUE = Left(BLUE, (I - 1) * 3) & "   " & Right(BLUE, (31 - I) * 3)
                                     Else
                                         TC = Left(TC, I - 1) & AM1 & Right(TC, 31 - I)
-                                        TP = Left(TP, (I - 1) * 5) & C & Right(TP, (31 - I) * 5)
+                                        TP = Left(TP, (I - 1) * 5) & CodicePren & Right(TP, (31 - I) * 5)
                                         OC = Left(OC, (I - 1) * 3) & Mid(RC & "  ", GG, 3) & Right(OC, (31 - I) * 3)
                                         ROSSO = Left(ROSSO, (I - 1) * 3) & Format(Rossomc, "000") & Right(ROSSO, (31 - I) * 3)
                                         VERDE = Left(VERDE, (I - 1) * 3) & Format(Verdemc, "000") & Right(VERDE, (31 - I) * 3)
@@ -435,7 +435,7 @@ Partial Module SPHERA_Routine
                                         BLUE = Left(BLUE, (I - 1) * 3) & "   " & Right(BLUE, (31 - I) * 3)
                                     Else
                                         TC = Left(TC, I - 1) & AM1 & Right(TC, 31 - I)
-                                        TP = Left(TP, (I - 1) * 5) & C & Right(TP, (31 - I) * 5)
+                                        TP = Left(TP, (I - 1) * 5) & CodicePren & Right(TP, (31 - I) * 5)
                                         OC = Left(OC, (I - 1) * 3) & Mid(RC & "  ", GG, 3) & Right(OC, (31 - I) * 3)
                                         ROSSO = Left(ROSSO, (I - 1) * 3) & Format(Rossomc, "000") & Right(ROSSO, (31 - I) * 3)
                                         VERDE = Left(VERDE, (I - 1) * 3) & Format(Verdemc, "000") & Right(VERDE, (31 - I) * 3)
@@ -556,7 +556,7 @@ Partial Module SPHERA_Routine
                     Qta = RSP.Fields("QuantitàCamere").Value
                     Dmc = 0
                     'total rooms of the type
-                    PrimaCera = RSN.Fields("Quantita").Value
+                    QuantitaTipo = RSN.Fields("Quantita").Value
 
                     '-------Ciclo per leggere le prenotazioni
                     Do While AIni < AFin Or AIni = AFin And MIni < MFin Or AIni = AFin And MIni = MFin And GIni < GFin Or AIni = AFin And MIni = MFin And GIni = GFin
@@ -589,7 +589,7 @@ Partial Module SPHERA_Routine
                             AL = Space(155)
 
                             For Inc = 1 To 31
-                                LI = Left(LI, (Inc - 1) * 5) & Space(5 - Len(Trim(Str(PrimaCera)))) & Trim(Str(PrimaCera)) & Right(LI, (31 - Inc) * 5)
+                                LI = Left(LI, (Inc - 1) * 5) & Space(5 - Len(Trim(Str(QuantitaTipo)))) & Trim(Str(QuantitaTipo)) & Right(LI, (31 - Inc) * 5)
                                 CO = Left(CO, (Inc - 1) * 5) & "    0" & Right(CO, (31 - Inc) * 5)
                                 OC = Left(OC, (Inc - 1) * 5) & "    0" & Right(OC, (31 - Inc) * 5)
                                 Inc1 = Left(Inc1, (Inc - 1) * 5) & "    0" & Right(Inc1, (31 - Inc) * 5)

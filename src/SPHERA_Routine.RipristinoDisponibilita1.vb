@@ -17,7 +17,7 @@ Partial Module SPHERA_Routine
         Dim RSTIPICAM As DAO.Recordset
         Dim WD, WM, DD, DM, WY, DY, ND As Integer
         Dim DataArrivoCliente, DataPartenzaCliente As String
-        Dim AppUsoIn, AppCodIn, AppClIn, TempTariffa2, NomeClientecentrato, NumeroAMT As String
+        Dim AppUsoIn, AppCodIn, AppClIn, StatoMonitor, NomeClientecentrato, StringaProgressivo As String
         Dim Red, Green, Blue As String
         Dim PuntaNomeClientecentrato As Integer
         Dim R_Appcnfin, G_Appcnfin, B_Appcnfin As Integer
@@ -142,7 +142,7 @@ Partial Module SPHERA_Routine
                     End If
                 End If
                 '
-                NumeroAMT = Space(5 - Len(Trim(Str(RSSC.Fields("NumeroProgressivo").Value)))) & Trim(Str(RSSC.Fields("NumeroProgressivo").Value))
+                StringaProgressivo = Space(5 - Len(Trim(Str(RSSC.Fields("NumeroProgressivo").Value)))) & Trim(Str(RSSC.Fields("NumeroProgressivo").Value))
                 ' A colour type found in Commento overrides the colour from the chain above, but
                 ' only when RSCMC matches it.
                 TipoColoreStringa1 = Trim(CercaTipoColore(RSSC.Fields("Commento").Value))
@@ -173,7 +173,7 @@ Partial Module SPHERA_Routine
                 DM = CInt(Mid$(DataPartenzaCliente, 5, 2))
                 DY = CInt(Left(DataPartenzaCliente, 4))
                 '
-                TempTariffa2 = "O"
+                StatoMonitor = "O"
                 ' ==========================================================================
                 '   Write the room statuses
                 ' ==========================================================================
@@ -225,8 +225,8 @@ Partial Module SPHERA_Routine
                         Green = Left(Green, (N1 - 1) * 3) & "   " & Right(Green, (31 - N1) * 3)
                         Blue = Left(Blue, (N1 - 1) * 3) & "   " & Right(Blue, (31 - N1) * 3)
                     Else
-                        AppUsoIn = Left(AppUsoIn, N1 - 1) & TempTariffa2 & Right(AppUsoIn, 31 - N1)
-                        AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & NumeroAMT & Right(AppCodIn, (31 - N1) * 5)
+                        AppUsoIn = Left(AppUsoIn, N1 - 1) & StatoMonitor & Right(AppUsoIn, 31 - N1)
+                        AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & StringaProgressivo & Right(AppCodIn, (31 - N1) * 5)
                         AppClIn = Left(AppClIn, (N1 - 1) * 3) & Mid$(NomeClientecentrato, PuntaNomeClientecentrato, 3) & Right(AppClIn, (31 - N1) * 3)
                         Red = Left(Red, (N1 - 1) * 3) & Format(R_Appcnfin, "000") & Right(Red, (31 - N1) * 3)
                         Green = Left(Green, (N1 - 1) * 3) & Format(G_Appcnfin, "000") & Right(Green, (31 - N1) * 3)
@@ -279,8 +279,8 @@ Partial Module SPHERA_Routine
                                 Green = Left(Green, (N1 - 1) * 3) & "   " & Right(Green, (31 - N1) * 3)
                                 Blue = Left(Blue, (N1 - 1) * 3) & "   " & Right(Blue, (31 - N1) * 3)
                             Else
-                                AppUsoIn = Left(AppUsoIn, N1 - 1) & TempTariffa2 & Right(AppUsoIn, 31 - N1)
-                                AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & NumeroAMT & Right(AppCodIn, (31 - N1) * 5)
+                                AppUsoIn = Left(AppUsoIn, N1 - 1) & StatoMonitor & Right(AppUsoIn, 31 - N1)
+                                AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & StringaProgressivo & Right(AppCodIn, (31 - N1) * 5)
                                 AppClIn = Left(AppClIn, (N1 - 1) * 3) & Mid$(NomeClientecentrato, PuntaNomeClientecentrato, 3) & Right(AppClIn, (31 - N1) * 3)
                                 Red = Left(Red, (N1 - 1) * 3) & Format(R_Appcnfin, "000") & Right(Red, (31 - N1) * 3)
                                 Green = Left(Green, (N1 - 1) * 3) & Format(G_Appcnfin, "000") & Right(Green, (31 - N1) * 3)
@@ -306,8 +306,8 @@ Partial Module SPHERA_Routine
                                 Green = Left(Green, (N1 - 1) * 3) & "   " & Right(Green, (31 - N1) * 3)
                                 Blue = Left(Blue, (N1 - 1) * 3) & "   " & Right(Blue, (31 - N1) * 3)
                             Else
-                                AppUsoIn = Left(AppUsoIn, N1 - 1) & TempTariffa2 & Right(AppUsoIn, 31 - N1)
-                                AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & NumeroAMT & Right(AppCodIn, (31 - N1) * 5)
+                                AppUsoIn = Left(AppUsoIn, N1 - 1) & StatoMonitor & Right(AppUsoIn, 31 - N1)
+                                AppCodIn = Left(AppCodIn, (N1 - 1) * 5) & StringaProgressivo & Right(AppCodIn, (31 - N1) * 5)
                                 AppClIn = Left(AppClIn, (N1 - 1) * 3) & Mid$(NomeClientecentrato, PuntaNomeClientecentrato, 3) & Right(AppClIn, (31 - N1) * 3)
                                 Red = Left(Red, (N1 - 1) * 3) & Format(R_Appcnfin, "000") & Right(Red, (31 - N1) * 3)
                                 Green = Left(Green, (N1 - 1) * 3) & Format(G_Appcnfin, "000") & Right(Green, (31 - N1) * 3)
@@ -365,7 +365,7 @@ Partial Module SPHERA_Routine
                 ' here without checking NoMatch.
                 rsNumeroCamera.FindFirst("NumeroHotel = " & NumeroHotelCliente & " and NumeroCamera = '" & Replace(Trim(RSSC.Fields("NumeroCamera").Value), "'", "''") & "'")
                 RSTIPICAM.FindFirst("NumeroHotel = " & NumeroHotelCliente & " and Sigla = '" & Replace(Trim(rsNumeroCamera.Fields("TipoCamera").Value), "'", "''") & "'")
-                TempTariffa2 = Trim(rsNumeroCamera.Fields("TipoCamera").Value)
+                StatoMonitor = Trim(rsNumeroCamera.Fields("TipoCamera").Value)
                 ' Each counted record books one room of its type.
                 NumeroComponenti = 1
                 QuantitaTipo = RSTIPICAM.Fields("Quantita").Value
@@ -377,14 +377,14 @@ Partial Module SPHERA_Routine
                         AnnoMese = AnnoMese & Trim(Str(WM))
                     End If
                     ' The AMT key is yyyymm plus the room type, for example "202403DBL".
-                    RDis.FindFirst("NumeroHotel = " & NumeroHotelCliente & " and AMT = '" & AnnoMese & Replace(TempTariffa2, "'", "''") & "'")
+                    RDis.FindFirst("NumeroHotel = " & NumeroHotelCliente & " and AMT = '" & AnnoMese & Replace(StatoMonitor, "'", "''") & "'")
                     If RDis.NoMatch Then
                         ' A new month starts with every day free at the type's full quantity and
                         ' the other counters at zero. All 31 slots are rewritten, so strings left
                         ' over from the previous record do not carry over.
                         RDis.AddNew()
                         RDis.Fields("NumeroHotel").Value = NumeroHotelCliente
-                        RDis.Fields("AMT").Value = AnnoMese & TempTariffa2
+                        RDis.Fields("AMT").Value = AnnoMese & StatoMonitor
                         Libere = Space(155)
                         For N1 = 1 To 31
                             ' The quantity is right-aligned in 5 characters, so 12 becomes "

@@ -15,25 +15,25 @@ Partial Module SPHERA_Routine
         Dim wNuovoMOccupato As Integer, wNuovoAGOccupato As Integer, wNuovoGGOccupato As Integer
         Dim wCognome As String, wGiornoArrivo As String, wGiornoPartenza As String, wUsoAttuale As String, wCodiceAttuale As String, wClienteAttuale As String, wUsoSettimana As String
         Dim wUsoGiorno As String, wCodiceGiorno As String, wClienteGiorno As Integer, wRedAtt As String, wGreenAtt As String, wBlueAtt As String
-        Dim Comodo As Integer, wComodo8 As Integer, wClienteDito As Integer, wRedGiorno As Integer, wGreenGiorno As Integer, wBlueGiorno As Integer
-        Dim wGiornoUso As Integer
+        Dim Comodo As Integer, wComodo8 As Integer, wOccupateGiorno As Integer, wRedGiorno As Integer, wGreenGiorno As Integer, wBlueGiorno As Integer
+        Dim IndiceAlloggio As Integer
         Dim Comodo9 As Integer
-        Dim wClienteLinea As String, wUsoLinea As String, wAllotmentLinea As String, wFirsthandLinea As String, wOptionLinea As String
+        Dim wOccupateLinea As String, wConfermateLinea As String, wAllotmentLinea As String, wLibereLinea As String, wOptionLinea As String
         Dim wAMT As String
         Dim wNumeroHotel As Integer, wNuovoGiornoArrivo As Integer, wNuovoMArrivo As Integer, wNuovoAGArrivo As Integer
-        Dim wNuovoGiornoPartenza As Integer
-        Dim wFirsthandGiorno As Integer, wQuantita As Integer
+        Dim wFineRaggiunta As Integer
+        Dim wLibereGiorno As Integer, wQuantita As Integer
         Dim GRCli As DAO.Database
         Dim RSldc As DAO.Recordset
         Dim RSct As DAO.Recordset
-        Dim GiornoTrovato As String
+        Dim VecchioNumeroCamera As String
         Dim Scelta As Integer
         Dim Grp As DAO.Database
         Dim RSGrp As DAO.Recordset
 
-        wUsoLinea = ""
+        wConfermateLinea = ""
         wOptionLinea = ""
-        wClienteLinea = ""
+        wOccupateLinea = ""
         wAllotmentLinea = ""
 
         ' SHDATI is joined to the file name with no separator, so it must end with one.
@@ -45,8 +45,8 @@ Partial Module SPHERA_Routine
 
         Comodo9 = 1
         Scelta = 1
-        GiornoTrovato = ""
-        wGiornoUso = 1
+        VecchioNumeroCamera = ""
+        IndiceAlloggio = 1
         GRCli = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Scheda_Cliente.mdb")
         RSspo = GRCli.OpenRecordset("SELECT * FROM Scheda_Cliente ORDER BY DataArrivo, NumeroCamera, NumeroProgressivo ASC", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
@@ -59,19 +59,19 @@ Partial Module SPHERA_Routine
             ' Numbering restarts whenever the room differs from the previous match. Rows are
             ' ordered by arrival date before room, so a room counts up only while its matches
             ' follow each other.
-            If GiornoTrovato <> Trim(RSspo.Fields("NumeroCamera").Value) Then
-                wGiornoUso = 1
-                GiornoTrovato = Trim(RSspo.Fields("NumeroCamera").Value)
+            If VecchioNumeroCamera <> Trim(RSspo.Fields("NumeroCamera").Value) Then
+                IndiceAlloggio = 1
+                VecchioNumeroCamera = Trim(RSspo.Fields("NumeroCamera").Value)
             End If
             ' Edit comes before the field write. The Update at the end of the loop saves
             ' NumeroComponente for every match, painted or not.
             RSspo.Edit()
-            RSspo.Fields("NumeroComponente").Value = wGiornoUso
-            wGiornoUso += 1
-            ' wGiornoUso was just incremented, so 2 means this record got NumeroComponente 1. Only
+            RSspo.Fields("NumeroComponente").Value = IndiceAlloggio
+            IndiceAlloggio += 1
+            ' IndiceAlloggio was just incremented, so 2 means this record got NumeroComponente 1. Only
             ' the first record of each run of matches in one room is painted and counted; the
             ' others are only renumbered.
-            If wGiornoUso = 2 And RSspo.Fields("Partito").Value = "S" Then
+            If IndiceAlloggio = 2 And RSspo.Fields("Partito").Value = "S" Then
                 ' White (255, 255, 255) is used when no background colour row is found.
                 RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'PARTE' and Utente = 'SFONDO' and Codice = 0")
                 If Not RSCMC.NoMatch Then
@@ -312,7 +312,7 @@ Partial Module SPHERA_Routine
                 wNuovoGiornoArrivo = wGGOccupato        'non suelto
                 wNuovoMArrivo = wMOccupato              'non suelto
                 wNuovoAGArrivo = wAGOccupato          'non suelto
-                wNuovoGiornoPartenza = wNuovoGGOccupato     'non suelto
+                wFineRaggiunta = wNuovoGGOccupato     'non suelto
                 ' The room must have a row in NumeriCamere and its type a row in TipiCamere. Both
                 ' records are read straight after FindFirst.
                 RSldc.FindFirst("NumeroHotel = " & wNumeroHotel & " and NumeroCamera = '" & Trim(RSspo.Fields("NumeroCamera").Value) & "'")
@@ -338,24 +338,24 @@ Partial Module SPHERA_Routine
                         RDis.Fields("AMT").Value = wAMT & wUsoGiorno
                         ' A new month row starts with every day free at the type's Quantita and
                         ' every other count at 0. Each value sits in a right-aligned 5-char cell.
-                        wFirsthandLinea = Space(155)
+                        wLibereLinea = Space(155)
                         For Comodo = 1 To 31
-                            wFirsthandLinea = Left(wFirsthandLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wQuantita)))) & Trim(Str(wQuantita)) & Right(wFirsthandLinea, (31 - Comodo) * 5)
+                            wLibereLinea = Left(wLibereLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wQuantita)))) & Trim(Str(wQuantita)) & Right(wLibereLinea, (31 - Comodo) * 5)
                             wOptionLinea = Left(wOptionLinea, (Comodo - 1) * 5) & "    0" & Right(wOptionLinea, (31 - Comodo) * 5)
-                            wClienteLinea = Left(wClienteLinea, (Comodo - 1) * 5) & "    0" & Right(wClienteLinea, (31 - Comodo) * 5)
-                            wUsoLinea = Left(wUsoLinea, (Comodo - 1) * 5) & "    0" & Right(wUsoLinea, (31 - Comodo) * 5)
+                            wOccupateLinea = Left(wOccupateLinea, (Comodo - 1) * 5) & "    0" & Right(wOccupateLinea, (31 - Comodo) * 5)
+                            wConfermateLinea = Left(wConfermateLinea, (Comodo - 1) * 5) & "    0" & Right(wConfermateLinea, (31 - Comodo) * 5)
                             wAllotmentLinea = Left(wAllotmentLinea, (Comodo - 1) * 5) & "    0" & Right(wAllotmentLinea, (31 - Comodo) * 5)
                         Next
-                        RDis.Fields("Libere").Value = wFirsthandLinea
-                        RDis.Fields("Occupate").Value = wClienteLinea
-                        RDis.Fields("Confermate").Value = wUsoLinea
+                        RDis.Fields("Libere").Value = wLibereLinea
+                        RDis.Fields("Occupate").Value = wOccupateLinea
+                        RDis.Fields("Confermate").Value = wConfermateLinea
                         RDis.Fields("Opzionate").Value = wOptionLinea
                         RDis.Fields("Allotment").Value = wAllotmentLinea
                     Else
                         RDis.Edit()
-                        wFirsthandLinea = RDis.Fields("Libere").Value
-                        wClienteLinea = RDis.Fields("Occupate").Value
-                        wUsoLinea = RDis.Fields("Confermate").Value
+                        wLibereLinea = RDis.Fields("Libere").Value
+                        wOccupateLinea = RDis.Fields("Occupate").Value
+                        wConfermateLinea = RDis.Fields("Confermate").Value
                         wOptionLinea = RDis.Fields("Opzionate").Value
                         wAllotmentLinea = RDis.Fields("Allotment").Value
                     End If
@@ -364,22 +364,22 @@ Partial Module SPHERA_Routine
                     ' day 5 with departure on day 8 counts nights 5, 6 and 7.
                     If wAGOccupato = wNuovoAGOccupato And wMOccupato = wNuovoMOccupato Then
                         For Comodo = wGGOccupato To wNuovoGGOccupato
-                            wFirsthandGiorno = Val(Mid(wFirsthandLinea, 1 + ((Comodo - 1) * 5), 5))
-                            wClienteDito = Val(Mid(wClienteLinea, 1 + ((Comodo - 1) * 5), 5))
+                            wLibereGiorno = Val(Mid(wLibereLinea, 1 + ((Comodo - 1) * 5), 5))
+                            wOccupateGiorno = Val(Mid(wOccupateLinea, 1 + ((Comodo - 1) * 5), 5))
                             If Comodo9 = 1 Then
                                 ' Comodo9 and wComodo8 are both 1 here, so each night moves one
                                 ' room from Libere to Occupate. With Quantita 10, a fresh day then
                                 ' reads 9 free and 1 occupied.
-                                wFirsthandGiorno = wFirsthandGiorno + (-wComodo8) 'wComodo8 qty
-                                wClienteDito = wClienteDito + wComodo8 'wComodo8 qty
+                                wLibereGiorno = wLibereGiorno + (-wComodo8) 'wComodo8 qty
+                                wOccupateGiorno = wOccupateGiorno + wComodo8 'wComodo8 qty
                             Else
-                                wFirsthandGiorno = wFirsthandGiorno + wComodo8 'wComodo8 qty
-                                wClienteDito = wClienteDito + (-wComodo8) 'wComodo8 qty
+                                wLibereGiorno = wLibereGiorno + wComodo8 'wComodo8 qty
+                                wOccupateGiorno = wOccupateGiorno + (-wComodo8) 'wComodo8 qty
                             End If
-                            wFirsthandLinea = Left(wFirsthandLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wFirsthandGiorno)))) & Trim(Str(wFirsthandGiorno)) & Right(wFirsthandLinea, (31 - Comodo) * 5)
-                            wClienteLinea = Left(wClienteLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wClienteDito)))) & Trim(Str(wClienteDito)) & Right(wClienteLinea, (31 - Comodo) * 5)
+                            wLibereLinea = Left(wLibereLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wLibereGiorno)))) & Trim(Str(wLibereGiorno)) & Right(wLibereLinea, (31 - Comodo) * 5)
+                            wOccupateLinea = Left(wOccupateLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wOccupateGiorno)))) & Trim(Str(wOccupateGiorno)) & Right(wOccupateLinea, (31 - Comodo) * 5)
                         Next
-                        wNuovoGiornoPartenza = 1
+                        wFineRaggiunta = 1
                         wGGOccupato = wNuovoGGOccupato
                     End If
 
@@ -393,19 +393,19 @@ Partial Module SPHERA_Routine
                         ' day 1 of the next month with year rollover. Clearing the flag keeps the
                         ' exit test below from firing on that new day.
                         For Comodo = wGGOccupato To GiorniMese(wMOccupato)
-                            wFirsthandGiorno = Val(Mid(wFirsthandLinea, 1 + ((Comodo - 1) * 5), 5))
-                            wClienteDito = Val(Mid(wClienteLinea, 1 + ((Comodo - 1) * 5), 5))
+                            wLibereGiorno = Val(Mid(wLibereLinea, 1 + ((Comodo - 1) * 5), 5))
+                            wOccupateGiorno = Val(Mid(wOccupateLinea, 1 + ((Comodo - 1) * 5), 5))
                             If Comodo9 = 1 Then
-                                wFirsthandGiorno = wFirsthandGiorno + (-wComodo8) 'wComodo8 qty
-                                wClienteDito = wClienteDito + wComodo8 'wComodo8 qty
+                                wLibereGiorno = wLibereGiorno + (-wComodo8) 'wComodo8 qty
+                                wOccupateGiorno = wOccupateGiorno + wComodo8 'wComodo8 qty
                             Else
-                                wFirsthandGiorno = wFirsthandGiorno + wComodo8 'wComodo8 qty
-                                wClienteDito = wClienteDito + (-wComodo8) 'wComodo8 qty
+                                wLibereGiorno = wLibereGiorno + wComodo8 'wComodo8 qty
+                                wOccupateGiorno = wOccupateGiorno + (-wComodo8) 'wComodo8 qty
                             End If
-                            wFirsthandLinea = Left(wFirsthandLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wFirsthandGiorno)))) & Trim(Str(wFirsthandGiorno)) & Right(wFirsthandLinea, (31 - Comodo) * 5)
-                            wClienteLinea = Left(wClienteLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wClienteDito)))) & Trim(Str(wClienteDito)) & Right(wClienteLinea, (31 - Comodo) * 5)
+                            wLibereLinea = Left(wLibereLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wLibereGiorno)))) & Trim(Str(wLibereGiorno)) & Right(wLibereLinea, (31 - Comodo) * 5)
+                            wOccupateLinea = Left(wOccupateLinea, (Comodo - 1) * 5) & Space(5 - Len(Trim(Str(wOccupateGiorno)))) & Trim(Str(wOccupateGiorno)) & Right(wOccupateLinea, (31 - Comodo) * 5)
                         Next
-                        wNuovoGiornoPartenza = 0
+                        wFineRaggiunta = 0
                         wGGOccupato = 1
                         wMOccupato = wMOccupato + 1
                         If wMOccupato > 12 Then
@@ -414,9 +414,9 @@ Partial Module SPHERA_Routine
                         End If
                     End If
 
-                    RDis.Fields("Libere").Value = wFirsthandLinea
-                    RDis.Fields("Occupate").Value = wClienteLinea
-                    RDis.Fields("Confermate").Value = wUsoLinea
+                    RDis.Fields("Libere").Value = wLibereLinea
+                    RDis.Fields("Occupate").Value = wOccupateLinea
+                    RDis.Fields("Confermate").Value = wConfermateLinea
                     RDis.Fields("Opzionate").Value = wOptionLinea
                     RDis.Fields("Allotment").Value = wAllotmentLinea
                     RDis.Update(1, False)
@@ -424,7 +424,7 @@ Partial Module SPHERA_Routine
                     ' the While test false. The flag is 1 only after the final-month block. So
                     ' when a month rolls over onto a last night that falls on day 1, that night is
                     ' still counted on the next pass.
-                    If wGGOccupato = wNuovoGGOccupato And wMOccupato = wNuovoMOccupato And wAGOccupato = wNuovoAGOccupato And wNuovoGiornoPartenza = 1 Then
+                    If wGGOccupato = wNuovoGGOccupato And wMOccupato = wNuovoMOccupato And wAGOccupato = wNuovoAGOccupato And wFineRaggiunta = 1 Then
                         wNuovoGGOccupato = wGGOccupato - 1
                     End If
                 End While

@@ -30,7 +30,7 @@ Partial Module SPHERA_Routine
         Dim StringaCliente As String
         Dim StatoMonitor As String
         Dim DescMonitor As String
-        Dim StringaOperatore As String
+        Dim StringaProgressivo As String
         Dim StringaRed As String
         Dim StringaGreen As String
         Dim StringaBlue As String
@@ -39,10 +39,10 @@ Partial Module SPHERA_Routine
         Dim GreenNormale As Integer
         Dim BlueNormale As Integer
         Dim ArrDatoCamera As String
-        Dim CNTDelta As Integer
+        Dim IndiceAlloggio As Integer
         Dim JJ As Integer
         Dim StepInc As Integer
-        Dim CodeText As String
+        Dim VecchioNumeroCamera As String
         Dim GGCheckOrig As Integer
         Dim MMCheckOrig As Integer
         Dim AACheckOrig As Integer
@@ -70,8 +70,8 @@ Partial Module SPHERA_Routine
 
         NumInc = 1
         StepInc = 1
-        CodeText = ""
-        CNTDelta = 1
+        VecchioNumeroCamera = ""
+        IndiceAlloggio = 1
 
         DBSC = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "SchedaStoricoClienti.mdb")
         ' Dates are stored as text: year in the first four characters, month in characters 5-6,
@@ -85,17 +85,17 @@ Partial Module SPHERA_Routine
 
             ' The counter restarts whenever the room differs from the previous row, not once per
             ' room overall. A room that reappears after another room's rows starts again at 1.
-            If (CodeText <> Trim(RS.Fields("NumeroCamera").Value)) Then
-                CNTDelta = 1
-                CodeText = Trim(RS.Fields("NumeroCamera").Value)
+            If (VecchioNumeroCamera <> Trim(RS.Fields("NumeroCamera").Value)) Then
+                IndiceAlloggio = 1
+                VecchioNumeroCamera = Trim(RS.Fields("NumeroCamera").Value)
             End If
 
             RS.Edit()
-            RS.Fields("NumeroComponente").Value = CNTDelta
-            CNTDelta = CNTDelta + 1
-            ' CNTDelta was just incremented, so 2 means this row received number 1. Only the first
+            RS.Fields("NumeroComponente").Value = IndiceAlloggio
+            IndiceAlloggio = IndiceAlloggio + 1
+            ' IndiceAlloggio was just incremented, so 2 means this row received number 1. Only the first
             ' guest of each room run who has departed is repainted.
-            If (CNTDelta = 2) And RS.Fields("Partito").Value = "S" Then
+            If (IndiceAlloggio = 2) And RS.Fields("Partito").Value = "S" Then
 
                 RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'PARTE' and Utente = 'SFONDO' and Codice = 0")
                 If RSCMC.NoMatch = False Then
@@ -112,7 +112,7 @@ Partial Module SPHERA_Routine
 
                 ' The progressive number is right-aligned in 5 characters to fill one Codice slot:
                 ' 42 gives "   42". With more than five digits, only the last five are kept.
-                StringaOperatore = Space(5 - Len(Trim(Right(Str(RS.Fields("NumeroProgressivo").Value), 5)))) & Trim(Right(Str(RS.Fields("NumeroProgressivo").Value), 5))
+                StringaProgressivo = Space(5 - Len(Trim(Right(Str(RS.Fields("NumeroProgressivo").Value), 5)))) & Trim(Right(Str(RS.Fields("NumeroProgressivo").Value), 5))
                 ArrDatoCamera = Trim(CercaTipoColore(RS.Fields("Commento").Value))
                 ' The leading space makes the name start with a blank when laid out in 3-character
                 ' cells. " Abcde" paints " Ab", then "cde", then wraps back to " Ab".
@@ -180,7 +180,7 @@ Partial Module SPHERA_Routine
                         StringaBlue = Left(StringaBlue, (JJ - 1) * 3) & "   " & Right(StringaBlue, (31 - JJ) * 3)
                     Else
                         StringaUso = Left(StringaUso, JJ - 1) & StatoMonitor & Right(StringaUso, 31 - JJ)
-                        StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaOperatore & Right(StringaCodice, (31 - JJ) * 5)
+                        StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaProgressivo & Right(StringaCodice, (31 - JJ) * 5)
                         StringaCliente = Left(StringaCliente, (JJ - 1) * 3) & Mid(DescMonitor, Posizione, 3) & Right(StringaCliente, (31 - JJ) * 3)
                         StringaRed = Left(StringaRed, (JJ - 1) * 3) & Format(RedNormale, "000") & Right(StringaRed, (31 - JJ) * 3)
                         StringaGreen = Left(StringaGreen, (JJ - 1) * 3) & Format(GreenNormale, "000") & Right(StringaGreen, (31 - JJ) * 3)
@@ -241,7 +241,7 @@ Partial Module SPHERA_Routine
                                 StringaBlue = Left(StringaBlue, (JJ - 1) * 3) & "   " & Right(StringaBlue, (31 - JJ) * 3)
                             Else
                                 StringaUso = Left(StringaUso, JJ - 1) & StatoMonitor & Right(StringaUso, 31 - JJ)
-                                StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaOperatore & Right(StringaCodice, (31 - JJ) * 5)
+                                StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaProgressivo & Right(StringaCodice, (31 - JJ) * 5)
                                 StringaCliente = Left(StringaCliente, (JJ - 1) * 3) & Mid(DescMonitor, Posizione, 3) & Right(StringaCliente, (31 - JJ) * 3)
                                 StringaRed = Left(StringaRed, (JJ - 1) * 3) & Format(RedNormale, "000") & Right(StringaRed, (31 - JJ) * 3)
                                 StringaGreen = Left(StringaGreen, (JJ - 1) * 3) & Format(GreenNormale, "000") & Right(StringaGreen, (31 - JJ) * 3)
@@ -277,7 +277,7 @@ Partial Module SPHERA_Routine
                                 StringaBlue = Left(StringaBlue, (JJ - 1) * 3) & "   " & Right(StringaBlue, (31 - JJ) * 3)
                             Else
                                 StringaUso = Left(StringaUso, JJ - 1) & StatoMonitor & Right(StringaUso, 31 - JJ)
-                                StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaOperatore & Right(StringaCodice, (31 - JJ) * 5)
+                                StringaCodice = Left(StringaCodice, (JJ - 1) * 5) & StringaProgressivo & Right(StringaCodice, (31 - JJ) * 5)
                                 StringaCliente = Left(StringaCliente, (JJ - 1) * 3) & Mid(DescMonitor, Posizione, 3) & Right(StringaCliente, (31 - JJ) * 3)
                                 StringaRed = Left(StringaRed, (JJ - 1) * 3) & Format(RedNormale, "000") & Right(StringaRed, (31 - JJ) * 3)
                                 StringaGreen = Left(StringaGreen, (JJ - 1) * 3) & Format(GreenNormale, "000") & Right(StringaGreen, (31 - JJ) * 3)

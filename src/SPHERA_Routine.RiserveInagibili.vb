@@ -56,7 +56,7 @@ Partial Module SPHERA_Routine
         End If
 
         ' "Y" in a day's Uso slot marks it as allotted. A blank marks it as free.
-        Dim stappo As String = "Y"
+        Dim SegnoUso As String = "Y"
 
         Dim SuffissoNomeRsv As String = " " & NomeRsv
         Dim SuffIndice As Integer
@@ -134,7 +134,7 @@ Partial Module SPHERA_Routine
                         Green = Microsoft.VisualBasic.Left(Green, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Green, (31 - j) * 3)
                         Blue = Microsoft.VisualBasic.Left(Blue, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Blue, (31 - j) * 3)
                     Else
-                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & stappo & Microsoft.VisualBasic.Right(Uso, 31 - j)
+                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & SegnoUso & Microsoft.VisualBasic.Right(Uso, 31 - j)
                         ' The stored code is 90000 plus CD in five digits. For example, CD = 42
                         ' gives "90042".
                         Codice = Microsoft.VisualBasic.Left(Codice, (j - 1) * 5) & Format$(90000 + CD, "00000") & Microsoft.VisualBasic.Right(Codice, (31 - j) * 5)
@@ -169,7 +169,7 @@ Partial Module SPHERA_Routine
                         Green = Microsoft.VisualBasic.Left(Green, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Green, (31 - j) * 3)
                         Blue = Microsoft.VisualBasic.Left(Blue, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Blue, (31 - j) * 3)
                     Else
-                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & stappo & Microsoft.VisualBasic.Right(Uso, 31 - j)
+                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & SegnoUso & Microsoft.VisualBasic.Right(Uso, 31 - j)
                         Codice = Microsoft.VisualBasic.Left(Codice, (j - 1) * 5) & Format$(90000 + CD, "00000") & Microsoft.VisualBasic.Right(Codice, (31 - j) * 5)
                         Cliente = Microsoft.VisualBasic.Left(Cliente, (j - 1) * 3) & Microsoft.VisualBasic.Mid(SuffissoNomeRsv, SuffIndice, 3) & Microsoft.VisualBasic.Right(Cliente, (31 - j) * 3)
                         Red = Microsoft.VisualBasic.Left(Red, (j - 1) * 3) & Format$(RColore, "000") & Microsoft.VisualBasic.Right(Red, (31 - j) * 3)
@@ -231,7 +231,7 @@ Partial Module SPHERA_Routine
         End If
         DBCMC.Close()
 
-        Dim stappo As String = "X"      ' Prende un valore a caso, serve solo a dire che deve fare l'update (diverso da 0)
+        Dim SegnoUso As String = "X"      ' Prende un valore a caso, serve solo a dire che deve fare l'update (diverso da 0)
 
         Dim SuffissoNomeRsv As String = "XXX"      ' Questo è solo un valore a caso
         Dim SuffIndice As Integer
@@ -291,7 +291,7 @@ Partial Module SPHERA_Routine
                         Green = Microsoft.VisualBasic.Left(Green, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Green, (31 - j) * 3)
                         Blue = Microsoft.VisualBasic.Left(Blue, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Blue, (31 - j) * 3)
                     Else
-                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & stappo & Microsoft.VisualBasic.Right(Uso, 31 - j)
+                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & SegnoUso & Microsoft.VisualBasic.Right(Uso, 31 - j)
                         ' A fixed code for unusable days, so they are not mixed up with
                         ' allotments, which start at 90000 plus CD.
                         Codice = Microsoft.VisualBasic.Left(Codice, (j - 1) * 5) & "99999" & Microsoft.VisualBasic.Right(Codice, (31 - j) * 5)
@@ -320,7 +320,7 @@ Partial Module SPHERA_Routine
                         Green = Microsoft.VisualBasic.Left(Green, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Green, (31 - j) * 3)
                         Blue = Microsoft.VisualBasic.Left(Blue, (j - 1) * 3) & "   " & Microsoft.VisualBasic.Right(Blue, (31 - j) * 3)
                     Else
-                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & stappo & Microsoft.VisualBasic.Right(Uso, 31 - j)
+                        Uso = Microsoft.VisualBasic.Left(Uso, j - 1) & SegnoUso & Microsoft.VisualBasic.Right(Uso, 31 - j)
                         Codice = Microsoft.VisualBasic.Left(Codice, (j - 1) * 5) & "99999" & Microsoft.VisualBasic.Right(Codice, (31 - j) * 5)
                         Cliente = Microsoft.VisualBasic.Left(Cliente, (j - 1) * 3) & Microsoft.VisualBasic.Mid(SuffissoNomeRsv, SuffIndice, 3) & Microsoft.VisualBasic.Right(Cliente, (31 - j) * 3)
                         Red = Microsoft.VisualBasic.Left(Red, (j - 1) * 3) & Format$(RColore, "000") & Microsoft.VisualBasic.Right(Red, (31 - j) * 3)

@@ -8,20 +8,20 @@ Partial Module SPHERA_Routine
     Sub SpostaCamera(ByVal NuovaCamera As String)
 
 
-        Dim O As String = ""
+        Dim Numero As String = ""
         Dim NumC As Integer
         Dim NumP As Long
 
         Dim Risp As Integer
 
-        Dim daEliminare As String = ""
+        Dim CameraPref As String = ""
         Dim PD As Integer
         Dim Messaggio As String = ""
 
 
         Dim Riga As String
         Dim Rifer As String
-        Dim Lscr As String
+        Dim TipoMov As String
 
         Dim d1 As String
         Dim d2 As String
@@ -46,16 +46,16 @@ Partial Module SPHERA_Routine
                 ' arrival date, departure date. Each field, the fifth included, must end with a
                 ' comma for its loop to stop.
                 While Mid(Riga, NumC, 1) <> ","
-                    O = O & Mid(Riga, NumC, 1)
+                    Numero = Numero & Mid(Riga, NumC, 1)
                     NumC = NumC + 1
                 End While
-                If Val(O) > 0 Then
-                    NumP = Val(O)
+                If Val(Numero) > 0 Then
+                    NumP = Val(Numero)
                 End If
                 NumC = NumC + 1
-                Lscr = ""
+                TipoMov = ""
                 While Mid(Riga, NumC, 1) <> ","
-                    Lscr = Lscr & Mid(Riga, NumC, 1)
+                    TipoMov = TipoMov & Mid(Riga, NumC, 1)
                     NumC = NumC + 1
                 End While
                 NumC = NumC + 1
@@ -82,12 +82,12 @@ Partial Module SPHERA_Routine
                 ' move is declined.
                 Kill("Book" & Environ("PCLocal") & ".pss")
 
-                NumP = Val(O)
+                NumP = Val(Numero)
 
                 ' Only a type "O" line naming a different room takes this branch. Every other
                 ' line, including a type "O" line naming the current room, goes to the reservation
                 ' branch below.
-                If Lscr = "O" And NuovaCamera <> Rifer Then
+                If TipoMov = "O" And NuovaCamera <> Rifer Then
 
                     If PostiLetto("O", NuovaCamera, Rifer, NumP) = 0 Then
 
@@ -116,8 +116,8 @@ Partial Module SPHERA_Routine
                     End If
 
 
-                    If CameraFissa("O", NuovaCamera, NumP, daEliminare) = 1 Then
-                        Risp = MsgBox("La preferenza del Cliente è per la camera n." & daEliminare & vbCrLf & "Continuo?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Camera Richiesta")
+                    If CameraFissa("O", NuovaCamera, NumP, CameraPref) = 1 Then
+                        Risp = MsgBox("La preferenza del Cliente è per la camera n." & CameraPref & vbCrLf & "Continuo?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Camera Richiesta")
                         If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
@@ -323,8 +323,8 @@ Partial Module SPHERA_Routine
                     End If
 
 
-                    If CameraFissa("P", NuovaCamera, NumP, daEliminare) = 1 Then
-                        Risp = MsgBox(TM("La preferenza del Cliente è per la camera n.") & daEliminare & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
+                    If CameraFissa("P", NuovaCamera, NumP, CameraPref) = 1 Then
+                        Risp = MsgBox(TM("La preferenza del Cliente è per la camera n.") & CameraPref & vbCrLf & TM("Continuo?"), vbYesNo, TM("Camera Richiesta"))
                         If Risp = vbNo Then
                             NuovaCamera = Rifer
                         End If
@@ -339,14 +339,14 @@ Partial Module SPHERA_Routine
                         DB_Camere_Prenotazione = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Camere_Prenotazione.mdb")
                         ' O is inserted as the raw text of the first field, so that field must be
                         ' a bare number for the query to parse.
-                        RS_Camere_Prenotazione = DB_Camere_Prenotazione.OpenRecordset("Select * From Camere_Prenotazione where NumeroPrenotazione = " & O, DAO.RecordsetTypeEnum.dbOpenDynaset)
+                        RS_Camere_Prenotazione = DB_Camere_Prenotazione.OpenRecordset("Select * From Camere_Prenotazione where NumeroPrenotazione = " & Numero, DAO.RecordsetTypeEnum.dbOpenDynaset)
 
                         DB_NumeriCamere = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "NumeriCamere.mdb")
                         RS_NumeriCamere = DB_NumeriCamere.OpenRecordset("NumeriCamere", DAO.RecordsetTypeEnum.dbOpenDynaset)
 
                         ' Only the row for this arrival date is moved. DataArrivo is compared as
                         ' yyyymmdd text, rebuilt from d1's dd?mm?yyyy layout.
-                        RS_Camere_Prenotazione.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & O & " and NumeroCamera = '" & Rifer & "' and DataArrivo = '" & Mid(d1, 7, 4) & Mid(d1, 4, 2) & Mid(d1, 1, 2) & "'")
+                        RS_Camere_Prenotazione.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Numero & " and NumeroCamera = '" & Rifer & "' and DataArrivo = '" & Mid(d1, 7, 4) & Mid(d1, 4, 2) & Mid(d1, 1, 2) & "'")
                         If RS_Camere_Prenotazione.NoMatch = False Then
                             RS_Camere_Prenotazione.Edit()
 
@@ -369,9 +369,9 @@ Partial Module SPHERA_Routine
                         ' The variable is reused for three databases in turn. Each one is closed
                         ' before it is reassigned.
                         DB_Camere_Prenotazione = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") & "Scheda_Prenotazione.mdb")
-                        RS_Camere_Prenotazione = DB_Camere_Prenotazione.OpenRecordset("Select * From Scheda_Prenotazione where NumeroPrenotazione = " & O, DAO.RecordsetTypeEnum.dbOpenDynaset)
+                        RS_Camere_Prenotazione = DB_Camere_Prenotazione.OpenRecordset("Select * From Scheda_Prenotazione where NumeroPrenotazione = " & Numero, DAO.RecordsetTypeEnum.dbOpenDynaset)
 
-                        RS_Camere_Prenotazione.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & O)
+                        RS_Camere_Prenotazione.FindFirst("NumeroHotel = " & HotelRif & " and NumeroPrenotazione = " & Numero)
                         If RS_Camere_Prenotazione.NoMatch = False Then
                             ' A non-empty Messaggio means the user accepted a room of a different
                             ' type. Otherwise any earlier tag is removed, since the new room is of

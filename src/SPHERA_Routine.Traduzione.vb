@@ -5,13 +5,13 @@ Partial Module SPHERA_Routine
 
 #Region "Traduzione nella lingua"
     Public Function TM1(ByRef Testo As String) As String
-        Dim wsM As DAO.Database
+        Dim DbM As DAO.Database
         Dim RSm As DAO.Recordset
         '*****************************************************************
         TM1 = Testo
         ' SHDATI is joined without a separator, so it must end with a backslash.
-        wsM = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Multilingua.mdb")
-        RSm = wsM.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset)
+        DbM = DAODBEngine_definst.OpenDatabase(Environ("SHDATI") + "Multilingua.mdb")
+        RSm = DbM.OpenRecordset("Multilingua", DAO.RecordsetTypeEnum.dbOpenDynaset)
         ' A code not listed here returns the original text unchanged, as there is no Case Else.
         Select Case SHLingua
             Case "I"
@@ -35,7 +35,7 @@ Partial Module SPHERA_Routine
                 RSm.FindFirst("Testo6 = '" & Replace(Testo, "'", "''") & "'")
                 If Not RSm.NoMatch Then TM1 = RSm.Fields("Testo1").Value
         End Select
-        wsM.Close()
+        DbM.Close()
         ' A stored "?" (spaces ignored) marks an untranslated entry, so the caller's text is
         ' returned instead.
         If Trim(TM1) = "?" Then TM1 = Testo : Exit Function

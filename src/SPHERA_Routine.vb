@@ -385,7 +385,7 @@ Partial Module SPHERA_Routine
         Dim DBSchedaC As DAO.Database
         Dim RSSchedaC As DAO.Recordset
         Dim nf As Integer
-        Dim AMGArr As String
+        Dim RigaFile As String
         Dim DataUltima As String
         Dim AMGOggi As String
         Dim DBCamere As DAO.Database
@@ -502,9 +502,9 @@ Partial Module SPHERA_Routine
                 ' Each line holds arrival and departure as dd/mm/yyyy, followed by the room,
                 ' booking, type, operation and preferences, with a trailing comma. Val keeps only
                 ' the leading number of the room, so "12A" is written as 12.
-                AMGArr = Mid(CtrlVett(k, 2), 7, 2) & "/" & Mid(CtrlVett(k, 2), 5, 2) & "/" & Mid(CtrlVett(k, 2), 1, 4) & "," & Mid(CtrlVett(k, 3), 7, 2) & "/" & Mid(CtrlVett(k, 3), 5, 2) & "/" & Mid(CtrlVett(k, 3), 1, 4) & "," & Val(CtrlVett(k, 1)) & "," & CtrlVett(k, 4) & "," & CtrlVett(k, 5) & "," & CtrlVett(k, 6) & "," & CtrlVett(k, 7) & ","
+                RigaFile = Mid(CtrlVett(k, 2), 7, 2) & "/" & Mid(CtrlVett(k, 2), 5, 2) & "/" & Mid(CtrlVett(k, 2), 1, 4) & "," & Mid(CtrlVett(k, 3), 7, 2) & "/" & Mid(CtrlVett(k, 3), 5, 2) & "/" & Mid(CtrlVett(k, 3), 1, 4) & "," & Val(CtrlVett(k, 1)) & "," & CtrlVett(k, 4) & "," & CtrlVett(k, 5) & "," & CtrlVett(k, 6) & "," & CtrlVett(k, 7) & ","
                 ' Print adds no line break of its own, so vbCrLf ends each record.
-                Print(nf, AMGArr & vbCrLf)
+                Print(nf, RigaFile & vbCrLf)
                 k = k + 1
             End While
             FileClose(nf)
