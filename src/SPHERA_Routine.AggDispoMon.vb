@@ -1,4 +1,4 @@
-﻿Partial Module SPHERA_Routine
+Partial Module SPHERA_Routine
 
     ''' <summary>
     ''' Applies one booking (Codice) to the room-occupancy monitor and to the daily counts per room

@@ -160,8 +160,8 @@ Partial Module SPHERA_Routine
             RDis.Fields("Opzionate").Value = Opzionate
             RDis.Fields("Allotment").Value = Allotment
             RDis.Update(1, False)
-            ' Making GG2 smaller than GG1 is what ends the loop after the final month is written; the
-            ' While test alone still holds when GG1 equals GG2.
+            ' Making GG2 smaller than GG1 is what ends the loop after the final month is written;
+            ' the While test alone still holds when GG1 equals GG2.
             If GG1 = GG2 And mm1 = mm2 And aa1 = aa2 And Ctrl = 1 Then GG2 = GG1 - 1
         End While
 

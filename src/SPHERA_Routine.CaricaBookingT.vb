@@ -270,7 +270,7 @@ Partial Module SPHERA_Routine
                 If nrmese >= 0 Then
                     SPHERA_Main.DataGridView1.Rows(nrmese).Cells(i).Value = MonthName(Mid(DataRifA, 4, 2)) & " " & Mid(DataRifA, 7, 4)
                     SPHERA_Main.DataGridView1.Rows(nrmese).Cells(i).Style.WrapMode = DataGridViewTriState.True
-                    ' The month row is half as tall again as the others, so AltezzaRiga 24 makes it 36.
+                    ' The month row is half as tall again as the others (AltezzaRiga 24 gives 36).
                     SPHERA_Main.DataGridView1.Rows(nrmese).Height = AltezzaRiga + Int(AltezzaRiga / 2)
                 End If
             End If

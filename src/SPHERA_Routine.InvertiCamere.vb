@@ -167,8 +167,8 @@ Partial Module SPHERA_Routine
                 ElseIf appoggio1 = "O" And camera <> AppoData2 Then
                     'Controllo che La Camera inserita in Arrivo non sia stata Bloccata
                     If CameraFissa1("O", camera, Val(appoggio)) = 1 Then
-                        ' Only OK is offered. The routine then ends with nothing changed, and the file is
-                        ' already gone.
+                        ' Only OK is offered. The routine then ends with nothing changed, and the file
+                        ' is already gone.
                         IntApp = MsgBox(TM("La camera ") & camera & TM(" è stata bloccata per questo Cliente!"), vbOKOnly, TM("Camera Bloccata"))
                         Exit Sub
                     End If

@@ -68,8 +68,8 @@ Partial Module SPHERA_Routine
             RSspo.Edit()
             RSspo.Fields("NumeroComponente").Value = IndiceAlloggio
             IndiceAlloggio += 1
-            ' IndiceAlloggio was just incremented, so 2 means this record got NumeroComponente 1. Only
-            ' the first record of each run of matches in one room is painted and counted; the
+            ' IndiceAlloggio was just incremented, so 2 means this record got NumeroComponente 1.
+            ' Only the first record of each run of matches in one room is painted and counted; the
             ' others are only renumbered.
             If IndiceAlloggio = 2 And RSspo.Fields("Partito").Value = "S" Then
                 ' White (255, 255, 255) is used when no background colour row is found.
@@ -265,8 +265,8 @@ Partial Module SPHERA_Routine
                                 wClienteGiorno = 1
                             End If
                         Next
-                        ' wMOccupato and wGGOccupato are Integer: the lookups add the leading zero with
-                        ' Format(..., "00").
+                        ' wMOccupato and wGGOccupato are Integer: the lookups add the leading zero
+                        ' with Format(..., "00").
                         wGGOccupato = 1
                         wMOccupato = wMOccupato + 1
                         If wMOccupato > 12 Then

@@ -93,8 +93,8 @@ Partial Module SPHERA_Routine
             RS.Edit()
             RS.Fields("NumeroComponente").Value = IndiceAlloggio
             IndiceAlloggio = IndiceAlloggio + 1
-            ' IndiceAlloggio was just incremented, so 2 means this row received number 1. Only the first
-            ' guest of each room run who has departed is repainted.
+            ' IndiceAlloggio was just incremented, so 2 means this row received number 1. Only the
+            ' first guest of each room run who has departed is repainted.
             If (IndiceAlloggio = 2) And RS.Fields("Partito").Value = "S" Then
 
                 RSCMC.FindFirst("NumeroHotel = " & HotelRif & " and Tipo = 'PARTE' and Utente = 'SFONDO' and Codice = 0")
